@@ -783,7 +783,7 @@ Partial Public Class clsCoreBankingIntegration
         ByVal parintStepNumber As Integer, _
         ByVal parenuLogType As enuLogType, _
         ByVal strParamNameArray() As String, _
-        ByVal objParamValueArray() As Object)
+        ByVal ParamArray objParamValueArray() As Object)
 
         '----------------------------------------------------------------------------------------------
         'Purpose: Sub Creates Log File For Core Banking
