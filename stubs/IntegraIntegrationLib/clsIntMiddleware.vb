@@ -53,13 +53,36 @@ Public Class clsIntMiddleware
         strConnectionString = parstrConnectionString
     End Sub
 
+    ' Records the request in cbs.request, has the core banking stand-in answer it, records the
+    ' reply and returns the request id (0 when the request could not be recorded).
     Public Function ProcessIntgReq(ByVal parintIntegrationType As Integer, ByVal parstrUserName As String, ByVal parstrMachineName As String, _
         ByVal parstrRequestHeader As String, ByVal parstrRequest As String, ByVal parintInterfaceName As Interface_Name) As Integer
-        Return 0
+        Using objConnection As New SqlConnection(strConnectionString)
+            objConnection.Open()
+            Using objCommand As New SqlCommand("Insert Into cbs.request (InterfaceID, UserName, MachineName, Header, Request) Values (@Interface, @User, @Machine, @Header, @Request) Returning RequestID", objConnection)
+                objCommand.Parameters.AddWithValue("@Interface", CInt(parintInterfaceName))
+                objCommand.Parameters.AddWithValue("@User", parstrUserName)
+                objCommand.Parameters.AddWithValue("@Machine", parstrMachineName)
+                objCommand.Parameters.AddWithValue("@Header", parstrRequestHeader)
+                objCommand.Parameters.AddWithValue("@Request", parstrRequest)
+                intRequestID = CInt(objCommand.ExecuteScalar())
+            End Using
+            Using objCommand As New SqlCommand("Update cbs.request Set Response = @Response Where RequestID = @RequestID", objConnection)
+                objCommand.Parameters.AddWithValue("@Response", New clsCoreBankingStandIn(objConnection).Process(parintInterfaceName, parstrRequest))
+                objCommand.Parameters.AddWithValue("@RequestID", intRequestID)
+                objCommand.ExecuteNonQuery()
+            End Using
+        End Using
+        Return intRequestID
     End Function
 
+    ' The reply recorded for the last request.
     Public Function GetRequestResponse(ByVal parintResponseType As Integer) As String
-        Return ""
+        Using objConnection As New SqlConnection(strConnectionString), objCommand As New SqlCommand("Select Response From cbs.request Where RequestID = @RequestID", objConnection)
+            objConnection.Open()
+            objCommand.Parameters.AddWithValue("@RequestID", intRequestID)
+            Return Convert.ToString(objCommand.ExecuteScalar())
+        End Using
     End Function
 
 End Class

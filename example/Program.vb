@@ -1,0 +1,43 @@
+' The back office's part: opens a connection to the database of App.config, creates the core
+' banking integration on a command of it, runs the job named on the command line with the values
+' given there, and prints the status, error message and result that come back.
+Module Program
+
+    Function Main(args As String()) As Integer
+        If args.Length = 0 Then
+            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID)")
+            Return 1
+        End If
+        Using objConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("DbConnectionStringMain").ConnectionString)
+            objConnection.Open()
+            ' Integration id 1: integration on (0 would answer every job with Success at once).
+            Dim objIntegration As New clsCoreBankingIntegration(1, objConnection.CreateCommand())
+            Dim intStatus As clsCoreBankingIntegration.enuIntegrationStatus
+            Dim strError As String = ""
+            Dim objResult As Object = Nothing
+            Dim strUser As String = Environment.UserName
+            Select Case args(0).ToLower()
+                Case "balanceenquiry"
+                    objResult = objIntegration.BalanceEnquiry(args(1), args(2), strUser, intStatus, strError)
+                Case "currencyrate"
+                    objResult = objIntegration.CurrencyRate(args(1), args(2), If(args.Length > 3, args(3), ""), "", "", strUser, intStatus, strError)
+                Case "balanceenquiryintransactioncurency"
+                    objResult = objIntegration.BalanceEnquiryInTransactionCurency(args(1), args(2), CInt(args(3)), Decimal.Parse(args(4), CultureInfo.InvariantCulture), strUser, intStatus, strError)
+                Case "isbalanceavailable"
+                    objResult = objIntegration.IsBalanceAvailable(args(1), args(2), Decimal.Parse(args(3), CultureInfo.InvariantCulture), CInt(args(4)), Decimal.Parse(args(5), CultureInfo.InvariantCulture), strUser, intStatus, strError)
+                Case "getcustomerdetails"
+                    Dim strXml As String = ""
+                    objIntegration.GetCustomerDetails(args(1), strUser, strXml, intStatus, strError)
+                    objResult = strXml
+                Case Else
+                    Console.WriteLine("unknown job " & args(0))
+                    Return 1
+            End Select
+            Console.WriteLine("Status: " & intStatus.ToString())
+            Console.WriteLine("Error: " & strError)
+            Console.WriteLine("Result: " & Convert.ToString(objResult, CultureInfo.InvariantCulture))
+            Return If(intStatus = clsCoreBankingIntegration.enuIntegrationStatus.Failure, 2, 0)
+        End Using
+    End Function
+
+End Module

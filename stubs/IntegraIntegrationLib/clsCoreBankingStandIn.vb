@@ -1,0 +1,147 @@
+' Stand-in for the bank's core banking system behind the middleware, which can't be had here.
+' It reads a request string ("name$#$value$|$...", child rows "<Group$#$name$##$value$||$..."),
+' acts on the ledger kept in the stand-in database (schema cbs: account, hold, entry, rate,
+' customer) and answers in the XML the library parses: Data with Status ("S" or "F"), RefNo,
+' ErrorDesc and the values asked for.
+Public Class clsCoreBankingStandIn
+
+    Private ReadOnly objConnection As SqlConnection
+    Private objTransaction As SqlTransaction
+
+    Public Sub New(ByVal parobjConnection As SqlConnection)
+        objConnection = parobjConnection
+    End Sub
+
+    ' Name/value pairs of the request; each child group becomes a list of pairs under its name.
+    Public Shared Function ParseRequest(ByVal parstrRequest As String, ByRef parobjChildren As List(Of Dictionary(Of String, String))) As Dictionary(Of String, String)
+        Dim objFields As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        parobjChildren = New List(Of Dictionary(Of String, String))
+        For Each strRow As String In Split(parstrRequest, "$|$")
+            Dim strPair As String() = Split(strRow, "$#$", 2)
+            If strPair.Length < 2 Then Continue For
+            If strPair(0).StartsWith("<") Then
+                Dim objChild As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+                For Each strChildRow As String In Split(strPair(1), "$||$")
+                    Dim strChildPair As String() = Split(strChildRow, "$##$", 2)
+                    If strChildPair.Length = 2 Then objChild(strChildPair(0).Trim()) = strChildPair(1).Trim()
+                Next
+                parobjChildren.Add(objChild)
+            Else
+                objFields(strPair(0).Trim()) = strPair(1).Trim()
+            End If
+        Next
+        Return objFields
+    End Function
+
+    ' Acts on the request and returns the reply XML; a refused request rolls its changes back.
+    Public Function Process(ByVal parintInterface As clsIntMiddleware.Interface_Name, ByVal parstrRequest As String) As String
+        Dim objChildren As List(Of Dictionary(Of String, String)) = Nothing
+        Dim objFields As Dictionary(Of String, String) = ParseRequest(parstrRequest, objChildren)
+        Dim objData As New XElement("Data")
+        objTransaction = objConnection.BeginTransaction()
+        Try
+            objData.Add(New XElement("RefNo", Act(parintInterface, objFields, objChildren, objData)))
+            objData.AddFirst(New XElement("Status", "S"))
+            objData.Add(New XElement("ErrorDesc", ""))
+            objTransaction.Commit()
+        Catch ex As CoreBankingRefusal
+            objTransaction.Rollback()
+            objData = New XElement("Data", New XElement("Status", "F"), New XElement("RefNo", ""), New XElement("ErrorDesc", ex.Message))
+        End Try
+        Dim strRoot As String = If(parintInterface = clsIntMiddleware.Interface_Name.FXRate, "GetCurrencyRate", [Enum].GetName(GetType(clsIntMiddleware.Interface_Name), parintInterface))
+        Return New XElement("INT_Response_" & strRoot, objData).ToString()
+    End Function
+
+    Private Function Act(ByVal parintInterface As clsIntMiddleware.Interface_Name, ByVal parobjFields As Dictionary(Of String, String), ByVal parobjChildren As List(Of Dictionary(Of String, String)), ByVal parobjData As XElement) As String
+        Select Case parintInterface
+            Case clsIntMiddleware.Interface_Name.AccountBalance
+                Dim objAccount As DataRow = Account(Field(parobjFields, "AccountNo"))
+                If Field(parobjFields, "CustId") <> "" AndAlso Field(parobjFields, "CustId") <> objAccount("CustomerID").ToString() Then Throw New CoreBankingRefusal("Account does not belong to the customer")
+                parobjData.Add(New XElement("AccountUsable", objAccount("Usable")), New XElement("FreeBalance", FreeBalance(objAccount("AccountNo"))), New XElement("Currency", objAccount("Currency")))
+                Return ""
+            Case clsIntMiddleware.Interface_Name.FXRate
+                Dim objRate As Object = Query("Select Case When @p0 = @p1 Then 1 Else Coalesce((Select Rate From cbs.rate Where FromCurrency = @p0 And ToCurrency = @p1), (Select 1 / Rate From cbs.rate Where FromCurrency = @p1 And ToCurrency = @p0)) End", Field(parobjFields, "FromCurrency"), Field(parobjFields, "ToCurrency")).Rows(0)(0)
+                If IsDBNull(objRate) Then Throw New CoreBankingRefusal("No rate from " & Field(parobjFields, "FromCurrency") & " to " & Field(parobjFields, "ToCurrency"))
+                parobjData.Add(New XElement("Rate", objRate))
+                Return ""
+            Case clsIntMiddleware.Interface_Name.L3Creatation
+                Dim objCustomer As DataTable = Query("Select * From cbs.customer Where CustomerID = @p0", Field(parobjFields, "CustID"))
+                If objCustomer.Rows.Count = 0 Then Throw New CoreBankingRefusal("Customer not found")
+                For Each objColumn As DataColumn In objCustomer.Columns
+                    parobjData.Add(New XElement(objColumn.ColumnName, objCustomer.Rows(0)(objColumn)))
+                Next
+                Return ""
+            Case clsIntMiddleware.Interface_Name.AccountHold, clsIntMiddleware.Interface_Name.Interface_FB_Fund_Block
+                Dim decAmount As Decimal = Amount(Field(parobjFields, "Amount"))
+                Dim objAccount As DataRow = Account(Field(parobjFields, "AccountNo"))
+                If FreeBalance(objAccount("AccountNo")) < decAmount Then Throw New CoreBankingRefusal("Insufficient balance")
+                Return Query("Insert Into cbs.hold (AccountNo, Amount) Values (@p0, @p1) Returning RefNo", objAccount("AccountNo"), decAmount).Rows(0)(0).ToString()
+            Case clsIntMiddleware.Interface_Name.AccountUnHold, clsIntMiddleware.Interface_Name.Interface_FB_Fund_Unblock
+                If Query("Update cbs.hold Set Released = 1 Where RefNo::text = @p0 And AccountNo = @p1 And Released = 0 Returning RefNo", Field(parobjFields, "RefNo"), Field(parobjFields, "AccountNo")).Rows.Count = 0 Then Throw New CoreBankingRefusal("Hold not found")
+                Return Field(parobjFields, "RefNo")
+        End Select
+        ' Postings: a transfer between two accounts, or child rows each debiting or crediting one.
+        Dim lngRefNo As Long = CLng(Query("Select nextval('cbs.entry_refno')").Rows(0)(0))
+        If parobjFields.ContainsKey("FromAccountNo") Then
+            Post(lngRefNo, parintInterface, Field(parobjFields, "FromAccountNo"), -Amount(Field(parobjFields, "FromAmount")))
+            Post(lngRefNo, parintInterface, Field(parobjFields, "ToAccountNo"), Amount(Field(parobjFields, "ToAmount")))
+        ElseIf parobjChildren.Count > 0 Then
+            For Each objChild As Dictionary(Of String, String) In parobjChildren
+                Post(lngRefNo, parintInterface, Field(objChild, "AccountNo"), If(Field(objChild, "Type").ToUpper() = "CR", 1, -1) * Amount(Field(objChild, "TxnAmount")))
+            Next
+        Else
+            Throw New CoreBankingRefusal("Request not understood")
+        End If
+        Return lngRefNo.ToString()
+    End Function
+
+    ' Moves an amount into (positive) or out of (negative) an account, keeping the free balance.
+    Private Sub Post(ByVal parlngRefNo As Long, ByVal parintInterface As Integer, ByVal parstrAccountNo As String, ByVal pardecAmount As Decimal)
+        Dim objAccount As DataRow = Account(parstrAccountNo)
+        If pardecAmount < 0 AndAlso FreeBalance(parstrAccountNo) < -pardecAmount Then Throw New CoreBankingRefusal("Insufficient balance in account " & parstrAccountNo)
+        Query("Update cbs.account Set Balance = Balance + @p0 Where AccountNo = @p1", pardecAmount, parstrAccountNo)
+        Query("Insert Into cbs.entry (RefNo, InterfaceID, AccountNo, Amount) Values (@p0, @p1, @p2, @p3)", parlngRefNo, parintInterface, parstrAccountNo, pardecAmount)
+    End Sub
+
+    Private Function Account(ByVal parstrAccountNo As String) As DataRow
+        Dim objAccount As DataTable = Query("Select * From cbs.account Where AccountNo = @p0", parstrAccountNo)
+        If objAccount.Rows.Count = 0 Then Throw New CoreBankingRefusal("Account " & parstrAccountNo & " not found")
+        Return objAccount.Rows(0)
+    End Function
+
+    Private Function FreeBalance(ByVal parstrAccountNo As String) As Decimal
+        Return CDec(Query("Select a.Balance - Coalesce((Select Sum(h.Amount) From cbs.hold h Where h.AccountNo = a.AccountNo And h.Released = 0), 0) From cbs.account a Where a.AccountNo = @p0", parstrAccountNo).Rows(0)(0))
+    End Function
+
+    Private Shared Function Field(ByVal parobjFields As Dictionary(Of String, String), ByVal parstrName As String) As String
+        Return If(parobjFields.ContainsKey(parstrName), parobjFields(parstrName), "")
+    End Function
+
+    Private Shared Function Amount(ByVal parstrAmount As String) As Decimal
+        Dim decAmount As Decimal
+        If Not Decimal.TryParse(parstrAmount, Globalization.NumberStyles.Number, Globalization.CultureInfo.InvariantCulture, decAmount) OrElse decAmount <= 0 Then Throw New CoreBankingRefusal("Invalid amount " & parstrAmount)
+        Return decAmount
+    End Function
+
+    Private Function Query(ByVal parstrSql As String, ByVal ParamArray parobjValues As Object()) As DataTable
+        Using objCommand As New SqlCommand(parstrSql, objConnection, objTransaction)
+            For intIndex As Integer = 0 To parobjValues.Length - 1
+                objCommand.Parameters.AddWithValue("@p" & intIndex, parobjValues(intIndex))
+            Next
+            Dim objTable As New DataTable()
+            Using objReader As SqlDataReader = objCommand.ExecuteReader()
+                objTable.Load(objReader)
+            End Using
+            Return objTable
+        End Using
+    End Function
+
+    ' A request the core banking system refuses; its message becomes the reply's ErrorDesc.
+    Private Class CoreBankingRefusal
+        Inherits Exception
+        Public Sub New(ByVal parstrMessage As String)
+            MyBase.New(parstrMessage)
+        End Sub
+    End Class
+
+End Class
