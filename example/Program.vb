@@ -5,7 +5,7 @@ Module Program
 
     Function Main(args As String()) As Integer
         If args.Length = 0 Then
-            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID)")
+            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID | ProcessOrderInCoreBanking AssetClass OrderNo Stage | RollBackInCoreBanking RequestID AssetClass OrderNo)")
             Return 1
         End If
         Using objConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("DbConnectionStringMain").ConnectionString)
@@ -29,6 +29,10 @@ Module Program
                     Dim strXml As String = ""
                     objIntegration.GetCustomerDetails(args(1), strUser, strXml, intStatus, strError)
                     objResult = strXml
+                Case "processorderincorebanking"
+                    objIntegration.ProcessOrderInCoreBanking(args(1), CLng(args(2)), [Enum].Parse(GetType(clsCoreBankingIntegration.enuOrderStage), args(3), True), 0, 0, strUser, intStatus, strError)
+                Case "rollbackincorebanking"
+                    objIntegration.RollBackInCoreBanking(args(1), args(2), CLng(args(3)), strUser, intStatus, strError)
                 Case Else
                     Console.WriteLine("unknown job " & args(0))
                     Return 1

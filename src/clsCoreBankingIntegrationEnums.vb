@@ -80,12 +80,14 @@ Partial Public Class clsCoreBankingIntegration
         CoreBankingInterface_FundUnBlock = 23
     End Enum
 
-    ' InterfaceID values of logged requests that RollBackInCoreBanking reverses.
+    ' InterfaceID values of logged requests that RollBackInCoreBanking reverses, named by the
+    ' reversal: a logged fund block (20) is reversed by ReleaseFund, a logged release (23) by
+    ' FundBlock.
     Public Enum enuCoreBankingInterface
         BalanceEnquiry = 1
         CurrencyRate = 2
-        FundBlock = 20
-        ReleaseFund = 23
+        ReleaseFund = 20
+        FundBlock = 23
         UnauthorizedDebitEntry = 25
         CustomerDebitTaxAccount = 40
         IncomeAccountCredit = 41

@@ -1,27 +1,8 @@
 Imports System.IO
 
-' Enquiry jobs through clsCoreBankingIntegration on the stand-ins. Ledger: account 1001 of
-' customer C1 in USD (the base currency), account 2002 of C2 in EUR; EUR to USD at 1.1.
+' Enquiry jobs through clsCoreBankingIntegration on the stand-ins (rows of SeedLedger).
 Public Class EnquiryTests
-
-    Private ReadOnly objConnection As SqlConnection
-    Private ReadOnly objIntegration As clsCoreBankingIntegration
-    Private intStatus As clsCoreBankingIntegration.enuIntegrationStatus
-    Private strError As String = ""
-
-    Public Sub New()
-        Execute("delete from cbs.entry; delete from cbs.hold; delete from cbs.account; delete from cbs.rate; delete from cbs.customer; delete from cbs.request;" &
-            "delete from Hdr_CommonBank; delete from Hdr_Currency; delete from Hdr_User; delete from hdrMiddlewareInterface;" &
-            "insert into Hdr_Currency values (1, 'USD', 2), (2, 'EUR', 2), (3, 'JPY', 0);" &
-            "insert into Hdr_User values ('admin', 1);" &
-            "insert into Hdr_CommonBank values (10, 'Bank', '1001', 1, 1), (10, 'Bank', '2002', 2, 1), (10, 'Bank', '3003', 1, 0), (10, 'Bank', '9009', 1, 1);" &
-            "insert into hdrMiddlewareInterface values (1, '1', 1), (1, '2', 1), (1, '7', 1);" &
-            "insert into cbs.account values ('1001', 'C1', 'USD', 1000.50), ('2002', 'C2', 'EUR', 200), ('3003', 'C3', 'USD', 300);" &
-            "insert into cbs.rate values ('EUR', 'USD', 1.1);" &
-            "insert into cbs.customer values ('C1', 'First Customer', '1 Main Street', 'c1@example.com', '555-0101')")
-        objConnection = OpenConnection()
-        objIntegration = New clsCoreBankingIntegration(1, objConnection.CreateCommand())
-    End Sub
+    Inherits StandInTest
 
     <Fact>
     Public Sub BalanceEnquiryReturnsTheLedgerBalanceLessHolds()

@@ -76,6 +76,13 @@ Public Class clsCoreBankingStandIn
                 Dim objAccount As DataRow = Account(Field(parobjFields, "AccountNo"))
                 If FreeBalance(objAccount("AccountNo")) < decAmount Then Throw New CoreBankingRefusal("Insufficient balance")
                 Return Query("Insert Into cbs.hold (AccountNo, Amount) Values (@p0, @p1) Returning RefNo", objAccount("AccountNo"), decAmount).Rows(0)(0).ToString()
+            Case clsIntMiddleware.Interface_Name.Interface_FB_Fund_Block_Amend
+                Dim decAmount As Decimal = Amount(Field(parobjFields, "Amount"))
+                Dim objHold As DataTable = Query("Select Amount From cbs.hold Where RefNo::text = @p0 And AccountNo = @p1 And Released = 0", Field(parobjFields, "TransactionId"), Field(parobjFields, "AccountNo"))
+                If objHold.Rows.Count = 0 Then Throw New CoreBankingRefusal("Hold not found")
+                If FreeBalance(Field(parobjFields, "AccountNo")) + CDec(objHold.Rows(0)(0)) < decAmount Then Throw New CoreBankingRefusal("Insufficient balance")
+                Query("Update cbs.hold Set Amount = @p0 Where RefNo::text = @p1", decAmount, Field(parobjFields, "TransactionId"))
+                Return Field(parobjFields, "TransactionId")
             Case clsIntMiddleware.Interface_Name.AccountUnHold, clsIntMiddleware.Interface_Name.Interface_FB_Fund_Unblock
                 If Query("Update cbs.hold Set Released = 1 Where RefNo::text = @p0 And AccountNo = @p1 And Released = 0 Returning RefNo", Field(parobjFields, "RefNo"), Field(parobjFields, "AccountNo")).Rows.Count = 0 Then Throw New CoreBankingRefusal("Hold not found")
                 Return Field(parobjFields, "RefNo")

@@ -38,7 +38,10 @@ Public Class TSql
         Dim objResults As New List(Of Result)
         For Each strStatement As String In SplitBatch(parstrBatch)
             Dim objMatch As Match = Regex.Match(strStatement, "^\s*(declare|exec|execute)\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            If Not objMatch.Success Then
+            If Not objMatch.Success AndAlso objResults.Count = 0 AndAlso Regex.IsMatch(strStatement, "^\s*(?!(select|insert|update|delete|with|create|drop|alter|set|begin|commit|rollback|truncate|values)\b)[\w\.\[\]]+(\s|$)", RegexOptions.IgnoreCase) Then
+                ' A batch that starts with a procedure name executes it.
+                objResults.Add(RunExec(strStatement, objVariables))
+            ElseIf Not objMatch.Success Then
                 objResults.Add(Execute(Rewrite(strStatement), objVariables, Nothing))
             ElseIf objMatch.Groups(1).Value.ToLower() = "declare" Then
                 For Each objDeclared As Match In Regex.Matches(objMatch.Groups(2).Value, "@(\w+)")
@@ -77,15 +80,17 @@ Public Class TSql
         Return New List(Of Result) From {objResult}
     End Function
 
-    ' Exec name @Arg = value [Output], ...: arguments that name a variable pass its value.
+    ' Exec name @Arg = value [Output], ... or Exec name value, ...: arguments that name a
+    ' variable pass its value.
     Private Function RunExec(parstrCall As String, parobjVariables As Dictionary(Of String, Object)) As Result
         Dim objMatch As Match = Regex.Match(parstrCall, "^\s*([\w\.\[\]]+)\s*(.*)$", RegexOptions.Singleline)
         Dim objArguments As New List(Of String)
         Dim objOutputs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         For Each strArgument As String In SplitTopLevel(objMatch.Groups(2).Value, ","c)
             Dim objArgument As Match = Regex.Match(strArgument, "^\s*@(\w+)\s*=\s*(.*?)\s*(\b(output|out))?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            If Not objArgument.Success Then Continue For
-            If objArgument.Groups(3).Success Then
+            If Not objArgument.Success Then
+                If strArgument.Trim() <> "" Then objArguments.Add(Rewrite(strArgument.Trim()))
+            ElseIf objArgument.Groups(3).Success Then
                 objOutputs(objArgument.Groups(1).Value) = objArgument.Groups(2).Value.TrimStart("@"c)
             Else
                 objArguments.Add(objArgument.Groups(1).Value & " => " & Rewrite(objArgument.Groups(2).Value))

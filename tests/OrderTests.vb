@@ -1,0 +1,87 @@
+' Order jobs through clsCoreBankingIntegration on the stand-ins (rows of SeedLedger).
+Public Class OrderTests
+    Inherits StandInTest
+
+    Private Sub Process(parintStage As clsCoreBankingIntegration.enuOrderStage)
+        objIntegration.ProcessOrderInCoreBanking("MF", 5001, parintStage, 0, 0, "admin", intStatus, strError)
+    End Sub
+
+    Private Shared Function ActiveHold() As Object
+        Return Execute("select Amount from cbs.hold where AccountNo = '1001' and Released = 0")
+    End Function
+
+    <Fact>
+    Public Sub PlaceOrderBlocksTheOrderAmountAndLogsIt()
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Equal(300D, CDec(ActiveHold()))
+        Dim strRefNo As String = Execute("select RefNo::text from cbs.hold")
+        Assert.Equal(strRefNo, CStr(Execute("select FundBlockRefNo from Hdr_MFOrder where OrderNo = 5001 and AmountBlocked = 300")))
+        Assert.Equal(strRefNo, CStr(Execute("select ResponseAPIRefNo from Dtl_CoreBankingOrderIntgLog where InterfaceID = 20 and OrderStageID = 1")))
+        Assert.Equal(1, CInt(Execute("select ReqStatusID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")))
+    End Sub
+
+    <Fact>
+    Public Sub PlaceOrderBeyondTheBalanceFailsAndMarksTheRequestRolledBack()
+        Execute("update Hdr_MFOrder set OrderEquityPortionAmt = 5000")
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Failure, intStatus)
+        Assert.Equal("Core Banking - Fund Block Message Failed. Message From Core Banking: Insufficient balance", strError)
+        Assert.Null(ActiveHold())
+        Assert.Equal(2, CInt(Execute("select ReqStatusID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")))
+    End Sub
+
+    <Fact>
+    Public Sub PlacingAgainAmendsTheBlock()
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Execute("update Hdr_MFOrder set OrderEquityPortionAmt = 450")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderAuthorization)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Equal(450D, CDec(ActiveHold()))
+        Assert.Equal(1, CInt(Execute("select count(*) from cbs.hold")))
+    End Sub
+
+    <Fact>
+    Public Sub FundBlockIsSkippedForRedemptionsAndUnauthorizedOrders()
+        Execute("insert into Dtl_OrderAuthStatusLog (AssetClass, OrderNo, AuthTypeID, AuthStatus) values ('MF', 5001, 1, 'P')")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderAuthorization)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Ignored, intStatus)
+        Assert.Equal("Fund block not required at this stage", strError)
+        Execute("update Hdr_MFOrder set TransactionType = 'Redemption'")
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Ignored, intStatus)
+        Assert.Null(ActiveHold())
+    End Sub
+
+    <Fact>
+    Public Sub OrderCancelReleasesTheBlock()
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderCancel)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Null(ActiveHold())
+        Assert.Equal("", CStr(Execute("select FundBlockRefNo from Hdr_MFOrder where OrderNo = 5001")))
+        Assert.Equal(1, CInt(Execute("select count(*) from Dtl_CoreBankingOrderIntgLog where InterfaceID = 23")))
+    End Sub
+
+    <Fact>
+    Public Sub OrderCancelWithoutABlockIsIgnoredAndWithAnUnknownBlockFails()
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderCancel)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Ignored, intStatus)
+        Assert.Equal("Account is not blocked. Release of fund not required", strError)
+        Execute("update Hdr_MFOrder set FundBlockRefNo = '999'")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderReject)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Failure, intStatus)
+        Assert.Equal("Core Banking - Release Fund Message Failed. Message From Core Banking: Hold not found", strError)
+    End Sub
+
+    <Fact>
+    Public Sub RollBackInCoreBankingReleasesAPlacedBlock()
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Dim strRequestID As String = Execute("select RequestID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")
+        objIntegration.RollBackInCoreBanking(strRequestID, "MF", 5001, "admin", intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Null(ActiveHold())
+        Assert.Equal(1, CInt(Execute("select RollbackStatus from Dtl_CoreBankingOrderIntgLog where InterfaceID = 20")))
+    End Sub
+
+End Class
