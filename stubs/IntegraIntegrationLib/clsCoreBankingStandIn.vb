@@ -103,7 +103,12 @@ Public Class clsCoreBankingStandIn
     End Function
 
     ' Moves an amount into (positive) or out of (negative) an account, keeping the free balance.
+    ' A row without an account posts to the bank's own profit and loss, outside the ledger.
     Private Sub Post(ByVal parlngRefNo As Long, ByVal parintInterface As Integer, ByVal parstrAccountNo As String, ByVal pardecAmount As Decimal)
+        If parstrAccountNo = "" Then
+            Query("Insert Into cbs.entry (RefNo, InterfaceID, Amount) Values (@p0, @p1, @p2)", parlngRefNo, parintInterface, pardecAmount)
+            Return
+        End If
         Dim objAccount As DataRow = Account(parstrAccountNo)
         If pardecAmount < 0 AndAlso FreeBalance(parstrAccountNo) < -pardecAmount Then Throw New CoreBankingRefusal("Insufficient balance in account " & parstrAccountNo)
         Query("Update cbs.account Set Balance = Balance + @p0 Where AccountNo = @p1", pardecAmount, parstrAccountNo)

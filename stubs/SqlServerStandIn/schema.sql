@@ -16,7 +16,7 @@ create operator dbo.+ (leftarg = timestamp, rightarg = integer, function = dbo.a
 
 -- Reference data of the back office.
 create table Hdr_Currency (CurrencyCode integer primary key, ShortName varchar(10) not null unique,
-    hccurrencydecimal integer);
+    hccurrencydecimal integer, isocode varchar(3));
 create table Hdr_CommonBank (BankCode integer, BankName varchar(100), BankAccountNo varchar(50) primary key,
     CurrencyCode integer references Hdr_Currency, IsCorebankingIntg smallint);
 create table Hdr_User (UserName varchar(50) primary key, BaseCurrency integer);
