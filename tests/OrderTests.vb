@@ -75,6 +75,19 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub OrderConfirmationDebitsTheBlockedFundsAndSettlesThem()
+        Execute("update Hdr_MFOrder set IsExchangeBasedOrder = 1")
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderConfirmation)
+        Assert.Equal("API for Security Holdings Valuation Update does not exists", strError)
+        Assert.Null(ActiveHold())
+        Assert.Equal(700.5D, CDec(Execute("select Balance from cbs.account where AccountNo = '1001'")))
+        Assert.Equal(0D, CDec(Execute("select Balance from cbs.account where AccountNo = '4004'")))
+        Assert.Equal(300D, CDec(Execute("select Balance from cbs.account where AccountNo = '5005'")))
+        Assert.Equal("23,24,25,26", CStr(Execute("select string_agg(InterfaceID::text, ',' order by InterfaceID) from Dtl_CoreBankingOrderIntgLog where OrderStageID = 7")))
+    End Sub
+
+    <Fact>
     Public Sub RollBackInCoreBankingReleasesAPlacedBlock()
         Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
         Dim strRequestID As String = Execute("select RequestID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")

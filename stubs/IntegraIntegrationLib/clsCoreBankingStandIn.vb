@@ -40,7 +40,8 @@ Public Class clsCoreBankingStandIn
         Dim objData As New XElement("Data")
         objTransaction = objConnection.BeginTransaction()
         Try
-            objData.Add(New XElement("RefNo", Act(parintInterface, objFields, objChildren, objData)))
+            Dim strRefNo As String = Act(parintInterface, objFields, objChildren, objData)
+            objData.Add(New XElement("RefNo", strRefNo), New XElement("TransactionId", strRefNo))
             objData.AddFirst(New XElement("Status", "S"))
             objData.Add(New XElement("ErrorDesc", ""))
             objTransaction.Commit()
@@ -87,14 +88,37 @@ Public Class clsCoreBankingStandIn
                 If Query("Update cbs.hold Set Released = 1 Where RefNo::text = @p0 And AccountNo = @p1 And Released = 0 Returning RefNo", Field(parobjFields, "RefNo"), Field(parobjFields, "AccountNo")).Rows.Count = 0 Then Throw New CoreBankingRefusal("Hold not found")
                 Return Field(parobjFields, "RefNo")
         End Select
-        ' Postings: a transfer between two accounts, or child rows each debiting or crediting one.
         Dim lngRefNo As Long = CLng(Query("Select nextval('cbs.entry_refno')").Rows(0)(0))
+        Select Case parintInterface
+            Case clsIntMiddleware.Interface_Name.AuthorizeTheDebitEntry
+                ' Authorizing applies the unauthorized entries of the transaction to the balances.
+                Dim objPending As DataTable = Query("Delete From cbs.entry Where RefNo::text = @p0 And Authorized = 0 Returning InterfaceID, AccountNo, Amount", Field(parobjFields, "TransactionId"))
+                If objPending.Rows.Count = 0 Then Throw New CoreBankingRefusal("Unauthorized entry not found")
+                For Each objEntry As DataRow In objPending.Rows
+                    Post(CLng(Field(parobjFields, "TransactionId")), objEntry("InterfaceID"), Convert.ToString(objEntry("AccountNo")), objEntry("Amount"), True)
+                Next
+                Return Field(parobjFields, "TransactionId")
+            Case clsIntMiddleware.Interface_Name.CurrencyRateReverse, clsIntMiddleware.Interface_Name.BalanceEnquiryReverse
+                Return Field(parobjFields, "TransactionId")
+            Case clsIntMiddleware.Interface_Name.CustomerDebitTaxAccountReverse To clsIntMiddleware.Interface_Name.UnauthorizedDebitEntryDelete
+                ' A reversal deletes unauthorized entries and posts the opposite of authorized ones.
+                Dim objEntries As DataTable = Query("Delete From cbs.entry Where RefNo::text = @p0 And Authorized = 0 Returning RefNo", Field(parobjFields, "TransactionId"))
+                For Each objEntry As DataRow In Query("Select AccountNo, Amount From cbs.entry Where RefNo::text = @p0 And Authorized = 1", Field(parobjFields, "TransactionId")).Rows
+                    Post(lngRefNo, parintInterface, Convert.ToString(objEntry("AccountNo")), -CDec(objEntry("Amount")), True)
+                    objEntries.Rows.Add(lngRefNo)
+                Next
+                If objEntries.Rows.Count = 0 Then Throw New CoreBankingRefusal("Transaction not found")
+                Return lngRefNo.ToString()
+        End Select
+        ' Postings: a transfer between two accounts, or child rows each debiting or crediting one;
+        ' an unauthorized debit entry waits for its authorization to move the balances.
+        Dim blnAuthorized As Boolean = parintInterface <> clsIntMiddleware.Interface_Name.UnauthorizedDebitEntry
         If parobjFields.ContainsKey("FromAccountNo") Then
-            Post(lngRefNo, parintInterface, Field(parobjFields, "FromAccountNo"), -Amount(Field(parobjFields, "FromAmount")))
-            Post(lngRefNo, parintInterface, Field(parobjFields, "ToAccountNo"), Amount(Field(parobjFields, "ToAmount")))
+            Post(lngRefNo, parintInterface, Field(parobjFields, "FromAccountNo"), -Amount(Field(parobjFields, "FromAmount")), blnAuthorized)
+            Post(lngRefNo, parintInterface, Field(parobjFields, "ToAccountNo"), Amount(Field(parobjFields, "ToAmount")), blnAuthorized)
         ElseIf parobjChildren.Count > 0 Then
             For Each objChild As Dictionary(Of String, String) In parobjChildren
-                Post(lngRefNo, parintInterface, Field(objChild, "AccountNo"), If(Field(objChild, "Type").ToUpper() = "CR", 1, -1) * Amount(Field(objChild, "TxnAmount")))
+                Post(lngRefNo, parintInterface, Field(objChild, "AccountNo"), If(Field(objChild, "Type").ToUpper() = "CR", 1, -1) * Amount(Field(objChild, "TxnAmount")), blnAuthorized)
             Next
         Else
             Throw New CoreBankingRefusal("Request not understood")
@@ -102,17 +126,16 @@ Public Class clsCoreBankingStandIn
         Return lngRefNo.ToString()
     End Function
 
-    ' Moves an amount into (positive) or out of (negative) an account, keeping the free balance.
-    ' A row without an account posts to the bank's own profit and loss, outside the ledger.
-    Private Sub Post(ByVal parlngRefNo As Long, ByVal parintInterface As Integer, ByVal parstrAccountNo As String, ByVal pardecAmount As Decimal)
-        If parstrAccountNo = "" Then
-            Query("Insert Into cbs.entry (RefNo, InterfaceID, Amount) Values (@p0, @p1, @p2)", parlngRefNo, parintInterface, pardecAmount)
-            Return
+    ' Moves an amount into (positive) or out of (negative) an account, keeping the free balance;
+    ' an unauthorized entry is checked and recorded without moving it. A row without an account
+    ' posts to the bank's own profit and loss, outside the ledger.
+    Private Sub Post(ByVal parlngRefNo As Long, ByVal parintInterface As Integer, ByVal parstrAccountNo As String, ByVal pardecAmount As Decimal, ByVal parblnAuthorized As Boolean)
+        If parstrAccountNo <> "" Then
+            Account(parstrAccountNo)
+            If pardecAmount < 0 AndAlso FreeBalance(parstrAccountNo) < -pardecAmount Then Throw New CoreBankingRefusal("Insufficient balance in account " & parstrAccountNo)
+            If parblnAuthorized Then Query("Update cbs.account Set Balance = Balance + @p0 Where AccountNo = @p1", pardecAmount, parstrAccountNo)
         End If
-        Dim objAccount As DataRow = Account(parstrAccountNo)
-        If pardecAmount < 0 AndAlso FreeBalance(parstrAccountNo) < -pardecAmount Then Throw New CoreBankingRefusal("Insufficient balance in account " & parstrAccountNo)
-        Query("Update cbs.account Set Balance = Balance + @p0 Where AccountNo = @p1", pardecAmount, parstrAccountNo)
-        Query("Insert Into cbs.entry (RefNo, InterfaceID, AccountNo, Amount) Values (@p0, @p1, @p2, @p3)", parlngRefNo, parintInterface, parstrAccountNo, pardecAmount)
+        Query("Insert Into cbs.entry (RefNo, InterfaceID, AccountNo, Amount, Authorized) Values (@p0, @p1, NullIf(@p2, ''), @p3, @p4)", parlngRefNo, parintInterface, parstrAccountNo, pardecAmount, If(parblnAuthorized, 1, 0))
     End Sub
 
     Private Function Account(ByVal parstrAccountNo As String) As DataRow

@@ -89,7 +89,11 @@ create table Hdr_MFOrder (OrderNo bigint primary key, AccountCode bigint, Client
     TransactionType varchar(20), IsChildOrder smallint default 0, ParentOrderNo bigint default 0,
     IsExchangeBasedOrder smallint default 0, SOFBankAccountNo varchar(50), INVBankAccountNo varchar(50),
     OrderEquityPortionAmt numeric(18, 4), CCYExchRateforTrans numeric(18, 8) default 1,
-    FundBlockRefNo varchar(50), AmountBlocked numeric(18, 4));
+    FundBlockRefNo varchar(50), AmountBlocked numeric(18, 4), SettlementDate timestamp,
+    OrderAmt numeric(18, 4), TransactionAmt numeric(18, 4), TransactionEquityPortionAmt numeric(18, 4),
+    UpfrontFeesAmt numeric(18, 4) default 0, TransferChargeAmt numeric(18, 4) default 0,
+    TransferChargeType char(1) default '', CCYExchRateforFeesPost numeric(18, 8) default 1,
+    RMMapCode varchar(50) default '', SETBankAccountNo varchar(50));
 create table Hdr_equityOrder (like Hdr_MFOrder including all);
 create table Hdr_BondGSecOrder (like Hdr_MFOrder including all);
 alter table Hdr_BondGSecOrder rename FundBlockRefNo to OMTPOCSeqNo;
@@ -105,7 +109,10 @@ returns table (OrderNo bigint, AccountCode bigint, ClientUCCCode varchar, Transa
     IsChildOrder smallint, ParentOrderNo bigint, IsExchangeBasedOrder smallint,
     SOFBankAccountNo varchar, SOFCurrencyCode integer, SOFCurrencyShortName varchar,
     INVBankAccountNo varchar, INVCurrencyCode integer, INVCurrencyShortName varchar,
-    OrderEquityPortionAmt numeric, CCYExchRateforTrans numeric, BlockRefNo varchar, AmountBlocked numeric)
+    OrderEquityPortionAmt numeric, CCYExchRateforTrans numeric, BlockRefNo varchar, AmountBlocked numeric,
+    SettlementDate timestamp, OrderAmt numeric, TransactionAmt numeric, TransactionEquityPortionAmt numeric,
+    UpfrontFeesAmt numeric, TransferChargeAmt numeric, TransferChargeType char(1), CCYExchRateforFeesPost numeric,
+    RMMapCode varchar, SETBankAccountNo varchar, SETCurrencyCode integer, SETCurrencyShortName varchar)
 language sql stable as $$
     with o as (
         select 'MF' as AssetClass, m.*, m.FundBlockRefNo as BlockRef from Hdr_MFOrder m
@@ -116,13 +123,42 @@ language sql stable as $$
     select o.OrderNo, o.AccountCode, o.ClientUCCCode, o.TransactionType, o.IsChildOrder, o.ParentOrderNo,
         o.IsExchangeBasedOrder, o.SOFBankAccountNo, sb.CurrencyCode, sc.ShortName, o.INVBankAccountNo,
         ib.CurrencyCode, ic.ShortName, o.OrderEquityPortionAmt, o.CCYExchRateforTrans,
-        coalesce(o.BlockRef, ''), o.AmountBlocked
+        coalesce(o.BlockRef, ''), o.AmountBlocked, o.SettlementDate, o.OrderAmt, o.TransactionAmt,
+        o.TransactionEquityPortionAmt, o.UpfrontFeesAmt, o.TransferChargeAmt, o.TransferChargeType,
+        o.CCYExchRateforFeesPost, o.RMMapCode, o.SETBankAccountNo, tb.CurrencyCode, tc.ShortName
     from o
     left join Hdr_CommonBank sb on sb.BankAccountNo = o.SOFBankAccountNo
     left join Hdr_Currency sc on sc.CurrencyCode = sb.CurrencyCode
     left join Hdr_CommonBank ib on ib.BankAccountNo = o.INVBankAccountNo
     left join Hdr_Currency ic on ic.CurrencyCode = ib.CurrencyCode
+    left join Hdr_CommonBank tb on tb.BankAccountNo = o.SETBankAccountNo
+    left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
     where o.AssetClass = $1 and o.OrderNo = $2
+$$;
+
+-- Leverage orders: the parameter string handed to Vantage for an order (none for others).
+create table TblLeverageOrderDetails (AssetClass varchar(20), OrderNo bigint, CreditAppNo bigint,
+    Parameter text, LoanAccountNo varchar(50), CoreBankingLoanNo varchar(50), MWILoanNo varchar(50),
+    primary key (AssetClass, OrderNo));
+create function usp_GetParameterForIntegrationWithVantage(AssetClass varchar, DetailID bigint, UserID varchar,
+    OrderNo bigint, IsConfirmedOrder boolean) returns table (Parameter text, CreditAppNo bigint)
+language sql stable as $$
+    select l.Parameter, l.CreditAppNo from TblLeverageOrderDetails l where l.AssetClass = $1 and l.OrderNo = $4
+$$;
+
+-- The wealth manager book's own accounts for upfront fees and transfer charges.
+create table Hdr_WealthManagerBookLedger (UpfrontFeesBankAccountNo varchar(50), TransferChargesBankAccountNo varchar(50));
+create function usp_GetLedgerAccountsOfWealthManagerBook()
+returns table (UpfrontFeesBankAccountNo varchar, UpfrontFeesPostingCurrencyCode integer,
+    UpfrontFeesPostingCurrencyShortName varchar, TransferChargesBankAccountNo varchar,
+    TransferChargesPostingCurrencyCode integer, TransferChargesPostingCurrencyShortName varchar)
+language sql stable as $$
+    select l.UpfrontFeesBankAccountNo, ub.CurrencyCode, uc.ShortName, l.TransferChargesBankAccountNo, tb.CurrencyCode, tc.ShortName
+    from Hdr_WealthManagerBookLedger l
+    left join Hdr_CommonBank ub on ub.BankAccountNo = l.UpfrontFeesBankAccountNo
+    left join Hdr_Currency uc on uc.CurrencyCode = ub.CurrencyCode
+    left join Hdr_CommonBank tb on tb.BankAccountNo = l.TransferChargesBankAccountNo
+    left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
 $$;
 
 -- The latest authorisation of an order.
@@ -158,6 +194,6 @@ create table cbs.hold (RefNo bigint generated by default as identity primary key
 create sequence cbs.entry_refno;
 create table cbs.entry (EntryID bigint generated by default as identity primary key, RefNo bigint,
     InterfaceID integer, AccountNo varchar(50) references cbs.account, Amount numeric(18, 4) not null,
-    EntryDateTime timestamp default localtimestamp);
+    Authorized smallint not null default 1, EntryDateTime timestamp default localtimestamp);
 create table cbs.customer (CustomerID varchar(50) primary key, CustomerName varchar(200), Address varchar(400),
     Email varchar(200), Mobile varchar(50));
