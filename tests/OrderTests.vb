@@ -88,6 +88,23 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub LeverageOrderApplyCreatesTheLoanAndSettlesTheWholeOrder()
+        Execute("insert into Hdr_Parameter values ('FAW_VantageIntegration_Order_0028', 'DEVFA', '1');" &
+            "insert into hdrMiddlewareInterface values (1, '12', 1);" &
+            "insert into TblLeverageOrderDetails (AssetClass, OrderNo, CreditApplicationNo, LoanAmount, IntRate, MaturityDate) values ('MF', 5001, 77, 200, 5, '2027-12-28');" &
+            "update Hdr_MFOrder set OrderAmt = 500")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderApply)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Equal(700.5D, CDec(Execute("select Balance from cbs.account where AccountNo = '1001'")))
+        Assert.Equal(500D, CDec(Execute("select Balance from cbs.account where AccountNo = '5005'")))
+        Dim strMwiLoanNo As String = Execute("select MwiLoanNo::text from VantageLoan where OrderNo = 5001 and PrincipalAmount = 200")
+        Assert.Equal(strMwiLoanNo, CStr(Execute("select LoanAccountNo from TblLeverageOrderDetails")))
+        Assert.Equal(CStr(Execute("select LoanNo::text from cbs.loan where Outstanding = 200")), CStr(Execute("select CoreBankingLoanNo from TblLeverageOrderDetails")))
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderConfirmation)
+        Assert.Equal(1, CInt(Execute("select Disbursed from VantageLoan")))
+    End Sub
+
+    <Fact>
     Public Sub RollBackInCoreBankingReleasesAPlacedBlock()
         Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
         Dim strRequestID As String = Execute("select RequestID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")

@@ -1,7 +1,7 @@
 ' Stand-in for the bank's core banking system behind the middleware, which can't be had here.
 ' It reads a request string ("name$#$value$|$...", child rows "<Group$#$name$##$value$||$..."),
 ' acts on the ledger kept in the stand-in database (schema cbs: account, hold, entry, rate,
-' customer) and answers in the XML the library parses: Data with Status ("S" or "F"), RefNo,
+' customer, loan) and answers in the XML the library parses: Data with Status ("S" or "F"), RefNo,
 ' ErrorDesc and the values asked for.
 Public Class clsCoreBankingStandIn
 
@@ -87,6 +87,30 @@ Public Class clsCoreBankingStandIn
             Case clsIntMiddleware.Interface_Name.AccountUnHold, clsIntMiddleware.Interface_Name.Interface_FB_Fund_Unblock
                 If Query("Update cbs.hold Set Released = 1 Where RefNo::text = @p0 And AccountNo = @p1 And Released = 0 Returning RefNo", Field(parobjFields, "RefNo"), Field(parobjFields, "AccountNo")).Rows.Count = 0 Then Throw New CoreBankingRefusal("Hold not found")
                 Return Field(parobjFields, "RefNo")
+            Case clsIntMiddleware.Interface_Name.LoanCreationInCoreBanking
+                ' A loan pays its principal into the disbursement account.
+                Dim decPrincipal As Decimal = Amount(Field(parobjFields, "PrincipalAmount"))
+                Dim strLoanNo As String = Query("Insert Into cbs.loan (CustomerID, Currency, MwiLoanNo, Principal, Outstanding, DisbursementAccountNo, RepayAccountNo) Values (@p0, @p1, @p2, @p3, @p3, @p4, @p5) Returning LoanNo::text", Field(parobjFields, "CustID"), Field(parobjFields, "Currency"), Field(parobjFields, "MwiLoanNo"), decPrincipal, Field(parobjFields, "DisbursmentAccuntNo"), Field(parobjFields, "PrincipleRepayAccountNo")).Rows(0)(0)
+                Post(CLng(strLoanNo), parintInterface, Field(parobjFields, "DisbursmentAccuntNo"), decPrincipal, True)
+                parobjData.Add(New XElement("ExtLoanNo", strLoanNo))
+                Return strLoanNo
+            Case clsIntMiddleware.Interface_Name.LoanPrincipalIncrease, clsIntMiddleware.Interface_Name.LoanPrepayment
+                Dim objLoan As DataTable = Query("Select LoanNo, Outstanding, DisbursementAccountNo, RepayAccountNo From cbs.loan Where LoanNo::text = @p0", Field(parobjFields, "ExtLoanNo"))
+                If objLoan.Rows.Count = 0 Then Throw New CoreBankingRefusal("Loan " & Field(parobjFields, "ExtLoanNo") & " not found")
+                Dim decAmount As Decimal
+                If parintInterface = clsIntMiddleware.Interface_Name.LoanPrincipalIncrease Then
+                    decAmount = Amount(Field(parobjFields, "PrincipleAmount"))
+                    Post(objLoan.Rows(0)("LoanNo"), parintInterface, objLoan.Rows(0)("DisbursementAccountNo"), decAmount, True)
+                Else
+                    ' A closure, or a payment without an amount, repays all that is outstanding.
+                    decAmount = If(Field(parobjFields, "PaymentAmount") = "" OrElse Field(parobjFields, "TransactionType").ToUpper() = "CLOSURE", CDec(objLoan.Rows(0)("Outstanding")), Amount(Field(parobjFields, "PaymentAmount")))
+                    If decAmount > CDec(objLoan.Rows(0)("Outstanding")) Then Throw New CoreBankingRefusal("Payment exceeds the outstanding principal")
+                    Post(objLoan.Rows(0)("LoanNo"), parintInterface, objLoan.Rows(0)("RepayAccountNo"), -decAmount, True)
+                    decAmount = -decAmount
+                End If
+                Query("Update cbs.loan Set Principal = Principal + Greatest(@p0, 0), Outstanding = Outstanding + @p0 Where LoanNo = @p1", decAmount, objLoan.Rows(0)("LoanNo"))
+                parobjData.Add(New XElement("ExtLoanNo", objLoan.Rows(0)("LoanNo")))
+                Return objLoan.Rows(0)("LoanNo").ToString()
         End Select
         Dim lngRefNo As Long = CLng(Query("Select nextval('cbs.entry_refno')").Rows(0)(0))
         Select Case parintInterface
