@@ -180,20 +180,20 @@ begin
     from TblLeverageOrderDetails l, usp_GetOrderDetails(v_class, v_order) o
     where l.AssetClass = v_class and l.OrderNo = v_order;
 end $$;
+-- Marks the loan of the order named in the parameter disbursed (or repaid).
+create function VantageLoanUpdate(Parameter text, Repayment boolean) returns table (Exception boolean, ErrorMsg varchar)
+language sql as $$
+    with u as (update VantageLoan v set Disbursed = case when $2 then v.Disbursed else 1 end,
+            Repaid = case when $2 then 1 else v.Repaid end
+        where v.AssetClass = (xpath('/Parameter/assetclass/text()', $1::xml))[1]::text
+          and v.OrderNo = (xpath('/Parameter/orderno/text()', $1::xml))[1]::text::bigint
+          and case when $2 then v.Repaid else v.Disbursed end = 0 returning 1)
+    select count(*) = 0, case when count(*) = 0 then 'No loan to ' || case when $2 then 'repay' else 'disburse' end else '' end from u
+$$;
 create function Usp_BuyOrderDisbursement_UpdateInVantage(Parameter text) returns table (Exception boolean, ErrorMsg varchar)
-language sql as $$
-    with d as (update VantageLoan v set Disbursed = 1
-        where v.AssetClass = (xpath('/Parameter/assetclass/text()', $1::xml))[1]::text
-          and v.OrderNo = (xpath('/Parameter/orderno/text()', $1::xml))[1]::text::bigint and v.Disbursed = 0 returning 1)
-    select count(*) = 0, case when count(*) = 0 then 'No loan to disburse' else '' end from d
-$$;
+language sql as 'select * from VantageLoanUpdate($1, false)';
 create function Usp_SellOrderRepayment_UpdateInVantage(Parameter text) returns table (Exception boolean, ErrorMsg varchar)
-language sql as $$
-    with r as (update VantageLoan v set Repaid = 1
-        where v.AssetClass = (xpath('/Parameter/assetclass/text()', $1::xml))[1]::text
-          and v.OrderNo = (xpath('/Parameter/orderno/text()', $1::xml))[1]::text::bigint and v.Repaid = 0 returning 1)
-    select count(*) = 0, case when count(*) = 0 then 'No loan to repay' else '' end from r
-$$;
+language sql as 'select * from VantageLoanUpdate($1, true)';
 
 -- The wealth manager book's own accounts for upfront fees and transfer charges.
 create table Hdr_WealthManagerBookLedger (UpfrontFeesBankAccountNo varchar(50), TransferChargesBankAccountNo varchar(50));
