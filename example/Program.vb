@@ -5,7 +5,7 @@ Module Program
 
     Function Main(args As String()) As Integer
         If args.Length = 0 Then
-            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID | ProcessOrderInCoreBanking AssetClass OrderNo Stage | RollBackInCoreBanking RequestID AssetClass OrderNo | DebitInstruction CustomerID AccountNo OrderNo SettlementDate Narration TxnCode Currency Amount | AccountBalanceTransferInCoreBanking AssetClass OrderNo Stage CustomerID DebitAccountNo CreditAccountNo Narration Amount CurrencyCode Rate)")
+            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID | ProcessOrderInCoreBanking AssetClass OrderNo Stage | RollBackInCoreBanking RequestID AssetClass OrderNo | DebitInstruction CustomerID AccountNo OrderNo SettlementDate Narration TxnCode Currency Amount | AccountBalanceTransferInCoreBanking AssetClass OrderNo Stage CustomerID DebitAccountNo CreditAccountNo Narration Amount CurrencyCode Rate | ProcessFundTransfer BatchID | ProcessMessageGeneration BatchID)")
             Return 1
         End If
         Using objConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("DbConnectionStringMain").ConnectionString)
@@ -37,6 +37,10 @@ Module Program
                     objIntegration.DebitInstruction(args(1), args(2), args(3), args(4), args(5), args(6), args(7), args(8), strUser, intStatus, strError)
                 Case "accountbalancetransferincorebanking"
                     objIntegration.AccountBalanceTransferInCoreBanking(args(1), CLng(args(2)), [Enum].Parse(GetType(clsCoreBankingIntegration.enuOrderStage), args(3), True), args(4), args(5), args(6), args(7), Decimal.Parse(args(8), CultureInfo.InvariantCulture), CInt(args(9)), Decimal.Parse(args(10), CultureInfo.InvariantCulture), strUser, intStatus, strError)
+                Case "processfundtransfer"
+                    objIntegration.ProcessFundTransfer(args(1), strUser, intStatus, strError, Nothing)
+                Case "processmessagegeneration"
+                    objIntegration.ProcessMessageGeneration(args(1), strUser, intStatus, strError)
                 Case Else
                     Console.WriteLine("unknown job " & args(0))
                     Return 1

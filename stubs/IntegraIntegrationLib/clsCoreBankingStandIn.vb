@@ -1,9 +1,15 @@
 ' Stand-in for the bank's core banking system behind the middleware, which can't be had here.
 ' It reads a request string ("name$#$value$|$...", child rows "<Group$#$name$##$value$||$..."),
 ' acts on the ledger kept in the stand-in database (schema cbs: account, hold, entry, rate,
-' customer, loan) and answers in the XML the library parses: Data with Status ("S" or "F"), RefNo,
+' customer, loan, charge) and answers in the XML the library parses: Data with Status ("S" or "F"), RefNo,
 ' ErrorDesc and the values asked for.
 Public Class clsCoreBankingStandIn
+
+    ' Reply root names that the library checks (INT_Response_ and this name).
+    Private Shared ReadOnly objRootNames As New Dictionary(Of clsIntMiddleware.Interface_Name, String) From {
+        {clsIntMiddleware.Interface_Name.FXRate, "GetCurrencyRate"},
+        {clsIntMiddleware.Interface_Name.FundTransfer, "SetFundTransfer"},
+        {clsIntMiddleware.Interface_Name.ChargeMessageGeneration, "SetChargeMessageGeneration"}}
 
     Private ReadOnly objConnection As SqlConnection
     Private objTransaction As SqlTransaction
@@ -49,7 +55,8 @@ Public Class clsCoreBankingStandIn
             objTransaction.Rollback()
             objData = New XElement("Data", New XElement("Status", "F"), New XElement("RefNo", ""), New XElement("ErrorDesc", ex.Message))
         End Try
-        Dim strRoot As String = If(parintInterface = clsIntMiddleware.Interface_Name.FXRate, "GetCurrencyRate", [Enum].GetName(GetType(clsIntMiddleware.Interface_Name), parintInterface))
+        Dim strRoot As String = [Enum].GetName(GetType(clsIntMiddleware.Interface_Name), parintInterface)
+        If objRootNames.ContainsKey(parintInterface) Then strRoot = objRootNames(parintInterface)
         Return New XElement("INT_Response_" & strRoot, objData).ToString()
     End Function
 
@@ -87,6 +94,9 @@ Public Class clsCoreBankingStandIn
             Case clsIntMiddleware.Interface_Name.AccountUnHold, clsIntMiddleware.Interface_Name.Interface_FB_Fund_Unblock
                 If Query("Update cbs.hold Set Released = 1 Where RefNo::text = @p0 And AccountNo = @p1 And Released = 0 Returning RefNo", Field(parobjFields, "RefNo"), Field(parobjFields, "AccountNo")).Rows.Count = 0 Then Throw New CoreBankingRefusal("Hold not found")
                 Return Field(parobjFields, "RefNo")
+            Case clsIntMiddleware.Interface_Name.ChargeMessageGeneration
+                Account(Field(parobjFields, "DebitAcNumber"))
+                Return Query("Insert Into cbs.charge (SenderReference, DebitAcNumber, PayingCurrency, PayingAmount, OurChargeCur, OurCharges, Request) Values (@p0, @p1, @p2, @p3, @p4, @p5, @p6) Returning RefNo::text", Field(parobjFields, "SenderReference"), Field(parobjFields, "DebitAcNumber"), Field(parobjFields, "PayingCurrency"), Amount(Field(parobjFields, "PayingAmount")), Field(parobjFields, "OurChargeCur"), Field(parobjFields, "OurCharges"), String.Join("$|$", parobjFields.Select(Function(p) p.Key & "$#$" & p.Value))).Rows(0)(0)
             Case clsIntMiddleware.Interface_Name.LoanCreationInCoreBanking
                 ' A loan pays its principal into the disbursement account.
                 Dim decPrincipal As Decimal = Amount(Field(parobjFields, "PrincipalAmount"))
@@ -140,6 +150,10 @@ Public Class clsCoreBankingStandIn
         If parobjFields.ContainsKey("FromAccountNo") Then
             Post(lngRefNo, parintInterface, Field(parobjFields, "FromAccountNo"), -Amount(Field(parobjFields, "FromAmount")), blnAuthorized)
             Post(lngRefNo, parintInterface, Field(parobjFields, "ToAccountNo"), Amount(Field(parobjFields, "ToAmount")), blnAuthorized)
+            If Field(parobjFields, "IsChargesApplicable") = "1" Then
+                Post(lngRefNo, parintInterface, Field(parobjFields, "FromAccountNo"), -Amount(Field(parobjFields, "ChargesAmount")), blnAuthorized)
+                Post(lngRefNo, parintInterface, Field(parobjFields, "ChargesIncomeAccount"), Amount(Field(parobjFields, "ChargesAmount")), blnAuthorized)
+            End If
         ElseIf parobjChildren.Count > 0 Then
             For Each objChild As Dictionary(Of String, String) In parobjChildren
                 Post(lngRefNo, parintInterface, Field(objChild, "AccountNo"), If(Field(objChild, "Type").ToUpper() = "CR", 1, -1) * Amount(Field(objChild, "TxnAmount")), blnAuthorized)

@@ -108,6 +108,14 @@ Public Class TSql
         Next
         Dim objResult As New Result()
         Using objReader As NpgsqlDataReader = objQuery(Regex.Replace(parstrSql, "@(\w+)", Function(m) "@" & m.Groups(1).Value.ToLower()), objParameters)
+            If objReader.FieldCount = 1 AndAlso objReader.GetDataTypeName(0) = "refcursor" AndAlso objReader.Read() Then
+                ' A function that returns a cursor returns the result set the cursor reads.
+                Dim strCursor As String = """" & objReader.GetString(0).Replace("""", """""") & """"
+                objReader.Close()
+                objResult = Execute("fetch all from " & strCursor, parobjVariables, parobjOutputs)
+                objQuery("close " & strCursor, Nothing).Dispose()
+                Return objResult
+            End If
             If objReader.FieldCount = 0 Then
                 objResult.RowCount = Math.Max(objReader.RecordsAffected, 0)
                 Return objResult

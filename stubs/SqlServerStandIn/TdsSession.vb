@@ -311,17 +311,19 @@ Public Class TdsSession
 
 End Class
 
-' Wraps the statements of one request in a savepoint inside an open transaction, so that a
-' failed statement leaves the caller's transaction usable, as SQL Server does.
+' Runs the statements of one request in a transaction of its own, or in a savepoint inside the
+' caller's open transaction, so that a failed statement leaves that transaction usable, as SQL
+' Server does, and cursors that procedures return stay open while the request reads them.
 Public Class PgSavepoint
     Implements IDisposable
 
     Private ReadOnly objTransaction As NpgsqlTransaction
+    Private ReadOnly objOwnTransaction As NpgsqlTransaction
     Private blnKeep As Boolean
 
     Public Sub New(parobjPg As NpgsqlConnection, parobjTransaction As NpgsqlTransaction)
         objTransaction = parobjTransaction
-        If objTransaction IsNot Nothing Then objTransaction.Save("request")
+        If objTransaction Is Nothing Then objOwnTransaction = parobjPg.BeginTransaction() Else objTransaction.Save("request")
     End Sub
 
     Public Sub Keep()
@@ -329,8 +331,13 @@ Public Class PgSavepoint
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If objTransaction Is Nothing Then Return
-        If blnKeep Then objTransaction.Release("request") Else objTransaction.Rollback("request")
+        If objOwnTransaction IsNot Nothing Then
+            If blnKeep Then objOwnTransaction.Commit() Else objOwnTransaction.Rollback()
+        ElseIf blnKeep Then
+            objTransaction.Release("request")
+        Else
+            objTransaction.Rollback("request")
+        End If
     End Sub
 
 End Class

@@ -104,37 +104,73 @@ create table TblOrderBankAccount (OrdBankAccID integer primary key, IsRequired s
 create table Dtl_OrderAuthStatusLog (AssetClass varchar(20), OrderNo bigint, AuthTypeID integer,
     AuthStatus char(1), AuthorizedBy varchar(50), AuthRemarks varchar(400), AuthDateTime timestamp default localtimestamp);
 
-create function usp_GetOrderDetails(AssetClass varchar, OrderNo bigint)
-returns table (OrderNo bigint, AccountCode bigint, ClientUCCCode varchar, TransactionType varchar,
-    IsChildOrder smallint, ParentOrderNo bigint, IsExchangeBasedOrder smallint,
-    SOFBankAccountNo varchar, SOFCurrencyCode integer, SOFCurrencyShortName varchar,
-    INVBankAccountNo varchar, INVCurrencyCode integer, INVCurrencyShortName varchar,
-    OrderEquityPortionAmt numeric, CCYExchRateforTrans numeric, BlockRefNo varchar, AmountBlocked numeric,
-    SettlementDate timestamp, OrderAmt numeric, TransactionAmt numeric, TransactionEquityPortionAmt numeric,
-    UpfrontFeesAmt numeric, TransferChargeAmt numeric, TransferChargeType char(1), CCYExchRateforFeesPost numeric,
-    RMMapCode varchar, SETBankAccountNo varchar, SETCurrencyCode integer, SETCurrencyShortName varchar)
-language sql stable as $$
-    with o as (
-        select 'MF' as AssetClass, m.*, m.FundBlockRefNo as BlockRef from Hdr_MFOrder m
-        union all select 'EQ', e.*, e.FundBlockRefNo from Hdr_equityOrder e
-        union all select 'DB', b.*, b.OMTPOCSeqNo from Hdr_BondGSecOrder b
-        union all select 'MA', t.*, t.OMTPOCSeqNo from Hdr_OtherOrder t
-        union all select 'TRE', d.*, d.FundBlockRefNo from Dtl_Bill d)
-    select o.OrderNo, o.AccountCode, o.ClientUCCCode, o.TransactionType, o.IsChildOrder, o.ParentOrderNo,
-        o.IsExchangeBasedOrder, o.SOFBankAccountNo, sb.CurrencyCode, sc.ShortName, o.INVBankAccountNo,
-        ib.CurrencyCode, ic.ShortName, o.OrderEquityPortionAmt, o.CCYExchRateforTrans,
-        coalesce(o.BlockRef, ''), o.AmountBlocked, o.SettlementDate, o.OrderAmt, o.TransactionAmt,
-        o.TransactionEquityPortionAmt, o.UpfrontFeesAmt, o.TransferChargeAmt, o.TransferChargeType,
-        o.CCYExchRateforFeesPost, o.RMMapCode, o.SETBankAccountNo, tb.CurrencyCode, tc.ShortName
-    from o
-    left join Hdr_CommonBank sb on sb.BankAccountNo = o.SOFBankAccountNo
-    left join Hdr_Currency sc on sc.CurrencyCode = sb.CurrencyCode
-    left join Hdr_CommonBank ib on ib.BankAccountNo = o.INVBankAccountNo
-    left join Hdr_Currency ic on ic.CurrencyCode = ib.CurrencyCode
-    left join Hdr_CommonBank tb on tb.BankAccountNo = o.SETBankAccountNo
-    left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
-    where o.AssetClass = $1 and o.OrderNo = $2
-$$;
+-- Fund transfer instructions (TRF) and charge messages (MSGGEN) of a batch.
+create table Hdr_FundTransfer (BatchID bigint primary key, CustID varchar(50), FromAccountNo varchar(50),
+    ToAccountNo varchar(50), FromAmount numeric(18, 4), ToAmount numeric(18, 4), TrxnCode varchar(20),
+    OrderNo varchar(50), SettlementDate varchar(20), Narration1 varchar(100), Narration2 varchar(100),
+    Narration3 varchar(100), Narration4 varchar(100), IsChargesApplicable integer default 0,
+    ChargesIncomeAccount varchar(50) default '', ChargesAmount numeric(18, 4) default 0, ModeofInstruction varchar(10));
+create table Hdr_ChargeMessage (BatchID bigint primary key, SenderReference varchar(50), DebitAcNumber varchar(50),
+    RmtType varchar(20), PayingCurrency varchar(10), PayingAmount numeric(18, 4), OurChargeCur varchar(10),
+    OurCharges numeric(18, 4), OtherBankChargeCur varchar(10), OtherBankCharges numeric(18, 4), ValueDate varchar(20),
+    PayBkSwiftCode varchar(20), CorrBkSwiftCode varchar(20), BenName varchar(100), BenAddr1 varchar(100),
+    BenAddr2 varchar(100), BenAddr3 varchar(100), BenAcNum varchar(50), AcInstSwiftCode varchar(20),
+    AcInstName varchar(100), AcInstAddr1 varchar(100), AcInstAddr2 varchar(100), AcInstAddr3 varchar(100),
+    AcInstClrgSys varchar(20), AcInstClrgCode varchar(20), ThruThirdparty varchar(10),
+    IntermediaryBkSwiftCode varchar(20), IntermediaryBkAcNum varchar(50), IntermediaryBkName varchar(100),
+    IntermediaryBkAddr1 varchar(100), IntermediaryBkAddr2 varchar(100), IntermediaryBkAddr3 varchar(100),
+    IntermediaryBkClrgSystem varchar(20), IntermediaryBkClrgCode varchar(20), CustName varchar(100),
+    CustNum varchar(50), CustAddress1 varchar(100), CustAddress2 varchar(100), CustAddress3 varchar(100),
+    SdrToRcrInfo1 varchar(100), SdrToRcrInfo2 varchar(100), SdrToRcrInfo3 varchar(100), SdrToRcrInfo4 varchar(100),
+    SdrToRcrInfo5 varchar(100), SdrToRcrInfo6 varchar(100), PaymentDetails1 varchar(100), PaymentDetails2 varchar(100),
+    PaymentDetails3 varchar(100), PaymentDetails4 varchar(100), TxnTime varchar(20), HostId varchar(20),
+    NonNostroFlag varchar(10), ChrgBenOrOurs varchar(10), NostroHostRef varchar(50), AddInfo varchar(200),
+    PurposeCode varchar(20), ModeOfInstruction varchar(10), DebitCurrency varchar(10), CreditCurrency varchar(10));
+
+-- Details of an order, of a fund transfer batch (TRF) or of a charge message batch (MSGGEN),
+-- returned through a cursor as the procedure's result set.
+create function usp_GetOrderDetails(AssetClass varchar, OrderNo bigint) returns refcursor
+language plpgsql as $$
+declare c refcursor := 'usp_getorderdetails';
+begin
+    if $1 = 'TRF' then
+        open c for select t.*, fb.CurrencyCode as DebitCurrencyCode, fc.ShortName as FromCurrency,
+            coalesce(fc.hccurrencydecimal, 2) as FromHcCurrencyDecimal, tb.CurrencyCode as CreditCurrencyCode,
+            tc.ShortName as ToCurrency, coalesce(tc.hccurrencydecimal, 2) as ToHcCurrencyDecimal
+        from Hdr_FundTransfer t
+        left join Hdr_CommonBank fb on fb.BankAccountNo = t.FromAccountNo
+        left join Hdr_Currency fc on fc.CurrencyCode = fb.CurrencyCode
+        left join Hdr_CommonBank tb on tb.BankAccountNo = t.ToAccountNo
+        left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
+        where t.BatchID = $2;
+    elsif $1 = 'MSGGEN' then
+        open c for select * from Hdr_ChargeMessage m where m.BatchID = $2;
+    else
+        open c for
+        with o as (
+            select 'MF' as AssetClass, m.*, m.FundBlockRefNo as BlockRef from Hdr_MFOrder m
+            union all select 'EQ', e.*, e.FundBlockRefNo from Hdr_equityOrder e
+            union all select 'DB', b.*, b.OMTPOCSeqNo from Hdr_BondGSecOrder b
+            union all select 'MA', t.*, t.OMTPOCSeqNo from Hdr_OtherOrder t
+            union all select 'TRE', d.*, d.FundBlockRefNo from Dtl_Bill d)
+        select o.OrderNo, o.AccountCode, o.ClientUCCCode, o.TransactionType, o.IsChildOrder, o.ParentOrderNo,
+            o.IsExchangeBasedOrder, o.SOFBankAccountNo, sb.CurrencyCode as SOFCurrencyCode, sc.ShortName as SOFCurrencyShortName,
+            o.INVBankAccountNo, ib.CurrencyCode as INVCurrencyCode, ic.ShortName as INVCurrencyShortName,
+            o.OrderEquityPortionAmt, o.CCYExchRateforTrans, coalesce(o.BlockRef, '') as BlockRefNo, o.AmountBlocked,
+            o.SettlementDate, o.OrderAmt, o.TransactionAmt, o.TransactionEquityPortionAmt, o.UpfrontFeesAmt,
+            o.TransferChargeAmt, o.TransferChargeType, o.CCYExchRateforFeesPost, o.RMMapCode, o.SETBankAccountNo,
+            tb.CurrencyCode as SETCurrencyCode, tc.ShortName as SETCurrencyShortName
+        from o
+        left join Hdr_CommonBank sb on sb.BankAccountNo = o.SOFBankAccountNo
+        left join Hdr_Currency sc on sc.CurrencyCode = sb.CurrencyCode
+        left join Hdr_CommonBank ib on ib.BankAccountNo = o.INVBankAccountNo
+        left join Hdr_Currency ic on ic.CurrencyCode = ib.CurrencyCode
+        left join Hdr_CommonBank tb on tb.BankAccountNo = o.SETBankAccountNo
+        left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
+        where o.AssetClass = $1 and o.OrderNo = $2;
+    end if;
+    return c;
+end $$;
 
 -- Leverage orders: the loan financing part of an order, and the parameter handed to Vantage
 -- for it (none for other orders).
@@ -164,6 +200,8 @@ language plpgsql as $$
 declare v_class varchar := (xpath('/Parameter/assetclass/text()', $1::xml))[1]::text;
         v_order bigint := (xpath('/Parameter/orderno/text()', $1::xml))[1]::text::bigint;
         v_loan bigint;
+        v_details refcursor;
+        o record;
 begin
     if not exists (select from TblLeverageOrderDetails l where l.AssetClass = v_class and l.OrderNo = v_order) then
         return query select null::bigint, null::varchar, null::varchar, null::numeric, null::timestamp, null::timestamp,
@@ -174,10 +212,13 @@ begin
     insert into VantageLoan (AssetClass, OrderNo, PrincipalAmount)
         select v_class, v_order, l.LoanAmount from TblLeverageOrderDetails l where l.AssetClass = v_class and l.OrderNo = v_order
         returning VantageLoan.MwiLoanNo into v_loan;
+    v_details := usp_GetOrderDetails(v_class, v_order);
+    fetch v_details into o;
+    close v_details;
     return query select v_loan, o.ClientUCCCode, o.INVCurrencyShortName, l.LoanAmount, localtimestamp(0), l.MaturityDate,
         'A'::varchar, 'F'::varchar, o.INVBankAccountNo, o.SOFBankAccountNo, o.SOFBankAccountNo, l.MaturityDate, l.IntRate,
         ''::varchar, 0::numeric, l.IntRate, l.IntRate, ''::varchar, false, ''::varchar
-    from TblLeverageOrderDetails l, usp_GetOrderDetails(v_class, v_order) o
+    from TblLeverageOrderDetails l
     where l.AssetClass = v_class and l.OrderNo = v_order;
 end $$;
 -- Marks the loan of the order named in the parameter disbursed (or repaid).
@@ -249,3 +290,6 @@ create table cbs.customer (CustomerID varchar(50) primary key, CustomerName varc
 create table cbs.loan (LoanNo bigint generated by default as identity primary key, CustomerID varchar(50),
     Currency varchar(10), MwiLoanNo varchar(50), Principal numeric(18, 4), Outstanding numeric(18, 4),
     DisbursementAccountNo varchar(50) references cbs.account, RepayAccountNo varchar(50) references cbs.account);
+create table cbs.charge (RefNo bigint generated by default as identity primary key, SenderReference varchar(50),
+    DebitAcNumber varchar(50) references cbs.account, PayingCurrency varchar(10), PayingAmount numeric(18, 4),
+    OurChargeCur varchar(10), OurCharges varchar(30), Request text);
