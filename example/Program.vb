@@ -5,7 +5,7 @@ Module Program
 
     Function Main(args As String()) As Integer
         If args.Length = 0 Then
-            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID | ProcessOrderInCoreBanking AssetClass OrderNo Stage | RollBackInCoreBanking RequestID AssetClass OrderNo | DebitInstruction CustomerID AccountNo OrderNo SettlementDate Narration TxnCode Currency Amount | AccountBalanceTransferInCoreBanking AssetClass OrderNo Stage CustomerID DebitAccountNo CreditAccountNo Narration Amount CurrencyCode Rate | ProcessFundTransfer BatchID | ProcessMessageGeneration BatchID)")
+            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID | ProcessOrderInCoreBanking AssetClass OrderNo Stage | RollBackInCoreBanking RequestID AssetClass OrderNo | DebitInstruction CustomerID AccountNo OrderNo SettlementDate Narration TxnCode Currency Amount | AccountBalanceTransferInCoreBanking AssetClass OrderNo Stage CustomerID DebitAccountNo CreditAccountNo Narration Amount CurrencyCode Rate | ProcessFundTransfer BatchID | ProcessMessageGeneration BatchID | ProcessSIPCharges SIPCalendarID | ProcessCorporateActionSettlement AssetClass CAType TransactionNo ReceiptAmount)")
             Return 1
         End If
         Using objConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("DbConnectionStringMain").ConnectionString)
@@ -41,6 +41,10 @@ Module Program
                     objIntegration.ProcessFundTransfer(args(1), strUser, intStatus, strError, Nothing)
                 Case "processmessagegeneration"
                     objIntegration.ProcessMessageGeneration(args(1), strUser, intStatus, strError)
+                Case "processsipcharges"
+                    objIntegration.ProcessSIPCharges(CLng(args(1)), strUser, intStatus, strError)
+                Case "processcorporateactionsettlement"
+                    objIntegration.ProcessCorporateActionSettlement(args(1), args(2), CLng(args(3)), Decimal.Parse(args(4), CultureInfo.InvariantCulture), strUser, intStatus, strError)
                 Case Else
                     Console.WriteLine("unknown job " & args(0))
                     Return 1

@@ -36,4 +36,39 @@ Public Class BatchTests
         Assert.Equal("Core Banking - Message Generation Failed. Message From Core Banking: Account 9009 not found", strError)
     End Sub
 
+    <Fact>
+    Public Sub ProcessSIPChargesMovesTheFeesToTheIncomeLedger()
+        Execute("insert into TblSIPCalendar (SICalenderID, SIPHdrCalID, CustomerID, SIDate, SOFBankAccountNo, INVBankAccountNo, UpfrontFeesAmt) values (7001, 71, 'C1', '2026-12-24', '1001', '4004', 20);" &
+            "insert into Hdr_WealthManagerBookLedger values ('5005', '5005')")
+        objIntegration.ProcessSIPCharges(7001, "admin", intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Equal(980.5D, Balance("1001"))
+        Assert.Equal(0D, Balance("4004"))
+        ' The income leg posts to the income ledger account, outside the customer accounts.
+        Assert.Equal(20D, CDec(Execute("select Amount from cbs.entry where AccountNo is null and InterfaceID = 3")))
+        Assert.Equal(1, CInt(Execute("select ReqStatusID from Hdr_CoreBankingOrderIntgLog where AssetClass = 'SIP' and OrderNo = 7001")))
+    End Sub
+
+    <Fact>
+    Public Sub ProcessCorporateActionSettlementPaysTheReceiptToAClientWithoutCredit()
+        Execute("update cbs.account set Balance = 1000 where AccountNo = '5005';" &
+            "insert into Dtl_CouponMaturitySett (AssetClass, CAType, TransactionNo, AccountCode, ClientUCCCode, SETBankAccountNo, INVBankAccountNo, SOFBankAccountNo, SECCurrencyCode) values ('DB', 'COUPON', 8001, 1, 'C1', '5005', '4004', '1001', 1)")
+        objIntegration.ProcessCorporateActionSettlement("DB", "COUPON", 8001, 150D, "admin", intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Equal(850D, Balance("5005"))
+        Assert.Equal(1150.5D, Balance("1001"))
+    End Sub
+
+    <Fact>
+    Public Sub ProcessCorporateActionSettlementKeepsTheReceiptOfAClientWithCredit()
+        Execute("update cbs.account set Balance = 1000 where AccountNo = '5005';" &
+            "insert into TblLeverageOrderDetails (AssetClass, OrderNo, AccountCode, LoanAccountNo) values ('DB', 1, 1, 'L1');" &
+            "insert into Dtl_CouponMaturitySett (AssetClass, CAType, TransactionNo, AccountCode, ClientUCCCode, SETBankAccountNo, INVBankAccountNo, SOFBankAccountNo, SECCurrencyCode) values ('DB', 'COUPON', 8001, 1, 'C1', '5005', '4004', '1001', 1)")
+        objIntegration.ProcessCorporateActionSettlement("DB", "COUPON", 8001, 150D, "admin", intStatus, strError)
+        Assert.Equal(150D, Balance("4004"))
+        Assert.Equal(1000.5D, Balance("1001"))
+        objIntegration.ProcessCorporateActionSettlement("DB", "COUPON", 8002, 150D, "admin", intStatus, strError)
+        Assert.Equal("Corporate Action Settlement details not found", strError)
+    End Sub
+
 End Class

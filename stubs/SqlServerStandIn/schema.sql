@@ -83,6 +83,11 @@ create function UspUpdateCoreBankingRequestForRollback(LogID bigint, RollbackInt
         RollbackIntgRefNo = $2, RollbackAPIRefNo = $3 where LogID = $1
 $$;
 
+-- The currency of each bank account.
+create view BankAccountCurrency as
+    select b.BankAccountNo, b.CurrencyCode, c.ShortName, c.hccurrencydecimal
+    from Hdr_CommonBank b left join Hdr_Currency c on c.CurrencyCode = b.CurrencyCode;
+
 -- Orders of each asset class (MF, EQ, DB, MA; TRE bills by SubTranNo), with the bank accounts
 -- of the source of funds (SOF) and of the investment (INV), and the block placed for them.
 create table Hdr_MFOrder (OrderNo bigint primary key, AccountCode bigint, ClientUCCCode varchar(50),
@@ -134,14 +139,12 @@ language plpgsql as $$
 declare c refcursor := 'usp_getorderdetails';
 begin
     if $1 = 'TRF' then
-        open c for select t.*, fb.CurrencyCode as DebitCurrencyCode, fc.ShortName as FromCurrency,
-            coalesce(fc.hccurrencydecimal, 2) as FromHcCurrencyDecimal, tb.CurrencyCode as CreditCurrencyCode,
-            tc.ShortName as ToCurrency, coalesce(tc.hccurrencydecimal, 2) as ToHcCurrencyDecimal
+        open c for select t.*, fb.CurrencyCode as DebitCurrencyCode, fb.ShortName as FromCurrency,
+            coalesce(fb.hccurrencydecimal, 2) as FromHcCurrencyDecimal, tb.CurrencyCode as CreditCurrencyCode,
+            tb.ShortName as ToCurrency, coalesce(tb.hccurrencydecimal, 2) as ToHcCurrencyDecimal
         from Hdr_FundTransfer t
-        left join Hdr_CommonBank fb on fb.BankAccountNo = t.FromAccountNo
-        left join Hdr_Currency fc on fc.CurrencyCode = fb.CurrencyCode
-        left join Hdr_CommonBank tb on tb.BankAccountNo = t.ToAccountNo
-        left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
+        left join BankAccountCurrency fb on fb.BankAccountNo = t.FromAccountNo
+        left join BankAccountCurrency tb on tb.BankAccountNo = t.ToAccountNo
         where t.BatchID = $2;
     elsif $1 = 'MSGGEN' then
         open c for select * from Hdr_ChargeMessage m where m.BatchID = $2;
@@ -154,19 +157,16 @@ begin
             union all select 'MA', t.*, t.OMTPOCSeqNo from Hdr_OtherOrder t
             union all select 'TRE', d.*, d.FundBlockRefNo from Dtl_Bill d)
         select o.OrderNo, o.AccountCode, o.ClientUCCCode, o.TransactionType, o.IsChildOrder, o.ParentOrderNo,
-            o.IsExchangeBasedOrder, o.SOFBankAccountNo, sb.CurrencyCode as SOFCurrencyCode, sc.ShortName as SOFCurrencyShortName,
-            o.INVBankAccountNo, ib.CurrencyCode as INVCurrencyCode, ic.ShortName as INVCurrencyShortName,
+            o.IsExchangeBasedOrder, o.SOFBankAccountNo, sb.CurrencyCode as SOFCurrencyCode, sb.ShortName as SOFCurrencyShortName,
+            o.INVBankAccountNo, ib.CurrencyCode as INVCurrencyCode, ib.ShortName as INVCurrencyShortName,
             o.OrderEquityPortionAmt, o.CCYExchRateforTrans, coalesce(o.BlockRef, '') as BlockRefNo, o.AmountBlocked,
             o.SettlementDate, o.OrderAmt, o.TransactionAmt, o.TransactionEquityPortionAmt, o.UpfrontFeesAmt,
             o.TransferChargeAmt, o.TransferChargeType, o.CCYExchRateforFeesPost, o.RMMapCode, o.SETBankAccountNo,
-            tb.CurrencyCode as SETCurrencyCode, tc.ShortName as SETCurrencyShortName
+            tb.CurrencyCode as SETCurrencyCode, tb.ShortName as SETCurrencyShortName
         from o
-        left join Hdr_CommonBank sb on sb.BankAccountNo = o.SOFBankAccountNo
-        left join Hdr_Currency sc on sc.CurrencyCode = sb.CurrencyCode
-        left join Hdr_CommonBank ib on ib.BankAccountNo = o.INVBankAccountNo
-        left join Hdr_Currency ic on ic.CurrencyCode = ib.CurrencyCode
-        left join Hdr_CommonBank tb on tb.BankAccountNo = o.SETBankAccountNo
-        left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
+        left join BankAccountCurrency sb on sb.BankAccountNo = o.SOFBankAccountNo
+        left join BankAccountCurrency ib on ib.BankAccountNo = o.INVBankAccountNo
+        left join BankAccountCurrency tb on tb.BankAccountNo = o.SETBankAccountNo
         where o.AssetClass = $1 and o.OrderNo = $2;
     end if;
     return c;
@@ -174,7 +174,7 @@ end $$;
 
 -- Leverage orders: the loan financing part of an order, and the parameter handed to Vantage
 -- for it (none for other orders).
-create table TblLeverageOrderDetails (AssetClass varchar(20), OrderNo bigint, CreditApplicationNo bigint,
+create table TblLeverageOrderDetails (AssetClass varchar(20), OrderNo bigint, AccountCode bigint, CreditApplicationNo bigint,
     LoanAmount numeric(18, 4), IntRate numeric(9, 4), MaturityDate timestamp, LoanAccountNo varchar(50),
     CoreBankingLoanNo varchar(50), CoreBankingFlag varchar(10), primary key (AssetClass, OrderNo));
 create function usp_GetParameterForIntegrationWithVantage(AssetClass varchar, DetailID bigint, UserID varchar,
@@ -183,6 +183,50 @@ language sql stable as $$
     select xmlelement(name "Parameter", xmlforest(l.AssetClass, l.OrderNo, $3 as UserID,
         $5 as IsConfirmedOrder))::text, l.CreditApplicationNo
     from TblLeverageOrderDetails l where l.AssetClass = $1 and l.OrderNo = $4
+$$;
+
+-- A client without a credit facility has no leverage loan.
+create function usp_CheckClientWithNoCreditFacility(AccountCode bigint, RedOrdAssetClass varchar, RedOrdOrderNo bigint)
+returns table (IsClientWithNoCredFac boolean) language sql stable as $$
+    select not exists (select from TblLeverageOrderDetails l where l.AccountCode = $1 and coalesce(l.LoanAccountNo, '') <> '')
+$$;
+
+-- SIP calendar: the upfront fees charged for each instalment.
+create table TblSIPCalendar (SICalenderID bigint primary key, SIPHdrCalID bigint, CustomerID varchar(50), SIDate timestamp,
+    SOFBankAccountNo varchar(50), INVBankAccountNo varchar(50), UpfrontFeesAmt numeric(18, 4), RMMapCode varchar(50) default '');
+create function usp_select_sipmasterInformation(SIDate timestamp, SICalenderID bigint, Mode varchar)
+returns table (CustomerID varchar, sidate timestamp, siphdrcalid bigint, SOFBankAccountNo varchar, SOFCurrencyCode integer,
+    SOFCurrencyShortName varchar, INVBankAccountNo varchar, INVCurrencyCode integer, INVCurrencyShortName varchar,
+    UpfrontFeesAmt numeric, RMMapCode varchar)
+language sql stable as $$
+    select c.CustomerID, c.SIDate, c.SIPHdrCalID, c.SOFBankAccountNo, sb.CurrencyCode, sb.ShortName, c.INVBankAccountNo,
+        ib.CurrencyCode, ib.ShortName, c.UpfrontFeesAmt, c.RMMapCode
+    from TblSIPCalendar c
+    left join BankAccountCurrency sb on sb.BankAccountNo = c.SOFBankAccountNo
+    left join BankAccountCurrency ib on ib.BankAccountNo = c.INVBankAccountNo
+    where c.SICalenderID = $2 and ($1 is null or c.SIDate = $1)
+$$;
+
+-- Coupon and maturity receipts of corporate actions, settled from the nostro (SET) account to
+-- the investment account and on to the client's account (SOF).
+create table Dtl_CouponMaturitySett (AssetClass varchar(20), CAType varchar(20), TransactionNo bigint, AccountCode bigint,
+    ClientUCCCode varchar(50), SETBankAccountNo varchar(50), INVBankAccountNo varchar(50), SOFBankAccountNo varchar(50),
+    SECCurrencyCode integer, CCYExchRateForTransfer numeric(18, 8) default 1, RMMapCode varchar(50) default '',
+    primary key (AssetClass, CAType, TransactionNo));
+create function usp_GetCouponMaturitySettDtl(AssetClass varchar, CAType varchar, TransactionNo bigint, ActualReceiptAmt numeric)
+returns table (TransactionNo bigint, AccountCode bigint, ClientUCCCode varchar, ActualReceiptAmt numeric,
+    SETBankAccountNo varchar, SETCurrencyCode integer, SETCurrencyShortName varchar, INVBankAccountNo varchar,
+    INVCurrencyCode integer, INVCurrencyShortName varchar, SOFBankAccountNo varchar, SOFCurrencyCode integer,
+    SOFCurrencyShortName varchar, SECCurrencyCode integer, CCYExchRateForTransfer numeric, RMMapCode varchar)
+language sql stable as $$
+    select d.TransactionNo, d.AccountCode, d.ClientUCCCode, $4, d.SETBankAccountNo, tb.CurrencyCode, tb.ShortName,
+        d.INVBankAccountNo, ib.CurrencyCode, ib.ShortName, d.SOFBankAccountNo, sb.CurrencyCode, sb.ShortName,
+        d.SECCurrencyCode, d.CCYExchRateForTransfer, d.RMMapCode
+    from Dtl_CouponMaturitySett d
+    left join BankAccountCurrency tb on tb.BankAccountNo = d.SETBankAccountNo
+    left join BankAccountCurrency ib on ib.BankAccountNo = d.INVBankAccountNo
+    left join BankAccountCurrency sb on sb.BankAccountNo = d.SOFBankAccountNo
+    where d.AssetClass = $1 and d.CAType = $2 and d.TransactionNo = $3
 $$;
 
 -- Stand-in of the Vantage loan system's procedures: loans of leverage orders, created, disbursed
@@ -243,12 +287,10 @@ returns table (UpfrontFeesBankAccountNo varchar, UpfrontFeesPostingCurrencyCode 
     UpfrontFeesPostingCurrencyShortName varchar, TransferChargesBankAccountNo varchar,
     TransferChargesPostingCurrencyCode integer, TransferChargesPostingCurrencyShortName varchar)
 language sql stable as $$
-    select l.UpfrontFeesBankAccountNo, ub.CurrencyCode, uc.ShortName, l.TransferChargesBankAccountNo, tb.CurrencyCode, tc.ShortName
+    select l.UpfrontFeesBankAccountNo, ub.CurrencyCode, ub.ShortName, l.TransferChargesBankAccountNo, tb.CurrencyCode, tb.ShortName
     from Hdr_WealthManagerBookLedger l
-    left join Hdr_CommonBank ub on ub.BankAccountNo = l.UpfrontFeesBankAccountNo
-    left join Hdr_Currency uc on uc.CurrencyCode = ub.CurrencyCode
-    left join Hdr_CommonBank tb on tb.BankAccountNo = l.TransferChargesBankAccountNo
-    left join Hdr_Currency tc on tc.CurrencyCode = tb.CurrencyCode
+    left join BankAccountCurrency ub on ub.BankAccountNo = l.UpfrontFeesBankAccountNo
+    left join BankAccountCurrency tb on tb.BankAccountNo = l.TransferChargesBankAccountNo
 $$;
 
 -- The latest authorisation of an order.
