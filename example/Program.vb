@@ -5,7 +5,7 @@ Module Program
 
     Function Main(args As String()) As Integer
         If args.Length = 0 Then
-            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID | ProcessOrderInCoreBanking AssetClass OrderNo Stage | RollBackInCoreBanking RequestID AssetClass OrderNo | DebitInstruction CustomerID AccountNo OrderNo SettlementDate Narration TxnCode Currency Amount | AccountBalanceTransferInCoreBanking AssetClass OrderNo Stage CustomerID DebitAccountNo CreditAccountNo Narration Amount CurrencyCode Rate | ProcessFundTransfer BatchID | ProcessMessageGeneration BatchID | ProcessSIPCharges SIPCalendarID | ProcessCorporateActionSettlement AssetClass CAType TransactionNo ReceiptAmount)")
+            Console.WriteLine("usage: Example <job> <values...>  (jobs: BalanceEnquiry CustomerID AccountNo | CurrencyRate From To [TranType] | BalanceEnquiryInTransactionCurency CustomerID AccountNo CurrencyCode Rate | IsBalanceAvailable CustomerID AccountNo Amount CurrencyCode Rate | GetCustomerDetails CustomerID | ProcessOrderInCoreBanking AssetClass OrderNo Stage | ProcessTradeInCoreBanking AssetClass OrderNo Stage | RollBackInCoreBanking RequestID AssetClass OrderNo | DebitInstruction CustomerID AccountNo OrderNo SettlementDate Narration TxnCode Currency Amount | AccountBalanceTransferInCoreBanking AssetClass OrderNo Stage CustomerID DebitAccountNo CreditAccountNo Narration Amount CurrencyCode Rate | ProcessFundTransfer BatchID | ProcessMessageGeneration BatchID | ProcessSIPCharges SIPCalendarID | ProcessCorporateActionSettlement AssetClass CAType TransactionNo ReceiptAmount)")
             Return 1
         End If
         Using objConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("DbConnectionStringMain").ConnectionString)
@@ -31,6 +31,8 @@ Module Program
                     objResult = strXml
                 Case "processorderincorebanking"
                     objIntegration.ProcessOrderInCoreBanking(args(1), CLng(args(2)), [Enum].Parse(GetType(clsCoreBankingIntegration.enuOrderStage), args(3), True), 0, 0, strUser, intStatus, strError)
+                Case "processtradeincorebanking"
+                    objIntegration.ProcessTradeInCoreBanking(args(1), CLng(args(2)), [Enum].Parse(GetType(clsCoreBankingIntegration.enuOrderStage), args(3), True), strUser, intStatus, strError)
                 Case "rollbackincorebanking"
                     objIntegration.RollBackInCoreBanking(args(1), args(2), CLng(args(3)), strUser, intStatus, strError)
                 Case "debitinstruction"

@@ -105,6 +105,19 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub ProcessTradeInCoreBankingBlocksAndReleasesABillAllocation()
+        Execute("insert into Dtl_Bill (SubTranNo, AccountCode, ClientUCCCode, TransactionType, SOFBankAccountNo, INVBankAccountNo, OrderEquityPortionAmt) values (6001, 1, 'C1', 'Purchase', '1001', '4004', 120)")
+        objIntegration.ProcessTradeInCoreBanking("TRE", 6001, clsCoreBankingIntegration.enuOrderStage.BulkOrderAllocation, "admin", intStatus, strError)
+        Assert.Equal(120D, CDec(ActiveHold()))
+        Assert.Equal(CStr(Execute("select RefNo::text from cbs.hold")), CStr(Execute("select FundBlockRefNo from Dtl_Bill where SubTranNo = 6001")))
+        objIntegration.ProcessTradeInCoreBanking("TRE", 6001, clsCoreBankingIntegration.enuOrderStage.BulkOrderAllocationCancel, "admin", intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Null(ActiveHold())
+        objIntegration.ProcessTradeInCoreBanking("TRE", 6001, clsCoreBankingIntegration.enuOrderStage.PlaceOrder, "admin", intStatus, strError)
+        Assert.Equal("Invalid Trade Stage", strError)
+    End Sub
+
+    <Fact>
     Public Sub RollBackInCoreBankingReleasesAPlacedBlock()
         Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
         Dim strRequestID As String = Execute("select RequestID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")

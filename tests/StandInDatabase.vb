@@ -25,7 +25,7 @@ Public Module StandInDatabase
     ' account 4004, settled to 5005. Logs and orders start empty.
     Public Sub SeedLedger()
         Execute("delete from cbs.entry; delete from cbs.hold; delete from cbs.loan; delete from cbs.charge; delete from Hdr_FundTransfer; delete from Hdr_ChargeMessage; delete from TblSIPCalendar; delete from Dtl_CouponMaturitySett; delete from Hdr_WealthManagerBookLedger; delete from VantageLoan; delete from TblLeverageOrderDetails; delete from Hdr_Parameter; delete from cbs.account; delete from cbs.rate; delete from cbs.customer; delete from cbs.request;" &
-            "delete from Hdr_CommonBank; delete from Hdr_MFOrder; delete from Dtl_OrderAuthStatusLog; delete from TblOrderBankAccount; delete from Hdr_CoreBankingOrderIntgLog; delete from Dtl_CoreBankingOrderIntgLog; delete from Hdr_Currency; delete from Hdr_User; delete from hdrMiddlewareInterface;" &
+            "delete from Hdr_CommonBank; delete from Hdr_MFOrder; delete from Dtl_Bill; delete from Dtl_OrderAuthStatusLog; delete from TblOrderBankAccount; delete from Hdr_CoreBankingOrderIntgLog; delete from Dtl_CoreBankingOrderIntgLog; delete from Hdr_Currency; delete from Hdr_User; delete from hdrMiddlewareInterface;" &
             "insert into Hdr_Currency values (1, 'USD', 2), (2, 'EUR', 2), (3, 'JPY', 0);" &
             "insert into Hdr_User values ('admin', 1);" &
             "insert into Hdr_CommonBank values (10, 'Bank', '1001', 1, 1), (10, 'Bank', '2002', 2, 1), (10, 'Bank', '3003', 1, 0), (10, 'Bank', '9009', 1, 1), (10, 'Bank', '4004', 1, 1), (10, 'Bank', '5005', 1, 1);" &
