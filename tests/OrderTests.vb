@@ -76,15 +76,16 @@ Public Class OrderTests
 
     <Fact>
     Public Sub OrderConfirmationDebitsTheBlockedFundsAndSettlesThem()
-        Execute("update Hdr_MFOrder set IsExchangeBasedOrder = 1")
+        Execute("update Hdr_MFOrder set IsExchangeBasedOrder = 1, SecurityCode = 42; insert into hdrMiddlewareInterface values (1, '22', 1)")
         Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
         Process(clsCoreBankingIntegration.enuOrderStage.OrderConfirmation)
-        Assert.Equal("API for Security Holdings Valuation Update does not exists", strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Equal(CStr(Execute("select RefNo::text from cbs.valuation where CustomerIDs = 'C1' and Amount = 300")), CStr(Execute("select shvResponseID from tblSecHoldingValuation_ALLETO where shvOrderNo = 5001 and shvSecurityCode = 42")))
         Assert.Null(ActiveHold())
         Assert.Equal(700.5D, CDec(Execute("select Balance from cbs.account where AccountNo = '1001'")))
         Assert.Equal(0D, CDec(Execute("select Balance from cbs.account where AccountNo = '4004'")))
         Assert.Equal(300D, CDec(Execute("select Balance from cbs.account where AccountNo = '5005'")))
-        Assert.Equal("23,24,25,26", CStr(Execute("select string_agg(InterfaceID::text, ',' order by InterfaceID) from Dtl_CoreBankingOrderIntgLog where OrderStageID = 7")))
+        Assert.Equal("22,23,24,25,26", CStr(Execute("select string_agg(InterfaceID::text, ',' order by InterfaceID) from Dtl_CoreBankingOrderIntgLog where OrderStageID = 7")))
     End Sub
 
     <Fact>

@@ -24,7 +24,7 @@ Public Module StandInDatabase
     ' empty; EUR to USD at 1.1. MF order 5001 buys for 300 from account 1001 through investment
     ' account 4004, settled to 5005. Logs and orders start empty.
     Public Sub SeedLedger()
-        Execute("delete from cbs.entry; delete from cbs.hold; delete from cbs.loan; delete from cbs.charge; delete from Hdr_FundTransfer; delete from Hdr_ChargeMessage; delete from TblSIPCalendar; delete from Dtl_CouponMaturitySett; delete from Hdr_WealthManagerBookLedger; delete from VantageLoan; delete from TblLeverageOrderDetails; delete from Hdr_Parameter; delete from cbs.account; delete from cbs.rate; delete from cbs.customer; delete from cbs.request;" &
+        Execute("delete from cbs.entry; delete from cbs.hold; delete from cbs.loan; delete from cbs.charge; delete from cbs.valuation; delete from tblSecHoldingValuation_ALLETO; delete from Hdr_FundTransfer; delete from Hdr_ChargeMessage; delete from TblSIPCalendar; delete from Dtl_CouponMaturitySett; delete from Hdr_WealthManagerBookLedger; delete from VantageLoan; delete from TblLeverageOrderDetails; delete from Hdr_Parameter; delete from cbs.account; delete from cbs.rate; delete from cbs.customer; delete from cbs.request;" &
             "delete from Hdr_CommonBank; delete from Hdr_MFOrder; delete from Dtl_Bill; delete from Dtl_OrderAuthStatusLog; delete from TblOrderBankAccount; delete from Hdr_CoreBankingOrderIntgLog; delete from Dtl_CoreBankingOrderIntgLog; delete from Hdr_Currency; delete from Hdr_User; delete from hdrMiddlewareInterface;" &
             "insert into Hdr_Currency values (1, 'USD', 2), (2, 'EUR', 2), (3, 'JPY', 0);" &
             "insert into Hdr_User values ('admin', 1);" &

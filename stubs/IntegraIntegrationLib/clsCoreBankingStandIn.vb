@@ -1,7 +1,7 @@
 ' Stand-in for the bank's core banking system behind the middleware, which can't be had here.
 ' It reads a request string ("name$#$value$|$...", child rows "<Group$#$name$##$value$||$..."),
 ' acts on the ledger kept in the stand-in database (schema cbs: account, hold, entry, rate,
-' customer, loan, charge) and answers in the XML the library parses: Data with Status ("S" or "F"), RefNo,
+' customer, loan, charge, valuation) and answers in the XML the library parses: Data with Status ("S" or "F"), RefNo,
 ' ErrorDesc and the values asked for.
 Public Class clsCoreBankingStandIn
 
@@ -97,6 +97,14 @@ Public Class clsCoreBankingStandIn
             Case clsIntMiddleware.Interface_Name.ChargeMessageGeneration
                 Account(Field(parobjFields, "DebitAcNumber"))
                 Return Query("Insert Into cbs.charge (SenderReference, DebitAcNumber, PayingCurrency, PayingAmount, OurChargeCur, OurCharges, Request) Values (@p0, @p1, @p2, @p3, @p4, @p5, @p6) Returning RefNo::text", Field(parobjFields, "SenderReference"), Field(parobjFields, "DebitAcNumber"), Field(parobjFields, "PayingCurrency"), Amount(Field(parobjFields, "PayingAmount")), Field(parobjFields, "OurChargeCur"), Field(parobjFields, "OurCharges"), String.Join("$|$", parobjFields.Select(Function(p) p.Key & "$#$" & p.Value))).Rows(0)(0)
+            Case clsIntMiddleware.Interface_Name.SecurityHoldingsUpdateOnline
+                ' Stores the valuation of the holders' securities (customers joined by "@#@").
+                For Each strCustomerID As String In Split(Field(parobjFields, "AccountNo"), "@#@")
+                    If Query("Select 1 From cbs.account Where CustomerID = @p0", strCustomerID).Rows.Count = 0 Then Throw New CoreBankingRefusal("Customer " & strCustomerID & " not found")
+                Next
+                Dim strValuationNo As String = Query("Insert Into cbs.valuation (CustomerIDs, Currency, Amount, TransactionCode, OrderRefNo) Values (@p0, @p1, @p2, @p3, @p4) Returning RefNo::text", Field(parobjFields, "AccountNo"), Field(parobjFields, "Currency"), Amount(Field(parobjFields, "Amount")), Field(parobjFields, "TransactionCode"), Field(parobjFields, "RefNo")).Rows(0)(0)
+                parobjData.Add(New XElement("ExtLoanNo", strValuationNo))
+                Return strValuationNo
             Case clsIntMiddleware.Interface_Name.LoanCreationInCoreBanking
                 ' A loan pays its principal into the disbursement account.
                 Dim decPrincipal As Decimal = Amount(Field(parobjFields, "PrincipalAmount"))
