@@ -208,6 +208,38 @@ create table tblSecHoldingValuation_ALLETO (shvSource integer, shvDate timestamp
     shvJHClient3 bigint, shvJHClient4 bigint, shvCurrencyCode integer, shvValuationAmt numeric(18, 4),
     shvAssetClass varchar(20), shvOrderNo bigint, shvResponseID varchar(50), shvSecurityCode bigint);
 
+-- Settlements of redemption proceeds against credit facilities: a header per receipt and a
+-- detail per loan repaid.
+create table Hdr_CreditFacilitySett (HeaderID bigint primary key, AssetClass varchar(20), OrderNo bigint,
+    TransactionNo bigint, AccountCode bigint, ClientUCCCode varchar(50), INVBankAccountNo varchar(50),
+    SOFBankAccountNo varchar(50), TransferAmt numeric(18, 4) default 0, ProceedType varchar(20), ReceiptDate timestamp,
+    RMMapCode varchar(50) default '', CCYExchRateForTransfer numeric(18, 8) default 1);
+create table Dtl_CreditFacilitySett (DetailID bigint primary key, HeaderID bigint references Hdr_CreditFacilitySett,
+    MWILoanNo varchar(50) default '', CoreBankingLoanNo varchar(50), CashCollateral smallint default 0,
+    LoanRepayAmt numeric(18, 4), TotalSettAmt numeric(18, 4), SettMarginCallAmt numeric(18, 4) default 0,
+    SettlementType varchar(20), RepayAccountNo varchar(50), LoanMaturitydate timestamp, LoanType varchar(20),
+    CCYExchRateForRepay numeric(18, 8) default 1);
+create function usp_CreditFacilityDetail(OutputType varchar, HeaderID bigint, DetailID bigint, AssetClass varchar,
+    ProceedType varchar, SecurityCode bigint, AccountCode bigint, TransactionNo bigint, IXNERIALoanNo varchar, UserID varchar)
+returns refcursor language plpgsql as $$
+declare c refcursor := 'usp_creditfacilitydetail';
+begin
+    if $1 = 'HEADER' then
+        open c for select h.*, ib.CurrencyCode as INVCurrencyCode, ib.ShortName as INVCurrencyShortName,
+            sb.CurrencyCode as SOFCurrencyCode, sb.ShortName as SOFCurrencyShortName
+        from Hdr_CreditFacilitySett h
+        left join BankAccountCurrency ib on ib.BankAccountNo = h.INVBankAccountNo
+        left join BankAccountCurrency sb on sb.BankAccountNo = h.SOFBankAccountNo
+        where h.HeaderID = $2;
+    else
+        open c for select d.*, rb.CurrencyCode as RepayCurrencyCode, rb.ShortName as RepayCurrencyShortName
+        from Dtl_CreditFacilitySett d
+        left join BankAccountCurrency rb on rb.BankAccountNo = d.RepayAccountNo
+        where d.HeaderID = $2 and d.DetailID = $3;
+    end if;
+    return c;
+end $$;
+
 -- A client without a credit facility has no leverage loan.
 create function usp_CheckClientWithNoCreditFacility(AccountCode bigint, RedOrdAssetClass varchar, RedOrdOrderNo bigint)
 returns table (IsClientWithNoCredFac boolean) language sql stable as $$
