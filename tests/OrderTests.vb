@@ -89,6 +89,18 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub RedemptionConfirmationPaysAClientWithoutCreditToItsAccount()
+        Execute("update Hdr_MFOrder set TransactionType = 'Redemption'; update cbs.account set Balance = 1000 where AccountNo = '5005'")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderConfirmation)
+        Assert.Equal(700D, CDec(Execute("select Balance from cbs.account where AccountNo = '5005'")))
+        Assert.Equal(0D, CDec(Execute("select Balance from cbs.account where AccountNo = '4004'")))
+        Assert.Equal(1300.5D, CDec(Execute("select Balance from cbs.account where AccountNo = '1001'")))
+        Execute("update cbs.account set Balance = 1000 where AccountNo = '5005'; insert into TblLeverageOrderDetails (AssetClass, OrderNo, AccountCode, LoanAccountNo) values ('DB', 1, 1, 'L1')")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderConfirmation)
+        Assert.Equal(300D, CDec(Execute("select Balance from cbs.account where AccountNo = '4004'")))
+    End Sub
+
+    <Fact>
     Public Sub LeverageOrderApplyCreatesTheLoanAndSettlesTheWholeOrder()
         Execute("insert into Hdr_Parameter values ('FAW_VantageIntegration_Order_0028', 'DEVFA', '1');" &
             "insert into hdrMiddlewareInterface values (1, '12', 1);" &
