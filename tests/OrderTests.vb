@@ -144,6 +144,19 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub AFailedConfirmationDeletesItsUnauthorizedDebitEntry()
+        Execute("update Hdr_MFOrder set IsExchangeBasedOrder = 1")
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Execute("update Hdr_MFOrder set FundBlockRefNo = '999'")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderConfirmation)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Failure, intStatus)
+        Assert.Equal("Core Banking - Release Fund Message Failed. Message From Core Banking: Hold not found", strError)
+        Assert.Equal(0, CInt(Execute("select count(*) from cbs.entry where Authorized = 0")))
+        Assert.Equal(1, CInt(Execute("select RollbackStatus from Dtl_CoreBankingOrderIntgLog where InterfaceID = 25")))
+        Assert.Equal(1000.5D, CDec(Execute("select Balance from cbs.account where AccountNo = '1001'")))
+    End Sub
+
+    <Fact>
     Public Sub RollBackInCoreBankingReleasesAPlacedBlock()
         Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
         Dim strRequestID As String = Execute("select RequestID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")
