@@ -22,6 +22,22 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub OrderUpdatesFollowTheCallersTransaction()
+        Using objTransaction As SqlTransaction = objConnection.BeginTransaction()
+            Dim objCommand As SqlCommand = objConnection.CreateCommand()
+            objCommand.Transaction = objTransaction
+            Dim objIntegrationInTransaction As New clsCoreBankingIntegration(1, objCommand)
+            objIntegrationInTransaction.ProcessOrderInCoreBanking("MF", 5001, clsCoreBankingIntegration.enuOrderStage.PlaceOrder, 0, 0, "admin", intStatus, strError)
+            Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+            objTransaction.Rollback()
+        End Using
+        ' The order update is undone with the caller's transaction; the ledger and the log are not.
+        Assert.Equal(DBNull.Value, Execute("select FundBlockRefNo from Hdr_MFOrder where OrderNo = 5001"))
+        Assert.Equal(300D, CDec(ActiveHold()))
+        Assert.Equal(1, CInt(Execute("select count(*) from Dtl_CoreBankingOrderIntgLog where InterfaceID = 20")))
+    End Sub
+
+    <Fact>
     Public Sub PlaceOrderBeyondTheBalanceFailsAndMarksTheRequestRolledBack()
         Execute("update Hdr_MFOrder set OrderEquityPortionAmt = 5000")
         Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
