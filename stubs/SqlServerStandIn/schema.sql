@@ -18,7 +18,9 @@ create operator dbo.+ (leftarg = timestamp, rightarg = integer, function = dbo.a
 create table Hdr_Currency (CurrencyCode integer primary key, ShortName varchar(10) not null unique,
     hccurrencydecimal integer, isocode varchar(3));
 create table Hdr_CommonBank (BankCode integer, BankName varchar(100), BankAccountNo varchar(50) primary key,
-    CurrencyCode integer references Hdr_Currency, IsCorebankingIntg smallint);
+    CurrencyCode integer references Hdr_Currency, IsCorebankingIntg smallint, BankAccountType varchar(50));
+-- Clients of each bank (the cash margin accounts of a credit facility).
+create table Dtl_CommonBank (BankCode integer, ClientCode bigint, primary key (BankCode, ClientCode));
 create table Hdr_User (UserName varchar(50) primary key, BaseCurrency integer);
 create table HIST_ProcessLog (MenuID integer, ProcessDate timestamp, Completed char(1));
 create table hdrMiddlewareInterface (Interface_Type integer, Interfaceid varchar(50), IsActive smallint,
