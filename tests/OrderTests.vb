@@ -155,6 +155,14 @@ Public Class OrderTests
         objIntegration.ProcessTradeInCoreBanking("TRE", 6001, clsCoreBankingIntegration.enuOrderStage.BulkOrderAllocationCancel, "admin", intStatus, strError)
         Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
         Assert.Null(ActiveHold())
+        objIntegration.ProcessTradeInCoreBanking("TRE", 6001, clsCoreBankingIntegration.enuOrderStage.ChangeTradePool, "admin", intStatus, strError)
+        Assert.Equal(120D, CDec(ActiveHold()))
+        Execute("update Dtl_Bill set SettlementDate = '2026-12-28'")
+        objIntegration.ProcessTradeInCoreBanking("TRE", 6001, clsCoreBankingIntegration.enuOrderStage.AutoCashSettlement, "admin", intStatus, strError)
+        ' Auto cash settlement releases the block; its balance transfer accepts only the
+        ' confirmation and apply stages, so it ends in that message.
+        Assert.Null(ActiveHold())
+        Assert.Equal("Auto-Authorized Debit Entry not required at mentioned order stage", strError)
         objIntegration.ProcessTradeInCoreBanking("TRE", 6001, clsCoreBankingIntegration.enuOrderStage.PlaceOrder, "admin", intStatus, strError)
         Assert.Equal("Invalid Trade Stage", strError)
     End Sub
