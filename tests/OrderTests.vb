@@ -181,6 +181,19 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub LeverageChildOrderConfirmationIncreasesTheParentLoan()
+        Execute("insert into Hdr_Parameter values ('FAW_VantageIntegration_Order_0028', 'DEVFA', '1');" &
+            "insert into hdrMiddlewareInterface values (1, '14', 1);" &
+            "insert into cbs.loan (LoanNo, CustomerID, Currency, Principal, Outstanding, DisbursementAccountNo, RepayAccountNo) values (901, 'C1', 'USD', 200, 200, '4004', '1001');" &
+            "insert into Hdr_BondGSecOrder (OrderNo, AccountCode, ClientUCCCode, TransactionType, IsChildOrder, ParentOrderNo, SOFBankAccountNo, INVBankAccountNo, SETBankAccountNo, OrderEquityPortionAmt, TransactionEquityPortionAmt, TransactionAmt, SettlementDate) values (5101, 1, 'C1', 'Purchase', 1, 5100, '1001', '4004', '5005', 100, 100, 150, '2026-12-28');" &
+            "insert into TblLeverageOrderDetails (AssetClass, OrderNo, AccountCode, CreditApplicationNo, LoanAmount, LoanAccountNo, CoreBankingLoanNo) values ('DB', 5100, 1, 77, 200, 'M1', '901'), ('DB', 5101, 1, 77, 50, null, null)")
+        objIntegration.ProcessOrderInCoreBanking("DB", 5101, clsCoreBankingIntegration.enuOrderStage.OrderConfirmation, 0, 0, "admin", intStatus, strError)
+        Assert.Equal(250D, CDec(Execute("select Outstanding from cbs.loan where LoanNo = 901")))
+        Assert.Equal(150D, CDec(Execute("select Balance from cbs.account where AccountNo = '5005'")))
+        Assert.Equal(1, CInt(Execute("select Disbursed from VantageLoan where OrderNo = 5101")))
+    End Sub
+
+    <Fact>
     Public Sub RollBackInCoreBankingReleasesAPlacedBlock()
         Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
         Dim strRequestID As String = Execute("select RequestID from Hdr_CoreBankingOrderIntgLog where OrderNo = 5001")
