@@ -134,16 +134,20 @@ Public Class OrderTests
     End Sub
 
     <Fact>
-    Public Sub RedemptionProceedsSettlementRepaysTheLoan()
+    Public Sub RedemptionProceedsSettlementRepaysTheLoanInCoreBankingAndVantage()
         Execute("update cbs.account set Balance = 500 where AccountNo = '4004';" &
             "insert into cbs.loan (LoanNo, CustomerID, Currency, Principal, Outstanding, DisbursementAccountNo, RepayAccountNo) values (900, 'C1', 'USD', 200, 200, '4004', '1001');" &
             "insert into Hdr_CreditFacilitySett (HeaderID, AssetClass, OrderNo, TransactionNo, AccountCode, ClientUCCCode, INVBankAccountNo, SOFBankAccountNo, ProceedType, ReceiptDate) values (31, 'MF', 5001, 5001, 1, 'C1', '4004', '1001', 'Sale', '2026-12-24');" &
-            "insert into Dtl_CreditFacilitySett (DetailID, HeaderID, CoreBankingLoanNo, LoanRepayAmt, TotalSettAmt, SettlementType, RepayAccountNo, LoanMaturitydate, LoanType) values (32, 31, '900', 200, 200, 'Full', '1001', '2027-12-28', 'Leverage')")
+            "insert into Dtl_CreditFacilitySett (DetailID, HeaderID, CoreBankingLoanNo, LoanRepayAmt, TotalSettAmt, SettlementType, RepayAccountNo, LoanMaturitydate, LoanType) values (32, 31, '900', 200, 200, 'Full', '1001', '2027-12-28', 'Leverage');" &
+            "insert into Hdr_Parameter values ('FAW_VantageIntegration_Order_0028', 'DEVFA', '1');" &
+            "insert into TblLeverageOrderDetails (AssetClass, OrderNo, AccountCode, LoanAmount) values ('MF', 5001, 1, 200);" &
+            "insert into VantageLoan (AssetClass, OrderNo, PrincipalAmount, Disbursed) values ('MF', 5001, 200, 1)")
         objIntegration.ProcessOrderInCoreBanking("MF", 5001, clsCoreBankingIntegration.enuOrderStage.RedemptionProceedsSettlement, 31, 0, "admin", intStatus, strError)
         Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
         Assert.Equal(300D, CDec(Execute("select Balance from cbs.account where AccountNo = '4004'")))
         Assert.Equal(1000.5D, CDec(Execute("select Balance from cbs.account where AccountNo = '1001'")))
         Assert.Equal(0D, CDec(Execute("select Outstanding from cbs.loan where LoanNo = 900")))
+        Assert.Equal(1, CInt(Execute("select Repaid from VantageLoan where OrderNo = 5001")))
     End Sub
 
     <Fact>
