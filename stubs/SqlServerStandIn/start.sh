@@ -21,7 +21,11 @@ create database corebanking owner standin;
 SQL
 PGPASSWORD=standin psql -q -v ON_ERROR_STOP=1 -h 127.0.0.1 -U standin -d corebanking -f schema.sql
 dotnet build -c Release -o bin/standin SqlServerStandIn.vbproj >/dev/null
-pkill -f SqlServerStandIn.dll || true
+if [ -f standin.pid ]; then
+  OLD=$(cat standin.pid); kill $OLD 2>/dev/null || true
+  while kill -0 $OLD 2>/dev/null; do sleep 0.1; done
+fi
 nohup dotnet bin/standin/SqlServerStandIn.dll ${STANDIN_PORT:-14330} >standin.log 2>&1 &
+echo $! >standin.pid
 for i in $(seq 1 50); do (echo >/dev/tcp/127.0.0.1/${STANDIN_PORT:-14330}) 2>/dev/null && exit 0; sleep 0.2; done
 echo "SQL Server stand-in did not start" >&2; exit 1
