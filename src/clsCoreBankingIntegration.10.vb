@@ -437,9 +437,9 @@ Partial Public Class clsCoreBankingIntegration
                 strInstrumentType = ""
                 strCostCenter = ""
                 strTranType = "Cr"
-                ' The credit leg is flagged auto-authorised only when neither fee leg will follow
-                ' it.
-                If decUpfrontFeesAmt = Decimal.Zero And decTransferChargeAmt = Decimal.Zero Then
+                ' The credit leg is flagged auto-authorised only when neither fee leg nor a
+                ' balancing leg will follow it.
+                If decUpfrontFeesAmt = Decimal.Zero And decTransferChargeAmt = Decimal.Zero And Abs(decTotalDebitAmount) = Decimal.Zero Then
                     blnDebitAutoAuthorized = True
                 Else
                     blnDebitAutoAuthorized = False

@@ -132,9 +132,8 @@ Partial Public Class clsCoreBankingIntegration
             strINVCurrencyShortName = .Item("INVCurrencyShortName")
             INVCurrencyCode = .Item("INVCurrencyCode")
             lngTransactionNo = .Item("TransactionNo")
-            ' The debit currency is the INV currency itself, so the first flow check compares
-            ' the INV currency with itself, and the second compares the repay currency with
-            ' it.
+            ' The currency the repaid amount is in: the INV currency, or with cash collateral
+            ' the repay currency (set below). Both flow checks compare against it.
             DebitCurrencyCode = .Item("INVCurrencyCode")
             strMappingCode = .Item("RMMapCode")
             ' Only a zero order number is filled from the header, so a value supplied by the
@@ -164,6 +163,7 @@ Partial Public Class clsCoreBankingIntegration
                 decLoanRepayAmt = .Item("LoanRepayAmt")
                 decSettMarginCallAmt = .Item("SettMarginCallAmt")
                 decRepayCurrencyExchangeRate = .Item("CCYExchRateForRepay")
+                DebitCurrencyCode = RepayCurrencyCode
                 REM for fetching for Repay Currency
                 strSQLQuery = "Select Top 1 MARBH.[BankCode], MARBH.[BankAccountNo], MARBH.[CurrencyCode], MARCU.[ShortName] " & _
                               " From [dbo].[Hdr_CommonBank] MARBH " & _
@@ -274,7 +274,7 @@ Partial Public Class clsCoreBankingIntegration
                          stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnCrDrRequestStringStatus)
             REM Narration based on it what may be the FT flow (FCY->LCY etc.)
             stringFundTransferFlow = GetFundTransferFlow(RepayCurrencyCode, DebitCurrencyCode)
-            ' The credit leg is checked separately, with the repay currency against the INV
+            ' The credit leg is checked separately, with the repay currency against the same
             ' currency, so a valid debit flow does not guarantee a valid credit flow.
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure

@@ -328,9 +328,9 @@ Partial Public Class clsCoreBankingIntegration
         strReqRefNumber = parstrAssetClass & parlngOrderNo
 
         ' This first call asks for CCY-wise data, and the same procedure is called again later
-        ' with 'SEC'. Single quotes in the asset class are doubled, and the date goes in as its
-        ' default text form.
-        strSQLQuery = "Exec [dbo].[usp_GetDataForSecHoldingValuation_ALLETO] @HoldValUpdSourceID = 2, @ValuationDate = '" & pardatValuationDate & "', @SECOrCCYWise = 'CCY', @AssetClass = '" & Replace(parstrAssetClass, "'", "''") & "', @OrderNo = " & parlngOrderNo & ""
+        ' with 'SEC'. Single quotes in the asset class are doubled, and the date goes in as
+        ' yyyyMMdd, which the server reads alike under any date format.
+        strSQLQuery = "Exec [dbo].[usp_GetDataForSecHoldingValuation_ALLETO] @HoldValUpdSourceID = 2, @ValuationDate = '" & pardatValuationDate.ToString("yyyyMMdd") & "', @SECOrCCYWise = 'CCY', @AssetClass = '" & Replace(parstrAssetClass, "'", "''") & "', @OrderNo = " & parlngOrderNo & ""
         rsetData = objDataAccess.GetTableBySQLQuery((strSQLQuery))
 
         ' Only the first row of the CCY-wise result is read below.
@@ -404,7 +404,7 @@ Partial Public Class clsCoreBankingIntegration
         End If
 
         ''Maintaining in our table tblSecHoldingValuation_ALLETO
-        strSQLQuery = "Exec [dbo].[usp_GetDataForSecHoldingValuation_ALLETO] @HoldValUpdSourceID = 2, @ValuationDate = '" & pardatValuationDate & "', @SECOrCCYWise = 'SEC', @AssetClass = '" & Replace(parstrAssetClass, "'", "''") & "', @OrderNo = " & parlngOrderNo & ""
+        strSQLQuery = "Exec [dbo].[usp_GetDataForSecHoldingValuation_ALLETO] @HoldValUpdSourceID = 2, @ValuationDate = '" & pardatValuationDate.ToString("yyyyMMdd") & "', @SECOrCCYWise = 'SEC', @AssetClass = '" & Replace(parstrAssetClass, "'", "''") & "', @OrderNo = " & parlngOrderNo & ""
         ' Reached only after success. The SEC-wise query's first row is inserted with source 2 and
         ' the external reference as the response ID. Client, currency, amount and security code
         ' values go in unquoted, so they must be numeric.
@@ -412,7 +412,7 @@ Partial Public Class clsCoreBankingIntegration
         With rsetData.Rows(0)
             strSQLQuery = "Insert Into [dbo].[tblSecHoldingValuation_ALLETO] ([shvSource], [shvDate], [shvJHClient1], [shvJHClient2], [shvJHClient3], " + _
             " [shvCurrencyCode], [shvValuationAmt], [shvAssetClass], [shvOrderNo], [shvResponseID], [shvSecurityCode], [shvJHClient4]) " + _
-            " Values (2, '" & pardatValuationDate & "', " & .Item("JH1ClientCode") & ", " & .Item("JH2ClientCode") & ", " & _
+            " Values (2, '" & pardatValuationDate.ToString("yyyyMMdd") & "', " & .Item("JH1ClientCode") & ", " & .Item("JH2ClientCode") & ", " & _
             " " & .Item("JH3ClientCode") & ", " & .Item("CurrencyCode") & ", " & .Item("ValueAmtCurr") & ", " & _
             " '" & Replace(parstrAssetClass, "'", "''") & "', " & parlngOrderNo & ", '" & Replace(strExternRefID, "'", "''") & "', " & .Item("SecurityCode") & ", " & .Item("JH4ClientCode") & ")"
             objDataAccess.ExecuteNonQuery(strSQLQuery)

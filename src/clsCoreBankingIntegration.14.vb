@@ -70,7 +70,7 @@ Partial Public Class clsCoreBankingIntegration
             ' Status and message are assigned before the exception is rethrown, so a caller that
             ' catches it still finds Failure in its ByRef arguments.
             parintIntegrationStatus = enuIntegrationStatus.Failure
-            parstrErrorMessage = "Core Banking - " & pstrInterface_Name & " Failed. Message From Core Banking: " & xData.GetElementsByTagName("ErrorDesc").Item(0).InnerText
+            parstrErrorMessage = "Core Banking - " & pstrInterface_Name & " Failed. " & ex.Message
             Throw ex
         End Try
     End Sub

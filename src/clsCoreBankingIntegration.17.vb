@@ -33,14 +33,14 @@ Partial Public Class clsCoreBankingIntegration
                                 ByRef parstrErrorMessage As String)
         ' Logs step 1 with the incoming arguments, pairing each label with the value at the
         ' same position.
-        LogRequest("DebitInstruction", 1, enuLogType.Parameter_Values, New String() {"parstrCustomerID", "parstrBankAccountNo", "strOrderNo", "strSettlemetDate", "strNarration", "strTxnCode", "parstrAccountNo", "parstrTxnCurr", "parstrTxnAmount", "parstrUserName", "parintIntegrationStatus", "parstrErrorMessage"}, New Object() {parstrCustomerID, parstrBankAccountNo, strOrderNo, strSettlemetDate, strNarration, strTxnCode, parstrTxnCurr, parstrTxnAmount, parstrUserName, parintIntegrationStatus, parstrErrorMessage})
+        LogRequest("DebitInstruction", 1, enuLogType.Parameter_Values, New String() {"parstrCustomerID", "parstrBankAccountNo", "strOrderNo", "strSettlemetDate", "strNarration", "strTxnCode", "parstrTxnCurr", "parstrTxnAmount", "parstrUserName", "parintIntegrationStatus", "parstrErrorMessage"}, New Object() {parstrCustomerID, parstrBankAccountNo, strOrderNo, strSettlemetDate, strNarration, strTxnCode, parstrTxnCurr, parstrTxnAmount, parstrUserName, parintIntegrationStatus, parstrErrorMessage})
 
         Dim lintRequestID As Integer = 0
         'Type = Dr or Cr
         Dim StrType As String = "Dr"
 
         ' The debit is sent over the AccountBalanceTransfer interface. If that interface is
-        ' unavailable, the method skips straight to the final Success assignment.
+        ' unavailable, the debit is Ignored, as the transfer is.
         If APIAvailable(intIntegrationType, IntegraIntegrationLib.clsIntMiddleware.Interface_Name.AccountBalanceTransfer) Then
             LogRequest("DebitInstruction", 2, enuLogType.Condition_Values, New String() {"APIAvailable", "intIntegrationType", "clsIntMiddleware.Interface_Name.AccountBalanceTransfer"}, New Object() {"True", intIntegrationType, IntegraIntegrationLib.clsIntMiddleware.Interface_Name.AccountBalanceTransfer})
 
@@ -97,10 +97,10 @@ Partial Public Class clsCoreBankingIntegration
                 Exit Sub
             End If
             parintIntegrationStatus = enuIntegrationStatus.Success
+        Else
+            parintIntegrationStatus = enuIntegrationStatus.Ignored
+            parstrErrorMessage = "API not available for Debit Instruction"
         End If
-        ' Reached both after a successful reply and when the API is unavailable, so the caller
-        ' receives Success in either case. Failure paths exit before this line.
-        parintIntegrationStatus = enuIntegrationStatus.Success
     End Sub
 #End Region
 #Region "Account Balance Transfer In Core Banking"
@@ -173,9 +173,8 @@ Partial Public Class clsCoreBankingIntegration
         If parintIntegrationStatus = enuIntegrationStatus.Success Then
             strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, strRequestHeader, strRequest, IntegraIntegrationLib.clsIntMiddleware.Interface_Name.AccountBalanceTransfer, lintRequestID)
 
-            ' Only a blank reply is treated as missing here; a "timeout" reply goes on to XML
-            ' parsing.
-            If Trim(strResponse) = "" Then
+            ' A blank reply or the text "timeout" counts as no response, as for the debit.
+            If Trim(strResponse) = "" Or strResponse.Trim.ToLower = "timeout" Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Core Banking - Response Not Received"
                 Exit Sub
@@ -269,8 +268,12 @@ Partial Public Class clsCoreBankingIntegration
             xResponse.LoadXml(strResponse)
             xData = xResponse.DocumentElement.Item("Data")
 
-            ' Status in the reply is not checked; whatever Data contains is handed back and
-            ' reported as Success.
+            ' Only an exact "S" succeeds; then whatever Data contains is handed back.
+            If xData.GetElementsByTagName("Status")(0).InnerText <> "S" Then
+                parintIntegrationStatus = enuIntegrationStatus.Failure
+                parstrErrorMessage = "Core Banking - Get Customer Details Message Failed. Message From Core Banking: " & xData.GetElementsByTagName("ErrorDesc")(0).InnerText
+                Exit Sub
+            End If
             strResponseXml = xData.InnerXml.ToString
             parstrResponseXml = strResponseXml
             parintIntegrationStatus = enuIntegrationStatus.Success

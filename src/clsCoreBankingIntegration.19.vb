@@ -159,7 +159,7 @@ Partial Public Class clsCoreBankingIntegration
                     outstrAcInstName = dataTable.Rows(0).Item("AcInstName").ToString
                     outstrAcInstAddr1 = dataTable.Rows(0).Item("AcInstAddr1").ToString
                     outstrAcInstAddr2 = dataTable.Rows(0).Item("AcInstAddr2").ToString
-                    outstrAcInstAddr3 = dataTable.Rows(0).Item("AcInstAddr2").ToString
+                    outstrAcInstAddr3 = dataTable.Rows(0).Item("AcInstAddr3").ToString
                     outstrAcInstClrgSys = dataTable.Rows(0).Item("AcInstClrgSys").ToString
                     outstrAcInstClrgCode = dataTable.Rows(0).Item("AcInstClrgCode").ToString
                     outstrThruThirdparty = dataTable.Rows(0).Item("ThruThirdparty").ToString

@@ -167,7 +167,7 @@ Partial Public Class clsCoreBankingIntegration
 
             ' An existing block reference means funds are already held. Amending needs both
             ' the amend API and core banking enabled for the account; otherwise the old hold
-            ' is released and a new one placed.
+            ' is released and, only once it is, a new one placed.
             If Not String.IsNullOrEmpty(strBlockRef) Then
                 If APIAvailable(intIntegrationType, enuCoreBankingInterfaces.CoreBankingInterface_FundBlockAmend) And IsCoreBankingIntegrationEnabledForBank(strAccNo) Then
                     ' The amend request identifies the hold by TransactionId and sends only
@@ -182,6 +182,7 @@ Partial Public Class clsCoreBankingIntegration
                 Else
                     ' Release Fund
                     Call ReleaseFund(parstrAssetClass, parlngOrderNo, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
+                    If parintIntegrationStatus <> enuIntegrationStatus.Success Then Return
 
                     ' Fund block
                     strRequest = "CustID" & strColumnSeparators & strClientUCC & strRowSeparators
@@ -195,7 +196,7 @@ Partial Public Class clsCoreBankingIntegration
                     strRequest &= "HoldExpiryDate" & strColumnSeparators & ""
 
                     ' The request is rebuilt after ReleaseFund because that call overwrites
-                    ' the shared strRequest, and its status is replaced by this block's
+                    ' the shared strRequest, and its Success is replaced by this block's
                     ' result.
                     intCurrentOrderAuthID = enuCoreBankingInterfaces.CoreBankingInterface_FundBlock
                 End If

@@ -250,6 +250,10 @@ Partial Public Class clsCoreBankingIntegration
                     parintIntegrationStatus = enuIntegrationStatus.Success
                 End If
 
+            Else
+                ' With an empty parameter no procedure runs and the result is Success, as for
+                ' the disbursement.
+                parintIntegrationStatus = enuIntegrationStatus.Success
             End If
 
             Exit Sub
@@ -568,6 +572,8 @@ Partial Public Class clsCoreBankingIntegration
         Dim lngIntegrationLogId As Integer
         Dim obj As Object
         Dim strKey As String = ""
+        ' The message of the last entry that failed; a failed entry fails the whole batch.
+        Dim strFailureMessage As String = ""
 
         ' Uses the same API code 15 as the single-loan overload.
         If APIAvailable(intIntegrationType, 15) = False Then
@@ -594,6 +600,8 @@ Partial Public Class clsCoreBankingIntegration
             ' mode.
             strRequest = obj.Value
             strKey = obj.Key
+            ' Each entry is logged with its own message only.
+            parstrErrorMessage = ""
 
             ' Strips a leading "key", so "key12345" becomes "12345"; a key without the prefix is
             ' used as it is. The stripped key is logged as the loan number.
@@ -645,10 +653,16 @@ Partial Public Class clsCoreBankingIntegration
                                                0, _
                                                "", _
                                                parstrErrorMessage)
+            If parintIntegrationStatus = enuIntegrationStatus.Failure Then strFailureMessage = parstrErrorMessage
 
         Loop
 
-        parintIntegrationStatus = enuIntegrationStatus.Success
+        If strFailureMessage = "" Then
+            parintIntegrationStatus = enuIntegrationStatus.Success
+        Else
+            parintIntegrationStatus = enuIntegrationStatus.Failure
+            parstrErrorMessage = strFailureMessage
+        End If
 
     End Sub
 

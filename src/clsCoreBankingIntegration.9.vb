@@ -160,8 +160,8 @@ Partial Public Class clsCoreBankingIntegration
             lngInvCurrencyCode = .Item("INVCurrencyCode")
             lngTransactionNo = .Item("TransactionNo")
 
-            ' Filled from the same INVCurrencyCode column as lngInvCurrencyCode, so the debit
-            ' leg's flow check compares a currency with itself.
+            ' The currency of the margin call amount; with cash collateral it is the repay
+            ' currency (set below).
             lngMarginCallCurrencyCode = .Item("INVCurrencyCode")
             ' RMMapCode becomes the staff name on the profit/loss leg; OrderNo is the key used
             ' when logging the result.
@@ -195,6 +195,7 @@ Partial Public Class clsCoreBankingIntegration
                 dblLoanRepayAmt = .Item("LoanRepayAmt")
                 dblSettMarginCallAmt = .Item("SettMarginCallAmt")
                 dblCCYExchRateForRepay = .Item("CCYExchRateForRepay")
+                lngMarginCallCurrencyCode = lngRepayCurrencyCode
 
                 ' Finds a bank account of type 'Cash Margin' that is linked to this client through
                 ' Dtl_CommonBank and held in the repayment currency; Top 1 keeps a single row when
@@ -350,7 +351,7 @@ Partial Public Class clsCoreBankingIntegration
             strReleaseCreditFacilityAccountNo = strMarginLoanAccntBankAccNo
             strReleaseCreditFacilityCurrencyCode = strMarginLoanAccntCurrShortName
 
-            ' The second flow compares the margin account currency with the investment currency
+            ' The second flow compares the margin account currency with the margin call currency
             ' and governs the credit leg.
             strFundTransferFlow = GetFundTransferFlow(lngRepayCurrencyCode, lngMarginCallCurrencyCode)
 

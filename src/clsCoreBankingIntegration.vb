@@ -212,10 +212,10 @@ Partial Public Class clsCoreBankingIntegration
         Dim decCurrencyConversionRate As Decimal = 0.0
 
         ' The codes are passed in reverse order, with the To code first and the From code
-        ' second. The date is today's date written as yyyy-MMM-dd, and the month abbreviation
-        ' comes from the current culture.
+        ' second. The date is today's date written as yyyy-MMM-dd with English month
+        ' abbreviations, whatever the current culture.
         strSQLQuery = "Select dbo.uspgetcurrencyrate(" & parintToCurrencyCode & ", " & _
-            parintFromCurrencyCode & ", '" & Now.Date.ToString("yyyy-MMM-dd") & "')"
+            parintFromCurrencyCode & ", '" & Now.Date.ToString("yyyy-MMM-dd", Globalization.CultureInfo.InvariantCulture) & "')"
 
         ' The scalar result is turned into Decimal with CDec.
         decCurrencyConversionRate = CDec(objDataAccess.ExecuteScalar(strSQLQuery))

@@ -28,10 +28,11 @@ Public Class BatchTests
 
     <Fact>
     Public Sub ProcessMessageGenerationRecordsTheChargeMessage()
-        Execute("insert into Hdr_ChargeMessage (BatchID, SenderReference, DebitAcNumber, PayingCurrency, PayingAmount, OurChargeCur, OurCharges, DebitCurrency, CreditCurrency, ModeOfInstruction) values (9002, 'SR1', '1001', 'USD', 100, 'USD', 2, 'USD', 'USD', 'SW'), (9003, 'SR2', '9009', 'USD', 100, 'USD', 2, 'USD', 'USD', 'SW')")
+        Execute("insert into Hdr_ChargeMessage (BatchID, SenderReference, DebitAcNumber, PayingCurrency, PayingAmount, OurChargeCur, OurCharges, DebitCurrency, CreditCurrency, ModeOfInstruction, AcInstAddr2, AcInstAddr3) values (9002, 'SR1', '1001', 'USD', 100, 'USD', 2, 'USD', 'USD', 'SW', 'Line 2', 'Line 3'), (9003, 'SR2', '9009', 'USD', 100, 'USD', 2, 'USD', 'USD', 'SW', '', '')")
         objIntegration.ProcessMessageGeneration("9002", "admin", intStatus, strError)
         Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
         Assert.Equal(100D, CDec(Execute("select PayingAmount from cbs.charge where SenderReference = 'SR1' and DebitAcNumber = '1001'")))
+        Assert.Contains("AcInstAddr3$#$Line 3", CStr(Execute("select Request from cbs.charge where SenderReference = 'SR1'")))
         objIntegration.ProcessMessageGeneration("9003", "admin", intStatus, strError)
         Assert.Equal("Core Banking - Message Generation Failed. Message From Core Banking: Account 9009 not found", strError)
     End Sub

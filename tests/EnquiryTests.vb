@@ -76,6 +76,9 @@ Public Class EnquiryTests
         objIntegration.GetCustomerDetails("C1", "admin", strXml, intStatus, strError)
         Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
         Assert.Contains("<customername>First Customer</customername>", strXml)
+        objIntegration.GetCustomerDetails("C9", "admin", strXml, intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Failure, intStatus)
+        Assert.EndsWith("Message From Core Banking: Customer not found", strError)
     End Sub
 
 End Class

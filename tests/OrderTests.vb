@@ -58,6 +58,17 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub ReplacingABlockStopsWhenItsReleaseFails()
+        Execute("delete from hdrMiddlewareInterface where Interfaceid = '21'")
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Execute("update Hdr_MFOrder set FundBlockRefNo = '999'")
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderAuthorization)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Failure, intStatus)
+        Assert.Equal(1, CInt(Execute("select count(*) from cbs.hold")))
+        Assert.Equal("999", CStr(Execute("select FundBlockRefNo from Hdr_MFOrder where OrderNo = 5001")))
+    End Sub
+
+    <Fact>
     Public Sub FundBlockIsSkippedForRedemptionsAndUnauthorizedOrders()
         Execute("insert into Dtl_OrderAuthStatusLog (AssetClass, OrderNo, AuthTypeID, AuthStatus) values ('MF', 5001, 1, 'P')")
         Process(clsCoreBankingIntegration.enuOrderStage.OrderAuthorization)
@@ -102,6 +113,56 @@ Public Class OrderTests
         Assert.Equal(0D, CDec(Execute("select Balance from cbs.account where AccountNo = '4004'")))
         Assert.Equal(300D, CDec(Execute("select Balance from cbs.account where AccountNo = '5005'")))
         Assert.Equal("22,23,24,25,26", CStr(Execute("select string_agg(InterfaceID::text, ',' order by InterfaceID) from Dtl_CoreBankingOrderIntgLog where OrderStageID = 7")))
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmationIntoAForeignInvestmentAccountCreditsTheSettlementAccountBesideTheBalancingLeg()
+        ' INV 2002 in EUR: the debit is 330 in base, the settlement credit 300, a balancing leg 30.
+        Execute("update Hdr_MFOrder set IsExchangeBasedOrder = 1, INVBankAccountNo = '2002'")
+        Process(clsCoreBankingIntegration.enuOrderStage.PlaceOrder)
+        Process(clsCoreBankingIntegration.enuOrderStage.OrderConfirmation)
+        Assert.Equal(300D, CDec(Execute("select Balance from cbs.account where AccountNo = '5005'")))
+        Assert.Equal(30D, CDec(Execute("select Amount from cbs.entry where AccountNo is null and InterfaceID = 24")))
+    End Sub
+
+    <Fact>
+    Public Sub ValuationDateIsKeptUnderADayFirstCulture()
+        Execute("update Hdr_MFOrder set IsExchangeBasedOrder = 1; insert into hdrMiddlewareInterface values (1, '22', 1); insert into HIST_ProcessLog values (1366, '2026-12-27', 'Y')")
+        Dim objCulture As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Dim objIntegrationAfterEOD As New clsCoreBankingIntegration(1, objConnection.CreateCommand())
+            objIntegrationAfterEOD.ProcessOrderInCoreBanking("MF", 5001, clsCoreBankingIntegration.enuOrderStage.PlaceOrder, 0, 0, "admin", intStatus, strError)
+            objIntegrationAfterEOD.ProcessOrderInCoreBanking("MF", 5001, clsCoreBankingIntegration.enuOrderStage.OrderConfirmation, 0, 0, "admin", intStatus, strError)
+        Finally
+            Globalization.CultureInfo.CurrentCulture = objCulture
+        End Try
+        Assert.Equal(New Date(2026, 12, 28), CDate(Execute("select shvDate from tblSecHoldingValuation_ALLETO where shvOrderNo = 5001")))
+    End Sub
+
+    <Fact>
+    Public Sub CashCollateralRepaymentInAForeignRepayCurrencyDebitsItsBaseValue()
+        ' 100 EUR repaid and 50 EUR margin call at 1.1 take 110 and 55 from the USD INV account.
+        Execute("update cbs.account set Balance = 500 where AccountNo = '4004';" &
+            "insert into Hdr_CommonBank values (11, 'Margin', '6006', 2, 1, 'Cash Margin'); insert into Dtl_CommonBank values (11, 1);" &
+            "insert into cbs.account values ('6006', 'C1', 'EUR', 0);" &
+            "insert into Hdr_CreditFacilitySett (HeaderID, AssetClass, OrderNo, TransactionNo, AccountCode, ClientUCCCode, INVBankAccountNo, SOFBankAccountNo, ProceedType, ReceiptDate) values (31, 'MF', 5001, 5001, 1, 'C1', '4004', '1001', 'Sale', '2026-12-24');" &
+            "insert into Dtl_CreditFacilitySett (DetailID, HeaderID, CoreBankingLoanNo, CashCollateral, LoanRepayAmt, TotalSettAmt, SettMarginCallAmt, SettlementType, RepayAccountNo, LoanMaturitydate, LoanType, CCYExchRateForRepay) values (32, 31, '900', 1, 100, 150, 50, 'Full', '2002', '2027-12-28', 'Margin', 1.1)")
+        objIntegration.ProcessOrderInCoreBanking("MF", 5001, clsCoreBankingIntegration.enuOrderStage.RedemptionProceedsSettlement, 31, 0, "admin", intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
+        Assert.Equal(335D, CDec(Execute("select Balance from cbs.account where AccountNo = '4004'")))
+    End Sub
+
+    <Fact>
+    Public Sub RedemptionProceedsSettlementFailsWhenOneLoanRepaymentFails()
+        Execute("update cbs.account set Balance = 500 where AccountNo = '4004';" &
+            "insert into cbs.loan (LoanNo, CustomerID, Currency, Principal, Outstanding, DisbursementAccountNo, RepayAccountNo) values (900, 'C1', 'USD', 200, 200, '4004', '1001');" &
+            "insert into Hdr_CreditFacilitySett (HeaderID, AssetClass, OrderNo, TransactionNo, AccountCode, ClientUCCCode, INVBankAccountNo, SOFBankAccountNo, ProceedType, ReceiptDate) values (31, 'MF', 5001, 5001, 1, 'C1', '4004', '1001', 'Sale', '2026-12-24');" &
+            "insert into Dtl_CreditFacilitySett (DetailID, HeaderID, CoreBankingLoanNo, LoanRepayAmt, TotalSettAmt, SettlementType, RepayAccountNo, LoanMaturitydate, LoanType) values (32, 31, '900', 200, 200, 'Full', '1001', '2027-12-28', 'Leverage'), (33, 31, '999', 50, 50, 'Full', '1001', '2027-12-28', 'Leverage')")
+        objIntegration.ProcessOrderInCoreBanking("MF", 5001, clsCoreBankingIntegration.enuOrderStage.RedemptionProceedsSettlement, 31, 0, "admin", intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Failure, intStatus)
+        Assert.Equal("Core Banking - Loan Prepayment Message Failed. Message From Core Banking: Loan 999 not found", strError)
+        Assert.Equal(0D, CDec(Execute("select Outstanding from cbs.loan where LoanNo = 900")))
     End Sub
 
     <Fact>

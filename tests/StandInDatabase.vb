@@ -25,13 +25,13 @@ Public Module StandInDatabase
     ' account 4004, settled to 5005. Logs and orders start empty.
     Public Sub SeedLedger()
         Execute("delete from cbs.entry; delete from cbs.hold; delete from cbs.loan; delete from cbs.charge; delete from Dtl_CreditFacilitySett; delete from Hdr_CreditFacilitySett; delete from cbs.valuation; delete from tblSecHoldingValuation_ALLETO; delete from Hdr_FundTransfer; delete from Hdr_ChargeMessage; delete from TblSIPCalendar; delete from Dtl_CouponMaturitySett; delete from Hdr_WealthManagerBookLedger; delete from VantageLoan; delete from TblLeverageOrderDetails; delete from Hdr_Parameter; delete from cbs.account; delete from cbs.rate; delete from cbs.customer; delete from cbs.request;" &
-            "delete from Hdr_CommonBank; delete from Hdr_MFOrder; delete from Dtl_Bill; delete from Hdr_BondGSecOrder; delete from Dtl_OrderAuthStatusLog; delete from TblOrderBankAccount; delete from Hdr_CoreBankingOrderIntgLog; delete from Dtl_CoreBankingOrderIntgLog; delete from Hdr_Currency; delete from Hdr_User; delete from hdrMiddlewareInterface;" &
+            "delete from Hdr_CommonBank; delete from Dtl_CommonBank; delete from HIST_ProcessLog; delete from CurrencyRate; delete from Hdr_MFOrder; delete from Dtl_Bill; delete from Hdr_BondGSecOrder; delete from Dtl_OrderAuthStatusLog; delete from TblOrderBankAccount; delete from Hdr_CoreBankingOrderIntgLog; delete from Dtl_CoreBankingOrderIntgLog; delete from Hdr_Currency; delete from Hdr_User; delete from hdrMiddlewareInterface;" &
             "insert into Hdr_Currency values (1, 'USD', 2), (2, 'EUR', 2), (3, 'JPY', 0);" &
             "insert into Hdr_User values ('admin', 1);" &
             "insert into Hdr_CommonBank values (10, 'Bank', '1001', 1, 1), (10, 'Bank', '2002', 2, 1), (10, 'Bank', '3003', 1, 0), (10, 'Bank', '9009', 1, 1), (10, 'Bank', '4004', 1, 1), (10, 'Bank', '5005', 1, 1);" &
             "insert into hdrMiddlewareInterface values (1, '1', 1), (1, '2', 1), (1, '3', 1), (1, '4', 1), (1, '8', 1), (1, '11', 1), (1, '15', 1), (1, '7', 1), (1, '20', 1), (1, '21', 1), (1, '23', 1), (1, '24', 1), (1, '25', 1), (1, '26', 1);" &
             "insert into cbs.account values ('1001', 'C1', 'USD', 1000.50), ('2002', 'C2', 'EUR', 200), ('3003', 'C3', 'USD', 300), ('4004', 'C1', 'USD', 0), ('5005', 'BANK', 'USD', 0);" &
-            "insert into cbs.rate values ('EUR', 'USD', 1.1);" &
+            "insert into cbs.rate values ('EUR', 'USD', 1.1); insert into CurrencyRate values (2, 1, '2026-01-01', 1.1);" &
             "insert into cbs.customer values ('C1', 'First Customer', '1 Main Street', 'c1@example.com', '555-0101');" &
             "insert into TblOrderBankAccount values (1, 1);" &
             "insert into Hdr_MFOrder (OrderNo, AccountCode, ClientUCCCode, TransactionType, SOFBankAccountNo, INVBankAccountNo, SETBankAccountNo, OrderEquityPortionAmt, TransactionEquityPortionAmt, TransactionAmt, SettlementDate) values (5001, 1, 'C1', 'Purchase', '1001', '4004', '5005', 300, 300, 300, '2026-12-28')")

@@ -21,6 +21,14 @@ Public Class TransferTests
     End Sub
 
     <Fact>
+    Public Sub DebitInstructionWithoutTheTransferInterfaceIsIgnored()
+        Execute("update hdrMiddlewareInterface set IsActive = 0 where Interfaceid = '4'")
+        objIntegration.DebitInstruction("C1", "1001", "5001", "2026-12-24", "Fees", "263", "USD", "100.25", "admin", intStatus, strError)
+        Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Ignored, intStatus)
+        Assert.Equal(1000.5D, Balance("1001"))
+    End Sub
+
+    <Fact>
     Public Sub AccountBalanceTransferMovesTheAmount()
         objIntegration.AccountBalanceTransferInCoreBanking("MF", 5001, clsCoreBankingIntegration.enuOrderStage.OrderConfirmation, "C1", "1001", "4004", "Transfer", 400.5D, 1, 1D, "admin", intStatus, strError)
         Assert.Equal(clsCoreBankingIntegration.enuIntegrationStatus.Success, intStatus)
