@@ -258,7 +258,7 @@ Partial Public Class clsCoreBankingIntegration
         strCrDrFlag = "Cr"
         ' Exactly one leg in each request carries the additional-credit flag: this credit when the
         ' legs net to zero, otherwise the profit/loss leg below.
-        If CDec(Math.Abs(decFundBalance)) = 0 Then
+        If Math.Abs(decFundBalance) = 0 Then
             blnAdditionalCredit = True
         Else
             blnAdditionalCredit = False
@@ -267,7 +267,7 @@ Partial Public Class clsCoreBankingIntegration
         strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, strActualExchangeAmt, strbaseamount, strConversionRate, strModeOfPayment, strTransactionRemarks, strBankNarration, strBeneficiaryName, strSubNarration, strCrDrFlag, blnAdditionalCredit)
 
         'PnL
-        If CDec(Math.Abs(decFundBalance)) > 0 Then
+        If Math.Abs(decFundBalance) > 0 Then
 
             ' A nonzero balance is booked in base currency for its absolute value; the -1.50
             ' example posts 1.50 as Cr, while a positive balance posts Dr.
@@ -543,7 +543,7 @@ Partial Public Class clsCoreBankingIntegration
         strBeneficiaryName = ""
         strSubNarration = ""
         strCrDrFlag = "Cr"
-        If CDec(Math.Abs(decFundBalance)) = 0 Then
+        If Math.Abs(decFundBalance) = 0 Then
             blnAdditionalCredit = True
         Else
             blnAdditionalCredit = False
@@ -554,7 +554,7 @@ Partial Public Class clsCoreBankingIntegration
         ' The profit/loss leg mirrors the corporate-action one: the absolute balance in base
         ' currency, Cr when negative and Dr when positive, with remarks ending in the SIP order
         ' number.
-        If CDec(Math.Abs(decFundBalance)) > 0 Then
+        If Math.Abs(decFundBalance) > 0 Then
 
             intCaseOfDebit = GetCurrencyDecimal(intBaseCurrencyCode)
             strActualExchangeAmt = Math.Round(Math.Abs(decFundBalance), intCaseOfDebit, MidpointRounding.AwayFromZero)

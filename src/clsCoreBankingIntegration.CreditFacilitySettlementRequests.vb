@@ -8,8 +8,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports IntegraIntegrationLib.IntegraIntegrationLib
-
 Partial Public Class clsCoreBankingIntegration
 
 #Region "Global Variables"

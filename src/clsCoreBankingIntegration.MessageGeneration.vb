@@ -326,7 +326,7 @@ Partial Public Class clsCoreBankingIntegration
 
                     ' Item("Data") returns the first child element of the root named Data, or
                     ' Nothing if there is none.
-                    xData = CType(xResponse.DocumentElement.Item("Data"), XmlElement)
+                    xData = xResponse.DocumentElement.Item("Data")
                     ' This path matches only when the root element is
                     ' INT_Response_SetChargeMessageGeneration; any other root name or a missing
                     ' Status gives Nothing and falls to the failure branch below.

@@ -47,7 +47,7 @@ Partial Public Class clsCoreBankingIntegration
             xResponse.LoadXml(strResponse)
             ' Status, TransactionId and ErrorDesc are all read by tag name under this Data
             ' element, and only the first match of each is used.
-            xData = CType(xResponse.DocumentElement.Item("Data"), XmlElement)
+            xData = xResponse.DocumentElement.Item("Data")
 
 
             ' Only the exact value "S" counts as success. Any other value, including a lowercase

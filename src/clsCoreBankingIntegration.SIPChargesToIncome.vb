@@ -11,7 +11,7 @@ Option Explicit On
 
 Imports System.Xml
 Imports System.Data.SqlClient
-Imports IntfArr = IntegraIntegrationLib.clsIntMiddleware.Interface_Name
+Imports IntegraIntegrationLib.clsIntMiddleware
 Imports System.Globalization
 
 Partial Public Class clsCoreBankingIntegration
@@ -405,7 +405,7 @@ Partial Public Class clsCoreBankingIntegration
         strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, _
                                                                     strRequestHeader, _
                                                                     strRequest, _
-                                                                    IntfArr.FundTransferAPI, _
+                                                                    Interface_Name.FundTransferAPI, _
                                                                     intInterfaceStatus)
 
         ' VB's Trim returns an empty string for Nothing, so a missing reply and a blank reply both
@@ -438,7 +438,7 @@ Partial Public Class clsCoreBankingIntegration
         strFTRefNo = xData.GetElementsByTagName("RefNo").Item(0).InnerText
         ' Only the success path reaches this call. It logs the reference against the "SIP" stage,
         ' the header ID and the SIP charges order stage for the fund-transfer interface.
-        MaintainCoreBankingOrderIntgLogDtl(strOrderstage, lngOrderID, enuOrderStage.SIPCharges, IntfArr.FundTransferAPI, False, Nothing, intInterfaceStatus, strFTRefNo, False, 0, "", "")
+        MaintainCoreBankingOrderIntgLogDtl(strOrderstage, lngOrderID, enuOrderStage.SIPCharges, Interface_Name.FundTransferAPI, False, Nothing, intInterfaceStatus, strFTRefNo, False, 0, "", "")
 
     End Sub
 
