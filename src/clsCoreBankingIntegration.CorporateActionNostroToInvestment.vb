@@ -63,18 +63,18 @@ Partial Public Class clsCoreBankingIntegration
                                                                           ByRef parstrErrorMessage As String)
 
         Dim decFundTransferTxnAmt As Decimal
-        Dim decCreditAmount As Decimal
-        Dim decDebitAmount As Decimal
+        Dim decFundBalance As Decimal
+        Dim decConversionRate As Decimal
         Dim intTxnCurrDecimal As Integer
         Dim intSetCurrencyCode As Integer
         Dim intInvCurrencyCode As Integer
-        Dim intTransactionNo As Long
+        Dim lngTransactionNo As Long
         Dim strBaseCurrencyShortName As String
-        Dim strMaturityDate As String
+        Dim strBookingDate As String
         Dim strSetCurrShortName As String
         Dim strINVCurrShortName As String
         Dim strOrderNo As String
-        Dim strCrDrRelatedTransactionCode As String
+        Dim strTransactionCode As String
         Dim strTxnAmt As String
         Dim strTxnAmtFCY As String
         Dim strExchangeRate As String
@@ -86,22 +86,22 @@ Partial Public Class clsCoreBankingIntegration
         Dim strAccountOfficer As String
         Dim strProductCategory As String
         Dim blnIsLastRow As Boolean
-        Dim strPLCode As String
-        Dim lngFundTransferFlow As String
+        Dim strRMMapCode As String
+        Dim strFundTransferFlow As String
         Dim strCustID As String
         Dim strSettlementDate As String
         Dim strTxnCode As String
         Dim strUniqueRefNo As String
         Dim intBaseCurrencyCode As Integer
         Dim intSecCurrencyCode As Integer
-        Dim intRetryCount As Integer
+        Dim intRequestID As Integer
         Dim rowSetDtl As DataRow
 
         strCustID = String.Empty
         strSettlementDate = String.Empty
         strTxnCode = String.Empty
         strOrderNo = String.Empty
-        strMaturityDate = String.Empty
+        strBookingDate = String.Empty
         strTxnAmt = String.Empty
         strTxnAmtFCY = String.Empty
         strUniqueRefNo = String.Empty
@@ -112,20 +112,20 @@ Partial Public Class clsCoreBankingIntegration
         intSetCurrencyCode = 0
         intInvCurrencyCode = 0
         strExchangeRate = String.Empty
-        strCrDrRelatedTransactionCode = String.Empty
+        strTransactionCode = String.Empty
         strNarration = String.Empty
         strPLCategory = String.Empty
         strAccountOfficer = String.Empty
         strProductCategory = String.Empty
         strType = String.Empty
         blnIsLastRow = False
-        strPLCode = String.Empty
+        strRMMapCode = String.Empty
         decFundTransferTxnAmt = 0
-        intTransactionNo = 0
+        lngTransactionNo = 0
         intTxnCurrDecimal = 2
-        lngFundTransferFlow = String.Empty
-        decCreditAmount = 0
-        decDebitAmount = 0
+        strFundTransferFlow = String.Empty
+        decFundBalance = 0
+        decConversionRate = 0
         ' The base currency is the reference for the rates and for the profit-and-loss leg's
         ' currency and decimals.
         intBaseCurrencyCode = GetBaseCurrencyCode()
@@ -144,17 +144,17 @@ Partial Public Class clsCoreBankingIntegration
             strINVCurrShortName = rowSetDtl.Item("INVCurrencyShortName")
             intSetCurrencyCode = rowSetDtl.Item("SETCurrencyCode")
             intInvCurrencyCode = rowSetDtl.Item("INVCurrencyCode")
-            intTransactionNo = rowSetDtl.Item("TransactionNo")
+            lngTransactionNo = rowSetDtl.Item("TransactionNo")
             intSecCurrencyCode = rowSetDtl.Item("SECCurrencyCode")
-            strPLCode = rowSetDtl.Item("RMMapCode")
+            strRMMapCode = rowSetDtl.Item("RMMapCode")
 
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
 
             ' Order number and transaction code are the same text. For example, asset class
             ' "EQ", type "DIV" and transaction 123 give "EQDIV123".
-            strOrderNo = parstrAssetClass & parstrCAType & intTransactionNo
-            strTxnCode = parstrAssetClass & parstrCAType & intTransactionNo
-            strMaturityDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
+            strOrderNo = parstrAssetClass & parstrCAType & lngTransactionNo
+            strTxnCode = parstrAssetClass & parstrCAType & lngTransactionNo
+            strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
             ' Header pairs come before any CrDr block, each ended by the header-level row
             ' separator.
@@ -162,59 +162,59 @@ Partial Public Class clsCoreBankingIntegration
             strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
             strRequest = strRequest & "settlementdate" & strColumnSeparators & strSettlementDate & strRowSeparators
             strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
-            strRequest = strRequest & "BookingDate" & strColumnSeparators & strMaturityDate & strRowSeparators
+            strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
 
             ' ########## Deduct fund from Nostro (Settlement Bank) Account ##########
-            lngFundTransferFlow = GetFundTransferFlow(intSetCurrencyCode, intSecCurrencyCode)
+            strFundTransferFlow = GetFundTransferFlow(intSetCurrencyCode, intSecCurrencyCode)
             ' The debit leg's flow comes from the settlement currency against the security
             ' currency. Either stop label ends the method before any request is sent.
-            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
             End If
-            ' Rounding uses the settlement currency's decimals. decDebitAmount holds the
-            ' settlement-to-base conversion rate, despite its name.
+            ' Rounding uses the settlement currency's decimals, and decConversionRate holds the
+            ' settlement-to-base conversion rate.
             intTxnCurrDecimal = GetCurrencyDecimal(intSetCurrencyCode)
-            decDebitAmount = GetCurrencyConversionRate(intSetCurrencyCode, intBaseCurrencyCode)
+            decConversionRate = GetCurrencyConversionRate(intSetCurrencyCode, intBaseCurrencyCode)
 
-            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
                 ' Math.Round returns a Decimal, which is implicitly converted to text here;
                 ' the same happens for the FCY amount and rate below.
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 ' For example, amount 1000 at rate 4 with 2 decimals gives TxnAmt 1000 and
                 ' TxnAmtFCY 250.
-                strTxnAmtFCY = Math.Round(decFundTransferTxnAmt / decDebitAmount, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = decDebitAmount
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-                strTxnAmt = Math.Round(decFundTransferTxnAmt * decDebitAmount, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decFundTransferTxnAmt / decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decConversionRate
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+                strTxnAmt = Math.Round(decFundTransferTxnAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
                 ' For example, amount 1000.005 at rate 1.25 with 2 decimals gives TxnAmt
                 ' 1250.01 (from 1250.00625) and TxnAmtFCY 1000.01, because midpoints round
                 ' away from zero.
-                strTxnAmt = Math.Round(decFundTransferTxnAmt * decDebitAmount, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmt = Math.Round(decFundTransferTxnAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = decDebitAmount
+                strExchangeRate = decConversionRate
             End If
 
             ' Starts the running balance as minus the debit leg's TxnAmt, so the credit leg
             ' can be netted against it.
-            decCreditAmount = Decimal.Parse(strTxnAmt) * (-1)
+            decFundBalance = Decimal.Parse(strTxnAmt) * (-1)
 
             ' The transaction code is passed through to the core as a literal; the credit and
             ' balancing legs use their own literals.
-            strCrDrRelatedTransactionCode = "601"
-            strNarration = UCase(parstrCAType) & " " & intTransactionNo
+            strTransactionCode = "601"
+            strNarration = UCase(parstrCAType) & " " & lngTransactionNo
             strPLCategory = ""
             strAccountOfficer = ""
             strProductCategory = ""
@@ -222,87 +222,87 @@ Partial Public Class clsCoreBankingIntegration
             ' The debit leg is never last, because a credit leg always follows.
             blnIsLastRow = False
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strNostroAccountNo, strSetCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strCrDrRelatedTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strNostroAccountNo, strSetCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
 
             ' ########## Credit fund into Investment Account ##########
-            lngFundTransferFlow = GetFundTransferFlow(intInvCurrencyCode, intSecCurrencyCode)
+            strFundTransferFlow = GetFundTransferFlow(intInvCurrencyCode, intSecCurrencyCode)
             ' The credit leg repeats the same checks and branches, but takes its flow,
             ' decimals and rate from the investment currency.
-            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
             End If
             intTxnCurrDecimal = GetCurrencyDecimal(intInvCurrencyCode)
-            decDebitAmount = GetCurrencyConversionRate(intInvCurrencyCode, intBaseCurrencyCode)
+            decConversionRate = GetCurrencyConversionRate(intInvCurrencyCode, intBaseCurrencyCode)
 
-            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decFundTransferTxnAmt / decDebitAmount, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = decDebitAmount
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-                strTxnAmt = Math.Round(decFundTransferTxnAmt * decDebitAmount, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decFundTransferTxnAmt / decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decConversionRate
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+                strTxnAmt = Math.Round(decFundTransferTxnAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                strTxnAmt = Math.Round(decFundTransferTxnAmt * decDebitAmount, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+                strTxnAmt = Math.Round(decFundTransferTxnAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = decDebitAmount
+                strExchangeRate = decConversionRate
             End If
 
             ' This is the credit TxnAmt minus the debit TxnAmt. For example, a debit of
             ' 1250.01 and a credit of 1250.00 leave -0.01.
-            decCreditAmount = decCreditAmount + Decimal.Parse(strTxnAmt)
+            decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
 
-            strCrDrRelatedTransactionCode = "602"
-            strNarration = UCase(parstrCAType) & " " & intTransactionNo
+            strTransactionCode = "602"
+            strNarration = UCase(parstrCAType) & " " & lngTransactionNo
             strPLCategory = ""
             strAccountOfficer = ""
             strProductCategory = ""
             strType = "Cr"
             ' When the legs net to zero, no balancing leg follows, so the credit block must be
             ' the last one.
-            If Math.Abs(decCreditAmount) = 0 Then
+            If Math.Abs(decFundBalance) = 0 Then
                 blnIsLastRow = True
             Else
                 blnIsLastRow = False
             End If
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVAccountNo, strINVCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strCrDrRelatedTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVAccountNo, strINVCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
             ' ########## Credit PL into pool code if the currency after the debit and credit is not balanced in base currency ###########
-            If Math.Abs(decCreditAmount) > 0 Then
+            If Math.Abs(decFundBalance) > 0 Then
                 ' The balancing leg is rounded to the base currency's decimals and posted in
                 ' the base currency.
                 intTxnCurrDecimal = GetCurrencyDecimal(intBaseCurrencyCode)
                 ' The absolute value is sent; the direction goes into the Type field below. In
                 ' the example above, 0.01 is sent.
-                strTxnAmt = Math.Round(Math.Abs(decCreditAmount), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
 
-                strCrDrRelatedTransactionCode = "263"
+                strTransactionCode = "263"
                 ' For example, customer "C1" with "EQDIV123" gives the narration "C1-CCY
                 ' PL-EQDIV123".
-                strNarration = strCustID & "-CCY PL-" & parstrAssetClass & parstrCAType & intTransactionNo
+                strNarration = strCustID & "-CCY PL-" & parstrAssetClass & parstrCAType & lngTransactionNo
                 ' The PL category is passed as a literal, and the account officer field
                 ' carries the row's RMMapCode.
                 strPLCategory = "53004"
-                strAccountOfficer = strPLCode
+                strAccountOfficer = strRMMapCode
                 strProductCategory = ""
 
                 ' A negative balance means the debit exceeded the credit, so the difference is
                 ' credited; a positive balance is debited.
-                If decCreditAmount < 0 Then
+                If decFundBalance < 0 Then
                     strType = "Cr"
                 Else
                     strType = "Dr"
@@ -312,13 +312,12 @@ Partial Public Class clsCoreBankingIntegration
 
                 ' The account number is sent empty; this leg is identified by its PL category
                 ' and account officer instead.
-                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strCrDrRelatedTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             End If
 
-            ' The retry count is reset for this posting and passed both to the request call
-            ' and to the log entry.
-            intRetryCount = 0
-            strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, strRequestHeader, strRequest, clsIntMiddleware.Interface_Name.FundTransfer, intRetryCount)
+            ' The request call fills intRequestID, which the log entry then records.
+            intRequestID = 0
+            strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, strRequestHeader, strRequest, clsIntMiddleware.Interface_Name.FundTransfer, intRequestID)
 
             ' A blank or whitespace-only reply counts as failure, and nothing is logged.
             If Trim(strResponse) = "" Then
@@ -347,7 +346,7 @@ Partial Public Class clsCoreBankingIntegration
                 ' The bank's RefNo is logged against the transaction number passed in, not the
                 ' one read from the table row.
                 strUniqueRefNo = xData.GetElementsByTagName("RefNo")(0).InnerText
-                MaintainCoreBankingOrderIntgLogDtl(parstrCAType, parlngTransactionNo, enuOrderStage.CorporateActionSettlement, clsIntMiddleware.Interface_Name.FundTransfer, False, VantageIntegrationInterface.CBS, intRetryCount, strUniqueRefNo, False, 0, "", "")
+                MaintainCoreBankingOrderIntgLogDtl(parstrCAType, parlngTransactionNo, enuOrderStage.CorporateActionSettlement, clsIntMiddleware.Interface_Name.FundTransfer, False, VantageIntegrationInterface.CBS, intRequestID, strUniqueRefNo, False, 0, "", "")
             End If
             ' Only the row reference is cleared; the request and reply fields keep this call's
             ' values until the next call.
