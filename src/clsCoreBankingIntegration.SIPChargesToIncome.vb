@@ -21,8 +21,8 @@ Partial Public Class clsCoreBankingIntegration
                                                                  ByVal parstrUserName As String, _
                                                                  ByRef parintIntegrationStatus As enuIntegrationStatus, _
                                                                  ByRef parstrErrorMessage As String)
-        Dim blnFxsaleauthorize As Boolean
-        Dim decForeignCurConversionRate As Decimal
+        Dim blnIsLastRow As Boolean
+        Dim decConversionRate As Decimal
         Dim decNetAmount As Decimal
         Dim decUpfrontFeesAmount As Decimal
         Dim dtSIPDtls As DataTable = Nothing
@@ -31,51 +31,49 @@ Partial Public Class clsCoreBankingIntegration
         Dim intCurrencyDecimal As Integer
         Dim intINVCurrencyCode As Integer
         Dim intInvestmentBankCurrencyCode As Integer
-        Dim lngOrderstageID As Long
         Dim lngOrderID As Long
-        Dim lngOrderNo As Long
-        Dim strAccountNo As String
-        Dim strOrderstage As String
+        Dim strAccountOfficer As String
+        Dim strAccountType As String
         Dim strBaseCurrencyShortName As String
         Dim strBookingDate As String
-        Dim strIncomeCostCenter As String
-        Dim strIncomeBankCurrencyCode As String
+        Dim strIncomeBankAccountNo As String
+        Dim strIncomeCurrencyShortName As String
         Dim strCustomerID As String = String.Empty
         Dim strINVBankAccountNo As String
         Dim strINVCurrencyShortName As String
-        Dim strINVCurrencyConRate As String
+        Dim strExchangeRate As String
         Dim strTransactionFlow As String
-        Dim strINVTxnNarration As String
-        Dim strOrderNumber As String = String.Empty
-        Dim strPLAccountNo As String
-        Dim strAnalysisCode As String
+        Dim strNarration As String
+        Dim strOrderNo As String = String.Empty
+        Dim strPLCategory As String
+        Dim strProductCategory As String
         Dim strRMMapCode As String
         Dim strSIDate As String = String.Empty
-        Dim strINVCurrencyConversionRate As String
-        Dim strINVFlatAmount As String
-        Dim strChargeCode As String
+        Dim strTxnAmtFCY As String
+        Dim strTxnAmt As String
+        Dim strTransactionCode As String
         Dim strFTRefNo As String
-        Dim strOSCode As String = String.Empty
+        Dim strTxnCode As String = String.Empty
 
         'Initializing variables
         strBookingDate = String.Empty
-        strINVFlatAmount = String.Empty
-        strINVCurrencyConversionRate = String.Empty
+        strTxnAmt = String.Empty
+        strTxnAmtFCY = String.Empty
         strFTRefNo = String.Empty
         strINVBankAccountNo = String.Empty
-        strIncomeCostCenter = String.Empty
+        strIncomeBankAccountNo = String.Empty
         strINVCurrencyShortName = String.Empty
-        strIncomeBankCurrencyCode = String.Empty
+        strIncomeCurrencyShortName = String.Empty
         intINVCurrencyCode = 0
         intIncomeBankCurrencyCode = 0
-        strINVCurrencyConRate = String.Empty
-        strChargeCode = String.Empty
-        strINVTxnNarration = String.Empty
-        strPLAccountNo = String.Empty
-        strAccountNo = String.Empty
-        strAnalysisCode = String.Empty
-        Dim strInvCrDrIndicator As String = String.Empty
-        blnFxsaleauthorize = False
+        strExchangeRate = String.Empty
+        strTransactionCode = String.Empty
+        strNarration = String.Empty
+        strPLCategory = String.Empty
+        strAccountOfficer = String.Empty
+        strProductCategory = String.Empty
+        Dim strType As String = String.Empty
+        blnIsLastRow = False
         strRMMapCode = String.Empty
         ' Assigning Nothing to a Decimal gives 0, so the fee and the net amount start at zero.
         decUpfrontFeesAmount = Nothing
@@ -84,15 +82,13 @@ Partial Public Class clsCoreBankingIntegration
         intCurrencyDecimal = 2
         strTransactionFlow = String.Empty
         decNetAmount = Nothing
-        decForeignCurConversionRate = Nothing
+        decConversionRate = Nothing
 
         intBaseCurrencyCode = GetBaseCurrencyCode()
         strBaseCurrencyShortName = GetBaseCurrencyShortName()
         intInvestmentBankCurrencyCode = 0
         lngOrderID = 0
-        lngOrderstageID = 0
-        lngOrderNo = 0
-        strOrderstage = String.Empty
+        strAccountType = String.Empty
 
         ' The calendar ID is a Long joined into the call text, so only digits reach the procedure.
         ' Mode 'S' with a NULL date selects by calendar ID.
@@ -128,9 +124,8 @@ Partial Public Class clsCoreBankingIntegration
                 'Getting RMMapCode
                 strRMMapCode = .Item("RMMapCode")
 
-                ' Order number and order ID both take the calendar header ID. The ID is later used
+                ' The order ID takes the calendar header ID. It is later used
                 ' to build the order number, the transaction code, the narrations and the log key.
-                lngOrderNo = .Item("siphdrcalid")
                 lngOrderID = .Item("siphdrcalid")
 
             End With
@@ -141,7 +136,7 @@ Partial Public Class clsCoreBankingIntegration
             Exit Sub
         End If
 
-        strOrderstage = "SIP"
+        strAccountType = "SIP"
 
         Dim dtLedgerAccounts As DataTable = Nothing
         strSQLQuery = "Exec [dbo].[usp_GetLedgerAccountsOfWealthManagerBook]"
@@ -151,8 +146,8 @@ Partial Public Class clsCoreBankingIntegration
 
         'Getting Income Bank account no and currency short name
         If dtLedgerAccounts.Rows.Count > 0 Then
-            strIncomeCostCenter = dtLedgerAccounts.Rows(0)("UpfrontFeesBankAccountNo").ToString()
-            strIncomeBankCurrencyCode = dtLedgerAccounts.Rows(0)("UpfrontFeesPostingCurrencyShortName").ToString()
+            strIncomeBankAccountNo = dtLedgerAccounts.Rows(0)("UpfrontFeesBankAccountNo").ToString()
+            strIncomeCurrencyShortName = dtLedgerAccounts.Rows(0)("UpfrontFeesPostingCurrencyShortName").ToString()
             intIncomeBankCurrencyCode = dtLedgerAccounts.Rows(0)("UpfrontFeesPostingCurrencyCode")
         Else
             parintIntegrationStatus = enuIntegrationStatus.Failure
@@ -163,16 +158,16 @@ Partial Public Class clsCoreBankingIntegration
         strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
 
         ''Order Number & Transaction Code
-        strOrderNumber = strOrderstage & lngOrderID
-        strOSCode = strOrderstage & lngOrderID
+        strOrderNo = strAccountType & lngOrderID
+        strTxnCode = strAccountType & lngOrderID
 
         'Posting date
         strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
         strRequest = "CustID" & strColumnSeparators & strCustomerID & strRowSeparators
-        strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNumber & strRowSeparators
+        strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
         strRequest = strRequest & "settlementdate" & strColumnSeparators & strSIDate & strRowSeparators
-        strRequest = strRequest & "TxnCode" & strColumnSeparators & strOSCode & strRowSeparators
+        strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
         strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
 
         'Check Condition Based on Transaction Fund Transfer Flow
@@ -204,66 +199,66 @@ Partial Public Class clsCoreBankingIntegration
 
         'Changes For BRD 19077 Backdated Transaction FX Sale and XRATE
         'On 23 May 2018 Foreing Currency conversion rate pass as latest End of Day currency conversion rate for JPY
-        decForeignCurConversionRate = GetCurrencyConversionRate(intINVCurrencyCode, intBaseCurrencyCode)
+        decConversionRate = GetCurrencyConversionRate(intINVCurrencyCode, intBaseCurrencyCode)
 
         If strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
-            ' LCY->LCY: the fee is posted as is, and the two rate fields are sent empty.
-            strINVFlatAmount = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = ""
-            strINVCurrencyConRate = ""
+            ' LCY->LCY: the fee is posted as is, and the FCY amount and rate are sent empty.
+            strTxnAmt = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
             ' LCY->FCY: the amount is divided and then multiplied by the rate, which gets back
             ' about the fee. For fee 1000 and rate 3, 333.333… × 3 = 999.999… rounds to 1000.00,
-            ' the rate field gets 333.33 and the rate is sent as 3. A zero rate would throw
+            ' the FCY amount is 333.33 and the rate is sent as 3. A zero rate would throw
             ' DivideByZeroException here.
-            strINVFlatAmount = Math.Round((decUpfrontFeesAmount / decForeignCurConversionRate) * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = Math.Round(decUpfrontFeesAmount / decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConRate = decForeignCurConversionRate
+            strTxnAmt = Math.Round((decUpfrontFeesAmount / decConversionRate) * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount / decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decConversionRate
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
             ' FCY->LCY: the fee is converted by multiplying, for example 50 × 3.6725 = 183.625,
-            ' which rounds away from zero to 183.63. No rate fields are sent.
-            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = ""
-            strINVCurrencyConRate = ""
+            ' which rounds away from zero to 183.63. No FCY amount or rate is sent.
+            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
             ' FCY->FCY: the converted amount goes in the amount field, and the fee rounded in its
-            ' own currency goes in the conversion-rate field.
-            strINVCurrencyConversionRate = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConRate = decForeignCurConversionRate
+            ' own currency goes in the FCY amount field.
+            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decConversionRate
         End If
 
         ' The string round-trips through the current culture on both sides. It is negated because
         ' this leg is a debit, so the credit leg can be added to it. If none of the four branches
         ' ran, the string would still be empty and Parse would throw.
-        decNetAmount = Decimal.Parse(strINVFlatAmount) * -1
+        decNetAmount = Decimal.Parse(strTxnAmt) * -1
 
-        strChargeCode = "263"
-        strINVTxnNarration = "PUR " & strOrderstage & lngOrderID
-        strPLAccountNo = ""
-        ' The debit leg names the investment bank account directly and leaves the PL account,
-        ' account and analysis fields blank. FX sale authorisation is always False on this leg.
-        strAccountNo = ""
-        strAnalysisCode = ""
-        strInvCrDrIndicator = "Dr"
-        blnFxsaleauthorize = False
+        strTransactionCode = "263"
+        strNarration = "PUR " & strAccountType & lngOrderID
+        strPLCategory = ""
+        ' The debit leg names the investment bank account directly and leaves the PL category,
+        ' account officer and product category blank. This leg is never the last row.
+        strAccountOfficer = ""
+        strProductCategory = ""
+        strType = "Dr"
+        blnIsLastRow = False
 
         strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, _
                                                                          strINVCurrencyShortName, _
-                                                                         strINVFlatAmount, _
-                                                                         strINVCurrencyConversionRate, _
-                                                                         strINVCurrencyConRate, _
-                                                                         strChargeCode, _
-                                                                         strINVTxnNarration, _
-                                                                         strPLAccountNo, _
-                                                                         strAccountNo, _
-                                                                         strAnalysisCode, _
-                                                                         strInvCrDrIndicator, _
-                                                                         blnFxsaleauthorize)
+                                                                         strTxnAmt, _
+                                                                         strTxnAmtFCY, _
+                                                                         strExchangeRate, _
+                                                                         strTransactionCode, _
+                                                                         strNarration, _
+                                                                         strPLCategory, _
+                                                                         strAccountOfficer, _
+                                                                         strProductCategory, _
+                                                                         strType, _
+                                                                         blnIsLastRow)
 
         'Check Condition Based on Transaction Fund Transfer Flow
         strTransactionFlow = GetFundTransferFlow(intIncomeBankCurrencyCode, intInvestmentBankCurrencyCode)
@@ -292,69 +287,69 @@ Partial Public Class clsCoreBankingIntegration
 
         'In Old Version Rate calculate base currency as per business logic.In New Version Incom Amount Need to consider rate as Base currency Because Row for Income bank Account Will be considered 
         'Changes For BRD 19077 Backdated Transaction FX Sale and XRATE
-        decForeignCurConversionRate = GetCurrencyConversionRate(intIncomeBankCurrencyCode, intBaseCurrencyCode)
+        decConversionRate = GetCurrencyConversionRate(intIncomeBankCurrencyCode, intBaseCurrencyCode)
 
         'For Credit Investment Account
         If strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strINVFlatAmount = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = ""
-            strINVCurrencyConRate = ""
+            strTxnAmt = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
             ' Unlike the debit leg, LCY->FCY credits the fee itself here and sends the divided
-            ' amount and the rate only as rate fields.
-            strINVFlatAmount = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = Math.Round(decUpfrontFeesAmount / decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConRate = decForeignCurConversionRate
+            ' amount only as the FCY amount, with the rate.
+            strTxnAmt = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount / decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decConversionRate
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = ""
-            strINVCurrencyConRate = ""
+            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConRate = decForeignCurConversionRate
+            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decConversionRate
         End If
 
         ' Net = credit − debit. A debit of 100.00 and a credit of 100.50 give 0.50, and a credit
         ' of 99.50 gives −0.50.
-        decNetAmount = decNetAmount + Decimal.Parse(strINVFlatAmount)
-        strChargeCode = "263"
+        decNetAmount = decNetAmount + Decimal.Parse(strTxnAmt)
+        strTransactionCode = "263"
 
         ''Modified For Master Code Implemetation On 26 Oct 2016
-        strINVTxnNarration = strCustomerID & "-UF-" & strOrderstage & lngOrderID
+        strNarration = strCustomerID & "-UF-" & strAccountType & lngOrderID
         ' The credit leg posts to a ledger rather than a bank account: the income account number
-        ' goes in as the PL account, the RM map code as the account, and analysis code 22999 is
-        ' used.
-        strPLAccountNo = strIncomeCostCenter
-        strAccountNo = strRMMapCode
-        strAnalysisCode = "22999"
-        strInvCrDrIndicator = "Cr"
+        ' goes in as the PL category, the RM map code as the account officer, and product
+        ' category 22999 is used.
+        strPLCategory = strIncomeBankAccountNo
+        strAccountOfficer = strRMMapCode
+        strProductCategory = "22999"
+        strType = "Cr"
 
-        ' FX sale authorisation is True on the credit leg only when both legs cancel exactly.
-        ' Otherwise the P&L leg below carries the True flag.
+        ' The credit leg is the last row only when both legs cancel exactly. Otherwise the
+        ' P&L leg below is.
         If Math.Abs(decNetAmount) = 0 Then
-            blnFxsaleauthorize = True
+            blnIsLastRow = True
         Else
-            blnFxsaleauthorize = False
+            blnIsLastRow = False
         End If
 
         ' The bank account argument is empty because this leg posts to the ledger fields set
         ' above.
         strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", _
-                                                                         strIncomeBankCurrencyCode, _
-                                                                         strINVFlatAmount, _
-                                                                         strINVCurrencyConversionRate, _
-                                                                         strINVCurrencyConRate, _
-                                                                         strChargeCode, _
-                                                                         strINVTxnNarration, _
-                                                                         strPLAccountNo, _
-                                                                         strAccountNo, _
-                                                                         strAnalysisCode, _
-                                                                         strInvCrDrIndicator, _
-                                                                         blnFxsaleauthorize)
+                                                                         strIncomeCurrencyShortName, _
+                                                                         strTxnAmt, _
+                                                                         strTxnAmtFCY, _
+                                                                         strExchangeRate, _
+                                                                         strTransactionCode, _
+                                                                         strNarration, _
+                                                                         strPLCategory, _
+                                                                         strAccountOfficer, _
+                                                                         strProductCategory, _
+                                                                         strType, _
+                                                                         blnIsLastRow)
 
         'Passing Income P&L entry if Net Amount is not 0; Cr when Net Amount < 0, Dr otherwise
 
@@ -365,48 +360,48 @@ Partial Public Class clsCoreBankingIntegration
             intCurrencyDecimal = GetCurrencyDecimal(intBaseCurrencyCode)
 
             'Absolute value of Net Amount is passed as amount
-            strINVFlatAmount = Math.Round(Math.Abs(decNetAmount), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strINVCurrencyConversionRate = ""
-            strINVCurrencyConRate = ""
+            strTxnAmt = Math.Round(Math.Abs(decNetAmount), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
 
-            strChargeCode = "263"
-            strINVTxnNarration = strCustomerID & "-CCY PL-" & strOrderstage & lngOrderID
-            strPLAccountNo = "53004"
-            strAccountNo = strRMMapCode
-            strAnalysisCode = ""
+            strTransactionCode = "263"
+            strNarration = strCustomerID & "-CCY PL-" & strAccountType & lngOrderID
+            strPLCategory = "53004"
+            strAccountOfficer = strRMMapCode
+            strProductCategory = ""
 
             If decNetAmount < 0 Then
-                strInvCrDrIndicator = "Cr"
+                strType = "Cr"
             Else
-                strInvCrDrIndicator = "Dr"
+                strType = "Dr"
             End If
 
-            ' The balancing leg always carries FX sale authorisation True.
-            blnFxsaleauthorize = True
+            ' The balancing leg is always the last row.
+            blnIsLastRow = True
 
             strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", _
                                                                              strBaseCurrencyShortName, _
-                                                                             strINVFlatAmount, _
-                                                                             strINVCurrencyConversionRate, _
-                                                                             strINVCurrencyConRate, _
-                                                                             strChargeCode, _
-                                                                             strINVTxnNarration, _
-                                                                             strPLAccountNo, _
-                                                                             strAccountNo, _
-                                                                             strAnalysisCode, _
-                                                                             strInvCrDrIndicator, _
-                                                                             blnFxsaleauthorize)
+                                                                             strTxnAmt, _
+                                                                             strTxnAmtFCY, _
+                                                                             strExchangeRate, _
+                                                                             strTransactionCode, _
+                                                                             strNarration, _
+                                                                             strPLCategory, _
+                                                                             strAccountOfficer, _
+                                                                             strProductCategory, _
+                                                                             strType, _
+                                                                             blnIsLastRow)
 
         End If
 
-        ' Passed to the request call and then on to the log entry for this interface.
-        Dim intInterfaceStatus As Integer = 0
+        ' Filled by the request call and then passed on to the log entry for this interface.
+        Dim intRequestID As Integer = 0
 
         strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, _
                                                                     strRequestHeader, _
                                                                     strRequest, _
                                                                     Interface_Name.FundTransferAPI, _
-                                                                    intInterfaceStatus)
+                                                                    intRequestID)
 
         ' VB's Trim returns an empty string for Nothing, so a missing reply and a blank reply both
         ' fail here.
@@ -438,7 +433,7 @@ Partial Public Class clsCoreBankingIntegration
         strFTRefNo = xData.GetElementsByTagName("RefNo").Item(0).InnerText
         ' Only the success path reaches this call. It logs the reference against the "SIP" stage,
         ' the header ID and the SIP charges order stage for the fund-transfer interface.
-        MaintainCoreBankingOrderIntgLogDtl(strOrderstage, lngOrderID, enuOrderStage.SIPCharges, Interface_Name.FundTransferAPI, False, Nothing, intInterfaceStatus, strFTRefNo, False, 0, "", "")
+        MaintainCoreBankingOrderIntgLogDtl(strAccountType, lngOrderID, enuOrderStage.SIPCharges, Interface_Name.FundTransferAPI, False, Nothing, intRequestID, strFTRefNo, False, 0, "", "")
 
     End Sub
 
