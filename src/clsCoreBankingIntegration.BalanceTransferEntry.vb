@@ -22,16 +22,16 @@ Partial Public Class clsCoreBankingIntegration
     ''' and leaves parintIntegrationStatus and parstrErrorMessage unchanged.
     ''' </summary>
     Private Sub AutoAuthorizedDebitEntryForBalanceTransfer(ByVal parstrAssetClass As String, ByVal parlngOrderNo As Long, ByVal parstrUserName As String, ByVal parintOrderStage As enuOrderStage, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String)
-        Dim rsTemp As DataTable = Nothing
+        Dim dtOrderDetails As DataTable = Nothing
         Dim blnAutoAuthDebitEntryReqd As Boolean
 
         Dim lngClientCode As Long
         Dim strClientUCCCode As String
         Dim strSettlementDate As String
 
-        Dim strDisbursalAcc As String
-        Dim strRepaymentAcc As String
-        Dim strLoadDate As String
+        Dim strINVBankAccountNo As String
+        Dim strSOFBankAccountNo As String
+        Dim strBookingDate As String
         Dim strTransactionType As String
 
         Dim dblOrderAmt As Decimal
@@ -42,31 +42,31 @@ Partial Public Class clsCoreBankingIntegration
         Dim dblCCYExchRateforTrans As Decimal
         Dim dblCCYExchRateforFeesPost As Decimal
 
-        Dim strOrderno As String
-        Dim strCoreBankingOrderNo As String
+        Dim strOrderNo As String
+        Dim strTxnCode As String
 
-        Dim lngResponseSequenceNo As Integer
+        Dim intRequestID As Integer
         Dim strResponseRefNo As String
 
-        Dim blnSkipPostingInCore As Boolean
+        Dim blnIsLastRow As Boolean
 
-        Dim strBrkPFeesInPostCCY As String
-        Dim strBrkPFeesConvRate As String
+        Dim strTxnAmtFCY As String
+        Dim strExchangeRate As String
 
-        Dim dblNetAmtToDebitFromCustAcct As Decimal
+        Dim dblFundBalance As Decimal
 
-        Dim dblTotalBrkPFeesInPostCCY As Decimal
+        Dim dblTransferAmt As Decimal
 
-        Dim strTransMapRefNo As String
-        Dim strTransGLMapCode As String
-        Dim strTransDesc As String
-        Dim strTransOurBankRef As String
-        Dim strTransCustRef As String
-        Dim strTransCrDrFlg As String
+        Dim strPLCategory As String
+        Dim strTransactionCode As String
+        Dim strNarration As String
+        Dim strAccountOfficer As String
+        Dim strProductCategory As String
+        Dim strType As String
 
-        Dim strTransWDFlowType As String
+        Dim strFundTransferFlow As String
 
-        Dim strFundsInCCY As String
+        Dim strTxnAmt As String
 
         Dim strSOFBankCCY As String
         Dim strINVBankCCY As String
@@ -84,30 +84,30 @@ Partial Public Class clsCoreBankingIntegration
 #Region "Initialisation"
 
         strClientUCCCode = String.Empty
-        strOrderno = String.Empty
+        strOrderNo = String.Empty
         strSettlementDate = String.Empty
-        strCoreBankingOrderNo = String.Empty
-        strLoadDate = String.Empty
-        strFundsInCCY = String.Empty
-        strBrkPFeesInPostCCY = String.Empty
+        strTxnCode = String.Empty
+        strBookingDate = String.Empty
+        strTxnAmt = String.Empty
+        strTxnAmtFCY = String.Empty
         strResponseRefNo = String.Empty
-        strDisbursalAcc = String.Empty
-        strRepaymentAcc = String.Empty
+        strINVBankAccountNo = String.Empty
+        strSOFBankAccountNo = String.Empty
         strINVBankCCY = String.Empty
         strSOFBankCCY = String.Empty
 
         intINVBankCCY = 0
         intSOFBankCCY = 0
 
-        strBrkPFeesConvRate = String.Empty
-        strTransGLMapCode = String.Empty
-        strTransDesc = String.Empty
-        strTransMapRefNo = String.Empty
-        strTransOurBankRef = String.Empty
-        strTransCustRef = String.Empty
-        strTransCrDrFlg = String.Empty
+        strExchangeRate = String.Empty
+        strTransactionCode = String.Empty
+        strNarration = String.Empty
+        strPLCategory = String.Empty
+        strAccountOfficer = String.Empty
+        strProductCategory = String.Empty
+        strType = String.Empty
 
-        blnSkipPostingInCore = False
+        blnIsLastRow = False
 
         dblUpfrontFeesAmt = 0
         dblTransferChargeAmt = 0
@@ -127,10 +127,10 @@ Partial Public Class clsCoreBankingIntegration
 
         lngClientCode = 0
 
-        strTransWDFlowType = String.Empty
+        strFundTransferFlow = String.Empty
 
-        dblTotalBrkPFeesInPostCCY = 0
-        dblNetAmtToDebitFromCustAcct = 0
+        dblTransferAmt = 0
+        dblFundBalance = 0
         dblPostCCYConvRate = 0
 
 #End Region
@@ -145,12 +145,12 @@ Partial Public Class clsCoreBankingIntegration
 
 
         '--------- Auto Authorised debit entry: Balance Transfer Transaction -----------------------------
-        rsTemp = GetOrderDetails(parstrAssetClass, parlngOrderNo)
+        dtOrderDetails = GetOrderDetails(parstrAssetClass, parlngOrderNo)
         LogRequest("GetOrderDetails", 32, enuLogType.Trace, New String() {"parstrAssetClass", "parlngOrderNo"}, parstrAssetClass, parlngOrderNo)
 
         ' Only the first row is read; extra rows are ignored.
-        If rsTemp.Rows.Count > 0 Then
-            With rsTemp.Rows(0)
+        If dtOrderDetails.Rows.Count > 0 Then
+            With dtOrderDetails.Rows(0)
 
                 lngClientCode = CLng(.Item("AccountCode"))
                 strClientUCCCode = CStr(.Item("ClientUCCCode"))
@@ -193,8 +193,8 @@ Partial Public Class clsCoreBankingIntegration
 
                     ' On a redemption the debit leg uses the INV bank account and currency and the
                     ' credit leg uses the SOF bank account and currency.
-                    strDisbursalAcc = CStr(.Item("INVBankAccountNo"))
-                    strRepaymentAcc = CStr(.Item("SOFBankAccountNo"))
+                    strINVBankAccountNo = CStr(.Item("INVBankAccountNo"))
+                    strSOFBankAccountNo = CStr(.Item("SOFBankAccountNo"))
 
                     strINVBankCCY = CStr(.Item("INVCurrencyShortName"))
                     strSOFBankCCY = CStr(.Item("SOFCurrencyShortName"))
@@ -229,38 +229,38 @@ Partial Public Class clsCoreBankingIntegration
         If blnAutoAuthDebitEntryReqd = True Then
 
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
-            strOrderno = parstrAssetClass & parlngOrderNo
-            strCoreBankingOrderNo = parstrAssetClass & parlngOrderNo
-            strLoadDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
+            strOrderNo = parstrAssetClass & parlngOrderNo
+            strTxnCode = parstrAssetClass & parlngOrderNo
+            strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
             ' The five header pairs come first; each leg's Cr/Dr block is appended after them in
             ' the order debit, credit, then profit or loss.
             strRequest = "CustID" & strColumnSeparators & strClientUCCCode & strRowSeparators
-            strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderno & strRowSeparators
+            strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
             strRequest = strRequest & "settlementdate" & strColumnSeparators & strSettlementDate & strRowSeparators
-            strRequest = strRequest & "TxnCode" & strColumnSeparators & strCoreBankingOrderNo & strRowSeparators
-            strRequest = strRequest & "BookingDate" & strColumnSeparators & strLoadDate & strRowSeparators
+            strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+            strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
 
             If strTransactionType.ToUpper() = "REDEMPTION" Then
                 ' For asset class DB with charge type "E", the transfer charge is also deducted:
                 ' 1000 − (10 + 5) = 985; in every other case only the upfront fee is deducted:
                 ' 1000 − 10 = 990.
                 If (parstrAssetClass = "DB" And strTransferChargeType = "E") Then
-                    dblTotalBrkPFeesInPostCCY = dblOrderAmt - (dblUpfrontFeesAmt + dblTransferChargeAmt)
+                    dblTransferAmt = dblOrderAmt - (dblUpfrontFeesAmt + dblTransferChargeAmt)
                 Else
-                    dblTotalBrkPFeesInPostCCY = dblOrderAmt - dblUpfrontFeesAmt
+                    dblTransferAmt = dblOrderAmt - dblUpfrontFeesAmt
                 End If
             End If
 
             ' Debit leg. The flow is classified before any conversion, so an unsupported flow
             ' fails without posting anything.
-            strTransWDFlowType = GetFundTransferFlow(intINVBankCCY, intCCY)
+            strFundTransferFlow = GetFundTransferFlow(intINVBankCCY, intCCY)
 
-            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
@@ -274,64 +274,64 @@ Partial Public Class clsCoreBankingIntegration
 
             ' Rounding is AwayFromZero at the bank's decimals, so 985.125 at 2 decimals becomes
             ' 985.13.
-            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = ""
-                strBrkPFeesConvRate = ""
+                strTxnAmt = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmt = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
                 ' The amount stays in the local currency, and its foreign equivalent is the amount
                 ' divided by the posting rate, e.g. 3750 / 3.75 = 1000.00; a zero rate throws
                 ' DivideByZeroException.
-                strBrkPFeesInPostCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY / dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesConvRate = CStr(dblPostCCYConvRate)
+                strTxnAmtFCY = CStr(Math.Round(dblTransferAmt / dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strExchangeRate = CStr(dblPostCCYConvRate)
 
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
                 ' A foreign amount is brought to the local currency with the posting rate, e.g.
                 ' 985 × 3.75 = 3693.75, and no foreign fields are sent.
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = ""
-                strBrkPFeesConvRate = ""
+                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
 
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesConvRate = CStr(dblPostCCYConvRate)
+                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
+                strExchangeRate = CStr(dblPostCCYConvRate)
             End If
 
 
             ' The debit is held as a negative running net, so the credit leg added later cancels
             ' it exactly when both rounded amounts agree.
-            dblNetAmtToDebitFromCustAcct = Decimal.Parse(strFundsInCCY) * -1
+            dblFundBalance = Decimal.Parse(strTxnAmt) * -1
 
-            strTransGLMapCode = "263"
-            strTransDesc = "TRF TO CUST ACCT"
-            strTransMapRefNo = ""
-            strTransOurBankRef = ""
-            strTransCustRef = ""
+            strTransactionCode = "263"
+            strNarration = "TRF TO CUST ACCT"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
 
             ' GL map 263 with the flag "Dr" debits the INV bank account.
-            strTransCrDrFlg = "Dr"
+            strType = "Dr"
 
-            blnSkipPostingInCore = False
+            blnIsLastRow = False
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strDisbursalAcc, strINVBankCCY, strFundsInCCY, strBrkPFeesInPostCCY, strBrkPFeesConvRate, strTransGLMapCode, strTransDesc, strTransMapRefNo, strTransOurBankRef, strTransCustRef, strTransCrDrFlg, blnSkipPostingInCore)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVBankCCY, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
 
             ' Credit leg. The flow is classified again for the SOF currency, and an unsupported
             ' flow here also fails before anything is sent.
-            strTransWDFlowType = GetFundTransferFlow(intSOFBankCCY, intCCY)
+            strFundTransferFlow = GetFundTransferFlow(intSOFBankCCY, intCCY)
 
-            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
@@ -342,97 +342,96 @@ Partial Public Class clsCoreBankingIntegration
             intBankDecimals = GetCurrencyDecimal(intSOFBankCCY)
             dblPostCCYConvRate = GetCurrencyConversionRate(intSOFBankCCY, intCoreBankingBaseCCY)
 
-            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = ""
-                strBrkPFeesConvRate = ""
+                strTxnAmt = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
                 ' The amount is first taken to the foreign currency with the order's transaction
                 ' rate and then revalued with the posting rate, e.g. 3750 / 3.75 = 1000 × 3.76 =
                 ' 3760; a difference from the debit leg flows into the profit or loss line.
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY / dblCCYExchRateforTrans * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY / dblCCYExchRateforTrans, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesConvRate = CStr(dblPostCCYConvRate)
+                strTxnAmt = CStr(Math.Round(dblTransferAmt / dblCCYExchRateforTrans * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = CStr(Math.Round(dblTransferAmt / dblCCYExchRateforTrans, intBankDecimals, MidpointRounding.AwayFromZero))
+                strExchangeRate = CStr(dblPostCCYConvRate)
 
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
                 ' Unlike the debit leg, this uses the order's transaction rate instead of the
                 ' posting rate: 985 × 3.75 = 3693.75.
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY * dblCCYExchRateforTrans, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = ""
-                strBrkPFeesConvRate = ""
+                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblCCYExchRateforTrans, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
-            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                strFundsInCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = CStr(Math.Round(dblTotalBrkPFeesInPostCCY, intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesConvRate = CStr(dblPostCCYConvRate)
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
+                strExchangeRate = CStr(dblPostCCYConvRate)
             End If
 
             ' Net is credit minus debit after rounding; e.g. −3693.75 + 3693.70 = −0.05.
-            dblNetAmtToDebitFromCustAcct = dblNetAmtToDebitFromCustAcct + Decimal.Parse(strFundsInCCY)
+            dblFundBalance = dblFundBalance + Decimal.Parse(strTxnAmt)
 
-            strTransGLMapCode = "263"
-            strTransDesc = "TRF TO CUST ACCT"
-            strTransMapRefNo = ""
-            strTransOurBankRef = ""
-            strTransCustRef = ""
+            strTransactionCode = "263"
+            strNarration = "TRF TO CUST ACCT"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
 
-            strTransCrDrFlg = "Cr"
+            strType = "Cr"
 
-            ' A zero net means both legs posted the same amount; the credit leg is then sent with
-            ' the skip flag True, and with False otherwise.
-            If Math.Abs(dblNetAmtToDebitFromCustAcct) = 0 Then
-                blnSkipPostingInCore = True
+            ' A zero net means both legs posted the same amount; the credit leg is then the
+            ' last row, and otherwise it is not.
+            If Math.Abs(dblFundBalance) = 0 Then
+                blnIsLastRow = True
             Else
-                blnSkipPostingInCore = False
+                blnIsLastRow = False
             End If
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strRepaymentAcc, strSOFBankCCY, strFundsInCCY, strBrkPFeesInPostCCY, strBrkPFeesConvRate, strTransGLMapCode, strTransDesc, strTransMapRefNo, strTransOurBankRef, strTransCustRef, strTransCrDrFlg, blnSkipPostingInCore)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFBankCCY, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
             ' A nonzero net adds a balancing line in the base currency, rounded to that currency's
             ' decimals.
-            If Math.Abs(dblNetAmtToDebitFromCustAcct) > 0 Then
+            If Math.Abs(dblFundBalance) > 0 Then
 
                 intBankDecimals = GetCurrencyDecimal(intCoreBankingBaseCCY)
 
                 ' The line carries the absolute net, e.g. 0.05, and its sign decides the flag
                 ' below.
-                strFundsInCCY = CStr(Math.Round(Math.Abs(dblNetAmtToDebitFromCustAcct), intBankDecimals, MidpointRounding.AwayFromZero))
-                strBrkPFeesInPostCCY = ""
-                strBrkPFeesConvRate = ""
-                strTransGLMapCode = "263"
-                ' The description joins UCC, "-CCY PL-" and the order reference, e.g. "C1-CCY
-                ' PL-DB123", and the RM map code is sent as our bank reference.
-                strTransDesc = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parlngOrderNo
-                strTransMapRefNo = "53004"
-                strTransOurBankRef = strRMMapCode
-                strTransCustRef = ""
+                strTxnAmt = CStr(Math.Round(Math.Abs(dblFundBalance), intBankDecimals, MidpointRounding.AwayFromZero))
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
+                strTransactionCode = "263"
+                ' The narration joins UCC, "-CCY PL-" and the order reference, e.g. "C1-CCY
+                ' PL-DB123", and the RM map code is sent as the account officer.
+                strNarration = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parlngOrderNo
+                strPLCategory = "53004"
+                strAccountOfficer = strRMMapCode
+                strProductCategory = ""
 
                 ' A negative net means the credit leg was smaller than the debit, so this line is
                 ' a credit to balance it; a positive net makes it a debit.
-                If dblNetAmtToDebitFromCustAcct < 0 Then
-                    strTransCrDrFlg = "Cr"
+                If dblFundBalance < 0 Then
+                    strType = "Cr"
                 Else
-                    strTransCrDrFlg = "Dr"
+                    strType = "Dr"
                 End If
 
-                ' The profit or loss line is always sent with the skip flag True and with an empty
-                ' account number.
-                blnSkipPostingInCore = True
+                ' The profit or loss line is always the last row and has an empty account number.
+                blnIsLastRow = True
                 strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strCoreBankingBaseCCYShortName, _
-                                            strFundsInCCY, strBrkPFeesInPostCCY, strBrkPFeesConvRate, _
-                                            strTransGLMapCode, strTransDesc, strTransMapRefNo, _
-                                            strTransOurBankRef, strTransCustRef, strTransCrDrFlg, blnSkipPostingInCore)
+                                            strTxnAmt, strTxnAmtFCY, strExchangeRate, _
+                                            strTransactionCode, strNarration, strPLCategory, _
+                                            strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             End If
 
             LogRequest("Before Calling ProcessIntegraRequestAndReturnIntegraResponse", 32, enuLogType.Trace, New String() {"strRequest"}, strRequest)
-            ' Reset before the call, which fills it by reference with the sequence number later
+            ' Reset before the call, which fills it by reference with the request ID later
             ' written to the integration log.
-            lngResponseSequenceNo = 0
-            strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, strRequestHeader, strRequest, clsIntMiddleware.Interface_Name.CoreBanking, lngResponseSequenceNo)
+            intRequestID = 0
+            strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, strRequestHeader, strRequest, clsIntMiddleware.Interface_Name.CoreBanking, intRequestID)
 
             ' A reply that is blank after trimming counts as no response received.
             If Trim(strResponse) = "" Then
@@ -464,9 +463,9 @@ Partial Public Class clsCoreBankingIntegration
                     ' the status has already been set to Success.
                     strResponseRefNo = xData.GetElementsByTagName("RefNo").Item(0).InnerText
 
-                    ' The bank reference and response sequence number are stored against the order
+                    ' The bank reference and request ID are stored against the order
                     ' and stage only on success; no log entry is written on failure.
-                    MaintainCoreBankingOrderIntgLogDtl(parstrAssetClass, parlngOrderNo, parintOrderStage, clsIntMiddleware.Interface_Name.CoreBanking, False, VantageIntegrationInterface.NA, lngResponseSequenceNo, strResponseRefNo, False, 0, "", "")
+                    MaintainCoreBankingOrderIntgLogDtl(parstrAssetClass, parlngOrderNo, parintOrderStage, clsIntMiddleware.Interface_Name.CoreBanking, False, VantageIntegrationInterface.NA, intRequestID, strResponseRefNo, False, 0, "", "")
 
                 End If
 
