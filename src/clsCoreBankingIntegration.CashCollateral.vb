@@ -46,9 +46,8 @@ Partial Public Class clsCoreBankingIntegration
 
         Dim blnCashCollateral As Boolean
 
-        Dim rsRecordsetAsset As DataTable
-        rsRecordsetAsset = Nothing
-        Dim blnIBFTMarginCallRequired As Boolean = False
+        Dim dtMarginCallAccount As DataTable
+        dtMarginCallAccount = Nothing
         Dim lngInvCurrencyDecimal As Integer
         Dim lngInvCurrencyCode As Integer
         Dim lngRepayCurrencyCode As Integer
@@ -69,14 +68,13 @@ Partial Public Class clsCoreBankingIntegration
         Dim strBookingDate As String
         Dim strGenericRMMapCode As String
         Dim strAUTOAUTHDebitEntryTxnCode As String = String.Empty
-        Dim strGenericPortCode As String
-        Dim strForexRate As String
-        Dim strOrderNumber As String
+        Dim strTransactionCode As String
+        Dim strExchangeRate As String
+        Dim strRefNo As String
         Dim strFundTransferFlow As String
 
-        Dim strConvertedSettMarginCallAmt As String
+        Dim strTxnAmt As String
 
-        Dim blnLoanRepayMessageSent As Boolean
 
         Dim dtCreditFacilitySettlementHeaderDtl As DataTable
         Dim dtCreditFacilitySettlementDetailDtl As DataTable
@@ -84,42 +82,41 @@ Partial Public Class clsCoreBankingIntegration
         Dim strMarginLoanAccntBankAccNo As String = String.Empty
         Dim strMarginLoanAccntCurrShortName As String = String.Empty
         '----------------------------------------------------------
-        Dim strStaffName As String = String.Empty
-        Dim strStaffPortFolioCode As String = String.Empty
-        Dim strOrderReference As String = String.Empty
+        Dim strAccountOfficer As String = String.Empty
+        Dim strProductCategory As String = String.Empty
+        Dim strPLCategory As String = String.Empty
         '----------------------------------------------------------
-        Dim strRemarks As String
-        Dim strDealChannel As String = String.Empty
-        Dim blnBoNotApplicable As Boolean
+        Dim strNarration As String
+        Dim strType As String = String.Empty
+        Dim blnIsLastRow As Boolean
         Dim strBaseCurrencyShortName As String
 
-        Dim strLoanRepayAmount As String
+        Dim strTxnAmtFCY As String
 
         ' Running net of the legs: minus the debit amount, plus the credit amount; a non-zero
         ' result becomes the profit/loss leg.
-        Dim lngTotalMarginCallAmt As Decimal
+        Dim dblFundBalance As Decimal
 
         ' Set to 0 before the middleware call, and the same variable is handed to the log
         ' afterwards.
-        Dim lngMessageDetailNo As Integer
+        Dim intRequestID As Integer
 
         strBookingDate = String.Empty
-        strConvertedSettMarginCallAmt = String.Empty
-        strLoanRepayAmount = String.Empty
-        strOrderNumber = String.Empty
+        strTxnAmt = String.Empty
+        strTxnAmtFCY = String.Empty
+        strRefNo = String.Empty
         strCreditFacilitySettAccountNo = String.Empty
         strReleaseCreditFacilityAccountNo = String.Empty
         strCreditFacilitySettAccCurrCode = String.Empty
         strReleaseCreditFacilityCurrencyCode = String.Empty
         lngInvCurrencyCode = 0
         lngRepayCurrencyCode = 0
-        strForexRate = String.Empty
-        strGenericPortCode = String.Empty
-        strRemarks = String.Empty
-        blnBoNotApplicable = False
+        strExchangeRate = String.Empty
+        strTransactionCode = String.Empty
+        strNarration = String.Empty
+        blnIsLastRow = False
         strGenericRMMapCode = String.Empty
         dblLoanRepayAmt = 0
-        blnLoanRepayMessageSent = False
         blnCashCollateral = False
         dblSettMarginCallAmt = 0
         lngCreditFacilitySettAccountCode = 0
@@ -129,7 +126,7 @@ Partial Public Class clsCoreBankingIntegration
         ' Default of two decimals, replaced by GetCurrencyDecimal before any rounding happens.
         lngInvCurrencyDecimal = 2
         strFundTransferFlow = String.Empty
-        lngTotalMarginCallAmt = 0
+        dblFundBalance = 0
         dblCCYExchRateForMarginCall = 0
         ' Fetched once; the profit/loss leg is always expressed in the base currency.
         lngBaseCurrencyCode = GetBaseCurrencyCode()
@@ -163,7 +160,7 @@ Partial Public Class clsCoreBankingIntegration
             ' The currency of the margin call amount; with cash collateral it is the repay
             ' currency (set below).
             lngMarginCallCurrencyCode = .Item("INVCurrencyCode")
-            ' RMMapCode becomes the staff name on the profit/loss leg; OrderNo is the key used
+            ' RMMapCode becomes the account officer on the profit/loss leg; OrderNo is the key used
             ' when logging the result.
             strGenericRMMapCode = .Item("RMMapCode")
             lngOrderNo = .Item("OrderNo")
@@ -210,11 +207,11 @@ Partial Public Class clsCoreBankingIntegration
                             " Where MARBH.[BankAccountType] = 'Cash Margin'" & _
                                 " And MARBH.[CurrencyCode] = " & lngRepayCurrencyCode & ""
 
-                rsRecordsetAsset = objDataAccess.GetTableBySQLQuery(strSQLQuery)
+                dtMarginCallAccount = objDataAccess.GetTableBySQLQuery(strSQLQuery)
 
                 ' Without a margin account no credit leg can be built, so the call fails here and
                 ' nothing is sent.
-                If rsRecordsetAsset.Rows.Count <= 0 Then
+                If dtMarginCallAccount.Rows.Count <= 0 Then
 
                     parintIntegrationStatus = enuIntegrationStatus.Failure
                     parstrErrorMessage = "Margin Call Account not found"
@@ -223,9 +220,9 @@ Partial Public Class clsCoreBankingIntegration
                 End If
 
                 ' These values replace the repay account for the credit leg further down.
-                strMarginLoanAccntBankAccNo = rsRecordsetAsset.Rows(0).Item("BankAccountNo")
-                strMarginLoanAccntCurrShortName = rsRecordsetAsset.Rows(0).Item("ShortName")
-                lngMarginLoanAccntCurrCode = rsRecordsetAsset.Rows(0).Item("CurrencyCode")
+                strMarginLoanAccntBankAccNo = dtMarginCallAccount.Rows(0).Item("BankAccountNo")
+                strMarginLoanAccntCurrShortName = dtMarginCallAccount.Rows(0).Item("ShortName")
+                lngMarginLoanAccntCurrCode = dtMarginCallAccount.Rows(0).Item("CurrencyCode")
 
             Else
 
@@ -248,7 +245,7 @@ Partial Public Class clsCoreBankingIntegration
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
 
             ' Order number and transaction code are the same string, e.g. asset class "EQ" with
-            ' transaction 1234 gives "EQ1234"; it is also reused in the P/L remarks.
+            ' transaction 1234 gives "EQ1234"; it is also reused in the P/L narration.
             strAutoAuthDebitEntryOrderNo = parstrAssetClass & lngTransactionNo
             strAUTOAUTHDebitEntryTxnCode = parstrAssetClass & lngTransactionNo
             strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
@@ -283,67 +280,67 @@ Partial Public Class clsCoreBankingIntegration
             lngInvCurrencyDecimal = GetCurrencyDecimal(lngInvCurrencyCode)
             dblCCYExchRateForMarginCall = GetCurrencyConversionRate(lngInvCurrencyCode, lngBaseCurrencyCode)
 
-            ' Same-currency case: the amount is only rounded, and no repay amount or rate is sent.
+            ' Same-currency case: the amount is only rounded, and no FCY amount or rate is sent.
             If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
-                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = ""
-                strForexRate = ""
+                strTxnAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
                 ' E.g. amount 1000, repay rate 4, margin rate 3.5: (1000/4)*3.5 = 875.00 debited,
-                ' 250.00 sent as the repay amount, and "3.5" as the rate. A zero repay rate raises
+                ' 250.00 sent as the FCY amount, and "3.5" as the rate. A zero repay rate raises
                 ' a division error here.
-                strConvertedSettMarginCallAmt = Math.Round((dblSettMarginCallAmt / dblCCYExchRateForRepay) * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strForexRate = dblCCYExchRateForMarginCall
+                strTxnAmt = Math.Round((dblSettMarginCallAmt / dblCCYExchRateForRepay) * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = dblCCYExchRateForMarginCall
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
                 ' E.g. 1000 at repay rate 4 gives 4000.00; this branch uses the repay rate, not
                 ' the margin-call rate.
-                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = ""
-                strForexRate = ""
+                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
 
                 ' Sends the base equivalent as the amount and the unconverted rounded amount as
-                ' the repay amount, together with the rate.
-                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strForexRate = dblCCYExchRateForMarginCall
+                ' the FCY amount, together with the rate.
+                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = dblCCYExchRateForMarginCall
 
             End If
 
             ' Rounded Decimals become strings through implicit conversion, and Decimal.Parse reads
             ' them back in the same culture; the debit counts as negative in the net.
-            lngTotalMarginCallAmt = Decimal.Parse(strConvertedSettMarginCallAmt) * -1
+            dblFundBalance = Decimal.Parse(strTxnAmt) * -1
 
-            ' Debit leg is marked "Dr" with BoNotApplicable False, against the investment bank
+            ' Debit leg is marked "Dr" and is not the last row, against the investment bank
             ' account.
-            strGenericPortCode = "263"
-            strRemarks = "Margin Call Service"
-            strOrderReference = ""
-            strStaffName = ""
-            strStaffPortFolioCode = ""
-            strDealChannel = "Dr"
-            blnBoNotApplicable = False
+            strTransactionCode = "263"
+            strNarration = "Margin Call Service"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
+            strType = "Dr"
+            blnIsLastRow = False
 
             strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI( _
                                             strCreditFacilitySettAccountNo, _
                                             strCreditFacilitySettAccCurrCode, _
-                                            strConvertedSettMarginCallAmt, _
-                                            strLoanRepayAmount, _
-                                            strForexRate, _
-                                            strGenericPortCode, _
-                                            strRemarks, _
-                                            strOrderReference, _
-                                            strStaffName, _
-                                            strStaffPortFolioCode, _
-                                            strDealChannel, _
-                                            blnBoNotApplicable)
+                                            strTxnAmt, _
+                                            strTxnAmtFCY, _
+                                            strExchangeRate, _
+                                            strTransactionCode, _
+                                            strNarration, _
+                                            strPLCategory, _
+                                            strAccountOfficer, _
+                                            strProductCategory, _
+                                            strType, _
+                                            blnIsLastRow)
 
             ' From here the "repay" variables describe the margin account found by the SQL lookup,
             ' not the detail row's repay account.
@@ -376,116 +373,116 @@ Partial Public Class clsCoreBankingIntegration
             If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
                 ' Same currency: only rounded.
-                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = ""
-                strForexRate = ""
+                strTxnAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
-                ' The amount stays unconverted, and the repay amount is divided by the rate: 1000
+                ' The amount stays unconverted, and the FCY amount is divided by the rate: 1000
                 ' at 4 gives 1000.00 and 250.00. A zero rate raises a division error.
-                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strForexRate = dblCCYExchRateForMarginCall
+                strTxnAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = dblCCYExchRateForMarginCall
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
-                ' E.g. 1000 at rate 3.5 gives 3500.00 with no repay amount or rate.
-                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = ""
-                strForexRate = ""
+                ' E.g. 1000 at rate 3.5 gives 3500.00 with no FCY amount or rate.
+                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
 
-                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strForexRate = dblCCYExchRateForMarginCall
+                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = dblCCYExchRateForMarginCall
 
             End If
 
             ' E.g. debit 875.00 and credit 880.00 give a net of +5.00; debit 875.00 and credit
             ' 870.00 give -5.00.
-            lngTotalMarginCallAmt = lngTotalMarginCallAmt + Decimal.Parse(strConvertedSettMarginCallAmt)
+            dblFundBalance = dblFundBalance + Decimal.Parse(strTxnAmt)
 
-            strGenericPortCode = "263"
-            strRemarks = "Margin Call Service"
-            strOrderReference = ""
-            strStaffName = ""
-            strStaffPortFolioCode = ""
-            strDealChannel = "Cr"
-            ' When the legs balance exactly, the credit leg is flagged BoNotApplicable and no P/L
+            strTransactionCode = "263"
+            strNarration = "Margin Call Service"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
+            strType = "Cr"
+            ' When the legs balance exactly, the credit leg is the last row and no P/L
             ' leg follows.
-            If Math.Abs(lngTotalMarginCallAmt) = 0 Then
-                blnBoNotApplicable = True
+            If Math.Abs(dblFundBalance) = 0 Then
+                blnIsLastRow = True
             Else
-                blnBoNotApplicable = False
+                blnIsLastRow = False
             End If
 
             ' Credit leg is marked "Cr" against the margin account in its own currency.
             strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI( _
                                             strReleaseCreditFacilityAccountNo, _
                                             strReleaseCreditFacilityCurrencyCode, _
-                                            strConvertedSettMarginCallAmt, _
-                                            strLoanRepayAmount, _
-                                            strForexRate, _
-                                            strGenericPortCode, _
-                                            strRemarks, _
-                                            strOrderReference, _
-                                            strStaffName, _
-                                            strStaffPortFolioCode, _
-                                            strDealChannel, _
-                                            blnBoNotApplicable)
+                                            strTxnAmt, _
+                                            strTxnAmtFCY, _
+                                            strExchangeRate, _
+                                            strTransactionCode, _
+                                            strNarration, _
+                                            strPLCategory, _
+                                            strAccountOfficer, _
+                                            strProductCategory, _
+                                            strType, _
+                                            blnIsLastRow)
 
             ' Any residue from differing conversions is booked as a separate base-currency leg so
             ' that the request balances.
-            If Math.Abs(lngTotalMarginCallAmt) > 0 Then
+            If Math.Abs(dblFundBalance) > 0 Then
 
                 lngInvCurrencyDecimal = GetCurrencyDecimal(lngBaseCurrencyCode)
 
                 ' Only the size is sent, rounded to base decimals; the direction is carried by the
-                ' deal channel below.
-                strConvertedSettMarginCallAmt = Math.Round(Math.Abs(lngTotalMarginCallAmt), lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strLoanRepayAmount = ""
-                strForexRate = ""
-                strGenericPortCode = "263"
-                ' Remarks join the client UCC, "-CCY PL-" and the order number built earlier.
-                strRemarks = strMarginCallClientUCC & "-CCY PL-" & parstrAssetClass & lngTransactionNo
-                strOrderReference = "53004"
-                strStaffName = strGenericRMMapCode
-                strStaffPortFolioCode = ""
+                ' type below.
+                strTxnAmt = Math.Round(Math.Abs(dblFundBalance), lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
+                strTransactionCode = "263"
+                ' The narration joins the client UCC, "-CCY PL-" and the order number built earlier.
+                strNarration = strMarginCallClientUCC & "-CCY PL-" & parstrAssetClass & lngTransactionNo
+                strPLCategory = "53004"
+                strAccountOfficer = strGenericRMMapCode
+                strProductCategory = ""
 
                 ' A negative net (debit exceeded credit) gives a "Cr" leg; a positive net gives
                 ' "Dr". E.g. -5.00 is sent as 5.00 "Cr".
-                If lngTotalMarginCallAmt < 0 Then
-                    strDealChannel = "Cr"
+                If dblFundBalance < 0 Then
+                    strType = "Cr"
                 Else
-                    strDealChannel = "Dr"
+                    strType = "Dr"
                 End If
-                ' The P/L leg has no account number and always has BoNotApplicable set.
-                blnBoNotApplicable = True
+                ' The P/L leg has no account number and is always the last row.
+                blnIsLastRow = True
 
                 strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI( _
                                                                             "", _
                                                                             strBaseCurrencyShortName, _
-                                                                            strConvertedSettMarginCallAmt, _
-                                                                            strLoanRepayAmount, _
-                                                                            strForexRate, _
-                                                                            strGenericPortCode, _
-                                                                            strRemarks, _
-                                                                            strOrderReference, _
-                                                                            strStaffName, _
-                                                                            strStaffPortFolioCode, _
-                                                                            strDealChannel, _
-                                                                            blnBoNotApplicable)
+                                                                            strTxnAmt, _
+                                                                            strTxnAmtFCY, _
+                                                                            strExchangeRate, _
+                                                                            strTransactionCode, _
+                                                                            strNarration, _
+                                                                            strPLCategory, _
+                                                                            strAccountOfficer, _
+                                                                            strProductCategory, _
+                                                                            strType, _
+                                                                            blnIsLastRow)
 
             End If
 
-            lngMessageDetailNo = 0
+            intRequestID = 0
             strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, _
                                                strRequestHeader, _
                                                strRequest, _
                                                clsIntMiddleware.Interface_Name.Middleware_CBS, _
-                                               lngMessageDetailNo)
+                                               intRequestID)
 
             ' An empty or whitespace-only reply is treated as no response and reported as Failure.
             If Trim(strResponse) = "" Then
@@ -519,9 +516,9 @@ Partial Public Class clsCoreBankingIntegration
             parintIntegrationStatus = enuIntegrationStatus.Success
 
             ' RefNo is the core banking reference that gets stored in the integration log.
-            strOrderNumber = xData.GetElementsByTagName("RefNo")(0).InnerText
+            strRefNo = xData.GetElementsByTagName("RefNo")(0).InnerText
 
-            ' The log is keyed on the header's OrderNo and the message detail number from the
+            ' The log is keyed on the header's OrderNo and the request ID from the
             ' middleware call.
             MaintainCoreBankingOrderIntgLogDtl(parstrAssetClass, _
                                             lngOrderNo, _
@@ -529,8 +526,8 @@ Partial Public Class clsCoreBankingIntegration
                                             clsIntMiddleware.Interface_Name.Middleware_CBS, _
                                             False, _
                                             VantageIntegrationInterface.Auto_Authorised_Debit_Entry, _
-                                            lngMessageDetailNo, _
-                                            strOrderNumber, _
+                                            intRequestID, _
+                                            strRefNo, _
                                             False, _
                                             0, _
                                             "", _
