@@ -41,8 +41,8 @@ Partial Public Class clsCoreBankingIntegration
         Dim intCreditCurrencyCodeBasedOnCurrency As Integer
 
         Dim lngCustomerAccountCode As Long
-        Dim strDebitAccountDescription As String = String.Empty
-        Dim strCreditAccountDescription As String = String.Empty
+        Dim strOrderNo As String = String.Empty
+        Dim strTxnCode As String = String.Empty
         Dim strNarration As String = String.Empty
         Dim strTransactionType As String = String.Empty
 
@@ -60,21 +60,19 @@ Partial Public Class clsCoreBankingIntegration
         Dim strDebitCurrencyShortNameBasedOnCurrency As String
         Dim strCreditCurrencyShortNameBasedOnCurrency As String
 
-        Dim strMainAccountDesc As String = String.Empty
-        Dim strSubAccountDesc As String = String.Empty
-        Dim strInstrumentType As String = String.Empty
-        Dim strCostCenter As String = String.Empty
-        Dim strTranType As String = String.Empty
-        Dim strAsOnDate As String = String.Empty
+        Dim strTransactionCode As String = String.Empty
+        Dim strPLCategory As String = String.Empty
+        Dim strAccountOfficer As String = String.Empty
+        Dim strProductCategory As String = String.Empty
+        Dim strType As String = String.Empty
+        Dim strBookingDate As String = String.Empty
         Dim strUCCCode As String = String.Empty
 
         Dim strTransactionAmtLCY As String = String.Empty
         Dim strTransactionAmtFCY As String = String.Empty
         Dim strExchangeRate As String = String.Empty
 
-        Dim blnIsIntegratedOrder As Boolean = False
-
-        Dim strBenCode As String = String.Empty
+        Dim strRMMapCode As String = String.Empty
 
         Dim strValueDate As String = String.Empty
 
@@ -84,7 +82,7 @@ Partial Public Class clsCoreBankingIntegration
         Dim decExchangeRate As Decimal
         Dim intDecimals As Integer = 2
         Dim strTransferChargesTreatmentType As String = String.Empty
-        Dim blnDebitAutoAuthorized As Boolean
+        Dim blnIsLastRow As Boolean
         Dim decExchangeRateforTrans As Decimal
         Dim decExchangeRate_UpfrontFees As Decimal
         Dim decExchangeRateforFeesPost As Decimal
@@ -143,7 +141,7 @@ Partial Public Class clsCoreBankingIntegration
                 'code change for multiple portolio mapping : Ends here
                 strUCCCode = .Item("ClientUCCCode")
                 ' A zero fee or charge suppresses its own posting leg further down. It also
-                ' changes which leg is flagged as auto-authorised.
+                ' changes which leg is marked as the last row.
                 decUpfrontFeesAmt = .Item("UpfrontFeesAmt")
                 decTransferChargeAmt = .Item("TransferChargeAmt")
                 ' The treatment type matters only for DB orders. For purchases, 'E' raises the
@@ -174,7 +172,7 @@ Partial Public Class clsCoreBankingIntegration
                 LogRequest("GetRequestStringForOrderConfirmation", 101, enuLogType.Information, _
                                New String() {"decTransactionAmt", "TransactionAmt", "OrderAmt"}, decTransactionAmt, .Item("TransactionAmt"), .Item("OrderAmt"))
 
-                strBenCode = .Item("RMMapCode")
+                strRMMapCode = .Item("RMMapCode")
                 decExchangeRateforTrans = .Item("CCYExchRateforTrans")
                 decExchangeRateforFeesPost = .Item("CCYExchRateforFeesPost")
                 ' The settlement currency used in the flow checks below is the investment bank's
@@ -230,18 +228,18 @@ Partial Public Class clsCoreBankingIntegration
                 End If
                 'Get Currency specific bank Accounts: Ends
 
-                strDebitAccountDescription = parstrAssetClass & parlngOrderNo
-                strCreditAccountDescription = parstrAssetClass & parlngOrderNo
+                strOrderNo = parstrAssetClass & parlngOrderNo
+                strTxnCode = parstrAssetClass & parlngOrderNo
                 ' The booking date is always the day after the last EOD date, whatever value date
                 ' was chosen above.
-                strAsOnDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
+                strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
                 'Send Request in Integra format : Starts
 
                 strRequest = "CustID" & strColumnSeparators & strUCCCode & strRowSeparators
-                strRequest += "Orderno" & strColumnSeparators & strDebitAccountDescription & strRowSeparators
+                strRequest += "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
                 strRequest += "settlementdate" & strColumnSeparators & strValueDate & strRowSeparators
-                strRequest += "TxnCode" & strColumnSeparators & strCreditAccountDescription & strRowSeparators
-                strRequest += "BookingDate" & strColumnSeparators & strAsOnDate & strRowSeparators
+                strRequest += "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+                strRequest += "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
                 ' GetFundTransferFlow classifies the debit bank currency against the settlement
                 ' currency. For the customer legs, both the foreign-to-other-foreign flow and the
                 ' unmatched flow abort, leaving only the header in strRequest.
@@ -330,22 +328,22 @@ Partial Public Class clsCoreBankingIntegration
                 ' becomes the balancing leg.
                 decTotalDebitAmount = Decimal.Parse(strTransactionAmtLCY) * -1
                 decTransactionAmtLCL = Decimal.Zero
-                ' Main account codes pass through unchanged: 601 on the customer debit, 602 on the
+                ' Transaction codes pass through unchanged: 601 on the customer debit, 602 on the
                 ' settlement credit, and 263 on the fee and balancing legs.
-                strMainAccountDesc = "601"
+                strTransactionCode = "601"
 
                 If strTransactionType.ToUpper = "PURCHASE" Then
                     strNarration = "PUR " & parstrAssetClass & parlngOrderNo
                 ElseIf strTransactionType.ToUpper = "REDEMPTION" Then
                     strNarration = "RDMN " & parstrAssetClass & parlngOrderNo
                 End If
-                strSubAccountDesc = ""
-                strInstrumentType = ""
-                strCostCenter = ""
-                strTranType = "Dr"
+                strPLCategory = ""
+                strAccountOfficer = ""
+                strProductCategory = ""
+                strType = "Dr"
                 ' The customer debit always goes out with the final flag False. Each later leg
                 ' computes that flag from which legs are still to follow.
-                blnIsIntegratedOrder = False
+                blnIsLastRow = False
 
                 LogRequest("GetRequestStringForOrderConfirmation", 24, enuLogType.Information, _
                            New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", "blIsExchangeBasedOrder", _
@@ -355,8 +353,8 @@ Partial Public Class clsCoreBankingIntegration
                 ' and descriptors. Each later leg uses the same call with its own account and
                 ' flag.
                 strRequest += GetCrDrRequestStringForFundTransferAPI(strDebitBankAccountNo, strDebitCurrencyShortName, strTransactionAmtLCY, strTransactionAmtFCY, _
-                          strExchangeRate, strMainAccountDesc, strNarration, strSubAccountDesc, _
-                          strInstrumentType, strCostCenter, strTranType, blnIsIntegratedOrder)
+                          strExchangeRate, strTransactionCode, strNarration, strPLCategory, _
+                          strAccountOfficer, strProductCategory, strType, blnIsLastRow)
                 LogRequest("GetRequestStringForOrderConfirmation", 25, enuLogType.Information, _
                            New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", "blIsExchangeBasedOrder", _
                                "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, _
@@ -426,28 +424,28 @@ Partial Public Class clsCoreBankingIntegration
                 ' fees, -1000 + 1000 = 0, so no balancing leg is built.
                 decTotalDebitAmount = decTotalDebitAmount + Decimal.Parse(strTransactionAmtLCY)
                 decTransactionAmtLCL = Decimal.Zero
-                strMainAccountDesc = "602"
+                strTransactionCode = "602"
 
                 If strTransactionType.ToUpper = "PURCHASE" Then
                     strNarration = "PUR " & parstrAssetClass & parlngOrderNo
                 ElseIf strTransactionType.ToUpper = "REDEMPTION" Then
                     strNarration = "RDMN " & parstrAssetClass & parlngOrderNo
                 End If
-                strSubAccountDesc = ""
-                strInstrumentType = ""
-                strCostCenter = ""
-                strTranType = "Cr"
-                ' The credit leg is flagged auto-authorised only when neither fee leg nor a
+                strPLCategory = ""
+                strAccountOfficer = ""
+                strProductCategory = ""
+                strType = "Cr"
+                ' The credit leg is the last row only when neither fee leg nor a
                 ' balancing leg will follow it.
                 If decUpfrontFeesAmt = Decimal.Zero And decTransferChargeAmt = Decimal.Zero And Abs(decTotalDebitAmount) = Decimal.Zero Then
-                    blnDebitAutoAuthorized = True
+                    blnIsLastRow = True
                 Else
-                    blnDebitAutoAuthorized = False
+                    blnIsLastRow = False
                 End If
 
                 strRequest += GetCrDrRequestStringForFundTransferAPI(strCreditBankAccountNo, strCreditCurrencyShortName, strTransactionAmtLCY, strTransactionAmtFCY, _
-                                     strExchangeRate, strMainAccountDesc, strNarration, strSubAccountDesc, _
-                                     strInstrumentType, strCostCenter, strTranType, blnDebitAutoAuthorized)
+                                     strExchangeRate, strTransactionCode, strNarration, strPLCategory, _
+                                     strAccountOfficer, strProductCategory, strType, blnIsLastRow)
                 'Perform Flow for Settlement currency and Credit bank if they differ: Ends
 
                 If decUpfrontFeesAmt <> Decimal.Zero Then
@@ -499,24 +497,24 @@ Partial Public Class clsCoreBankingIntegration
                     ' Adding the fee's LCY pulls a purchase debit that already included the fee
                     ' back toward zero, e.g. -1010 + 1000 + 10 = 0.
                     decTotalDebitAmount = decTotalDebitAmount + Decimal.Parse(strTransactionAmtLCY)
-                    strMainAccountDesc = "263"
+                    strTransactionCode = "263"
                     ' The narration is the UCC code, then '-UF-', then asset class and order
-                    ' number. The RM map code goes in as instrument type and 22999 as cost centre.
+                    ' number. The RM map code goes in as account officer and 22999 as product category.
                     strNarration = strUCCCode & "-UF" & "-" & parstrAssetClass & parlngOrderNo
-                    strSubAccountDesc = ""
-                    strInstrumentType = strBenCode
-                    strCostCenter = "22999"
-                    strTranType = "Cr"
-                    ' Auto-authorised only when no transfer-charge leg follows and the total
+                    strPLCategory = ""
+                    strAccountOfficer = strRMMapCode
+                    strProductCategory = "22999"
+                    strType = "Cr"
+                    ' The last row only when no transfer-charge leg follows and the total
                     ' already balances, so no balancing leg will be added.
                     If decTransferChargeAmt = Decimal.Zero And Abs(decTotalDebitAmount) = Decimal.Zero Then
-                        blnDebitAutoAuthorized = True
+                        blnIsLastRow = True
                     Else
-                        blnDebitAutoAuthorized = False
+                        blnIsLastRow = False
                     End If
                     strRequest += GetCrDrRequestStringForFundTransferAPI(strDebitBankAccountNoBasedOnCurrency, strDebitCurrencyShortNameBasedOnCurrency, strTransactionAmtLCY, strTransactionAmtFCY, _
-                                                                     strExchangeRate, strMainAccountDesc, strNarration, strSubAccountDesc, _
-                                                                     strInstrumentType, strCostCenter, strTranType, blnDebitAutoAuthorized)
+                                                                     strExchangeRate, strTransactionCode, strNarration, strPLCategory, _
+                                                                     strAccountOfficer, strProductCategory, strType, blnIsLastRow)
                 End If
 
                 'Perform Flow for Settlement currency and Build-In fees bank if they differ: Starts
@@ -561,24 +559,24 @@ Partial Public Class clsCoreBankingIntegration
                              New String() {"strTransactionAmtLCY", "strTransactionAmtFCY", "strExchangeRate"}, strTransactionAmtLCY, strTransactionAmtFCY, strExchangeRate)
 
                     decTotalDebitAmount = decTotalDebitAmount + Decimal.Parse(strTransactionAmtLCY)
-                    strMainAccountDesc = "263"
+                    strTransactionCode = "263"
                     ' '-IB-' tells this narration apart from the upfront-fee leg, which shares
-                    ' main account 263 and cost centre 22999.
+                    ' transaction code 263 and product category 22999.
                     strNarration = strUCCCode & "-IB" & "-" & parstrAssetClass & parlngOrderNo
-                    strSubAccountDesc = ""
-                    strInstrumentType = strBenCode
-                    strCostCenter = "22999"
-                    strTranType = "Cr"
-                    ' This is the last fee leg, so it is auto-authorised exactly when no balancing
+                    strPLCategory = ""
+                    strAccountOfficer = strRMMapCode
+                    strProductCategory = "22999"
+                    strType = "Cr"
+                    ' This is the last fee leg, so it is the last row exactly when no balancing
                     ' leg follows.
                     If Abs(decTotalDebitAmount) = Decimal.Zero Then
-                        blnDebitAutoAuthorized = True
+                        blnIsLastRow = True
                     Else
-                        blnDebitAutoAuthorized = False
+                        blnIsLastRow = False
                     End If
                     strRequest += GetCrDrRequestStringForFundTransferAPI(strCreditBankAccountNoBasedOnCurrency, strCreditCurrencyShortNameBasedOnCurrency, strTransactionAmtLCY, strTransactionAmtFCY, _
-                                                                     strExchangeRate, strMainAccountDesc, strNarration, strSubAccountDesc, _
-                                                                     strInstrumentType, strCostCenter, strTranType, blnDebitAutoAuthorized)
+                                                                     strExchangeRate, strTransactionCode, strNarration, strPLCategory, _
+                                                                     strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
                 End If
 
@@ -592,25 +590,25 @@ Partial Public Class clsCoreBankingIntegration
                     strTransactionAmtLCY = Round(Abs(decTotalDebitAmount), intDecimals, MidpointRounding.AwayFromZero)
                     strTransactionAmtFCY = ""
                     strExchangeRate = ""
-                    strMainAccountDesc = "263"
+                    strTransactionCode = "263"
                     strNarration = strUCCCode & "-CCY PL" & "-" & parstrAssetClass & parlngOrderNo
-                    ' Sub account 53004 and the '-CCY PL-' narration set this leg apart from the
-                    ' fee legs under main account 263.
-                    strSubAccountDesc = "53004"
-                    strInstrumentType = strBenCode
-                    strCostCenter = ""
+                    ' PL category 53004 and the '-CCY PL-' narration set this leg apart from the
+                    ' fee legs under transaction code 263.
+                    strPLCategory = "53004"
+                    strAccountOfficer = strRMMapCode
+                    strProductCategory = ""
                     ' A negative total means the debit exceeded the credits, so the gap is
                     ' credited, e.g. -50 gives Cr 50. A positive total is debited.
                     If decTotalDebitAmount < Decimal.Zero Then
-                        strTranType = "Cr"
+                        strType = "Cr"
                     Else
-                        strTranType = "Dr"
+                        strType = "Dr"
                     End If
-                    ' The balancing leg is always auto-authorised, being the last entry appended.
-                    blnDebitAutoAuthorized = True
+                    ' The balancing leg is always the last row, being the last entry appended.
+                    blnIsLastRow = True
                     strRequest += GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strTransactionAmtLCY, strTransactionAmtFCY, _
-                                                                     strExchangeRate, strMainAccountDesc, strNarration, strSubAccountDesc, _
-                                                                     strInstrumentType, strCostCenter, strTranType, blnDebitAutoAuthorized)
+                                                                     strExchangeRate, strTransactionCode, strNarration, strPLCategory, _
+                                                                     strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
                     LogRequest("GetRequestStringForOrderConfirmation", 105, enuLogType.Information, _
                               New String() {"strRequest"}, strRequest)
