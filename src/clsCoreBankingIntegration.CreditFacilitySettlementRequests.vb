@@ -19,7 +19,7 @@ Partial Public Class clsCoreBankingIntegration
     ''' <summary>
     ''' Builds the repayment request for one settlement detail row. The debit leg comes from the
     ''' investment (INV) bank account and the credit leg goes to the repayment account. The
-    ''' base-currency values of the two legs are netted into decCreditCardAmtInSettCurrency,
+    ''' base-currency values of the two legs are netted into decFundBalance,
     ''' which decides whether a P&amp;L leg is added. A nonzero parlngOrderNo passed by the
     ''' caller is kept; only 0 is replaced from the header row.
     ''' </summary>
@@ -27,13 +27,11 @@ Partial Public Class clsCoreBankingIntegration
 
         Dim datSourceTable As DataTable = Nothing
         Dim datMarginCollateralAccountDetail As DataTable = Nothing
-        Dim blnStatus As Boolean = False
-        Dim blnCrDrRequestStringStatus As Boolean
+        Dim blnIsLastRow As Boolean
         Dim blnIsCashCollateralUsedInSettlement As Boolean
-        Dim blnTreatAsChequeDeposit As Boolean
         Dim decLoanRepayAmt As Decimal
         Dim decSettMarginCallAmt As Decimal
-        Dim decCreditCardAmtInSettCurrency As Decimal
+        Dim decFundBalance As Decimal
         Dim decRepayCurrencyExchangeRate As Decimal
         Dim decCurrencyExchangeRate As Decimal
         Dim lngCustomerAccountCode As Long
@@ -42,54 +40,51 @@ Partial Public Class clsCoreBankingIntegration
         Dim RepayCurrencyCode As Integer
         Dim DebitCurrencyCode As Integer
         Dim MarginCallCurrencyCode As Integer
-        Dim decINVCurrencyRoundingDecimal As Integer
+        Dim intTxnCurrDecimal As Integer
         Dim lngTransactionNo As Long
         Dim strINVBankAccountNo As String
         Dim strINVCurrencyShortName As String
         Dim strRepayAccountNo As String
         Dim strRepayCurrencyShortName As String
         Dim stringOrderNo As String = String.Empty
-        Dim strOrderNo1 As String = String.Empty
+        Dim strTxnCode As String = String.Empty
         Dim stringBaseCurrencyShortName As String
         Dim stringValueDate As String
         Dim stringSettlementDate As String = String.Empty
         Dim stringClientUCCCode As String = String.Empty
-        Dim stringValue As String
-        Dim stringValue1 As String
-        Dim stringCasa_Glcode As String
-        Dim stringBranchCode As String
-        Dim stringChequeNo As String
+        Dim strTxnAmt As String
+        Dim strTxnAmtFCY As String
+        Dim strTransactionCode As String
+        Dim strPLCategory As String
+        Dim strAccountOfficer As String
         Dim stringNarration As String
         Dim stringFundTransferFlow As String
-        Dim stringAuthFlag As String
         Dim strMarginCallAccountNo As String
         Dim strMarginCallCurrencyShortName As String
-        Dim strMappingCode As String
-        Dim stringCrDrSeq As String
-        Dim stringCurrencyIsoCode As String
-        Dim stringAdditionalNarrationForConversionSign As String
+        Dim strRMMapCode As String
+        Dim strType As String
+        Dim strProductCategory As String
+        Dim strExchangeRate As String
 
         stringValueDate = String.Empty
-        stringValue = String.Empty
-        stringValue1 = String.Empty
-        stringAuthFlag = String.Empty
+        strTxnAmt = String.Empty
+        strTxnAmtFCY = String.Empty
         strINVBankAccountNo = String.Empty
         strRepayAccountNo = String.Empty
         strINVCurrencyShortName = String.Empty
         strRepayCurrencyShortName = String.Empty
         INVCurrencyCode = 0
         RepayCurrencyCode = 0
-        stringAdditionalNarrationForConversionSign = String.Empty
-        stringCasa_Glcode = String.Empty
+        strExchangeRate = String.Empty
+        strTransactionCode = String.Empty
         stringNarration = String.Empty
-        stringBranchCode = String.Empty
-        stringChequeNo = String.Empty
-        stringCurrencyIsoCode = String.Empty
-        stringCrDrSeq = String.Empty
-        blnCrDrRequestStringStatus = False
-        strMappingCode = String.Empty
+        strPLCategory = String.Empty
+        strAccountOfficer = String.Empty
+        strProductCategory = String.Empty
+        strType = String.Empty
+        blnIsLastRow = False
+        strRMMapCode = String.Empty
         decLoanRepayAmt = 0
-        blnTreatAsChequeDeposit = False
         blnIsCashCollateralUsedInSettlement = False
         decSettMarginCallAmt = 0
         lngCustomerAccountCode = 0
@@ -98,9 +93,9 @@ Partial Public Class clsCoreBankingIntegration
         MarginCallCurrencyCode = 0
         decRepayCurrencyExchangeRate = 0
         lngTransactionNo = 0
-        decINVCurrencyRoundingDecimal = 2
+        intTxnCurrDecimal = 2
         stringFundTransferFlow = String.Empty
-        decCreditCardAmtInSettCurrency = 0
+        decFundBalance = 0
         decCurrencyExchangeRate = 0
 
         REM Get Currency details from Base Currency Country
@@ -133,7 +128,7 @@ Partial Public Class clsCoreBankingIntegration
             ' The currency the repaid amount is in: the INV currency, or with cash collateral
             ' the repay currency (set below). Both flow checks compare against it.
             DebitCurrencyCode = .Item("INVCurrencyCode")
-            strMappingCode = .Item("RMMapCode")
+            strRMMapCode = .Item("RMMapCode")
             ' Only a zero order number is filled from the header, so a value supplied by the
             ' caller takes precedence.
             If parlngOrderNo = 0 Then
@@ -192,7 +187,7 @@ Partial Public Class clsCoreBankingIntegration
             stringOrderNo = (parstrAssetClass & CStr(lngTransactionNo))
             ' Both Orderno and TxnCode carry the asset class followed by the transaction
             ' number; for example, asset class "AC" with transaction 501 gives "AC501".
-            strOrderNo1 = (parstrAssetClass & CStr(lngTransactionNo))
+            strTxnCode = (parstrAssetClass & CStr(lngTransactionNo))
             stringValueDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
             ' The header block is always written in this order: CustID, Orderno,
             ' settlementdate, TxnCode, BookingDate. The leg lines follow it.
@@ -200,7 +195,7 @@ Partial Public Class clsCoreBankingIntegration
 
             strRequest += "Orderno" & strColumnSeparators & stringOrderNo & strRowSeparators
             strRequest += "settlementdate" & strColumnSeparators & stringSettlementDate & strRowSeparators
-            strRequest += "TxnCode" & strColumnSeparators & strOrderNo1 & strRowSeparators
+            strRequest += "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
             strRequest += "BookingDate" & strColumnSeparators & stringValueDate & strRowSeparators
 
             REM Preparation for Debit Request
@@ -219,57 +214,58 @@ Partial Public Class clsCoreBankingIntegration
             ' The rounding precision and the conversion rate to base currency are taken from
             ' the currency of the leg being built, and both are looked up again for the credit
             ' leg.
-            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(INVCurrencyCode)
+            intTxnCurrDecimal = GetCurrencyDecimal(INVCurrencyCode)
             decCurrencyExchangeRate = GetCurrencyConversionRate(INVCurrencyCode, BaseCurrencyCode)
-            ' stringValue is the leg amount and stringValue1 the converted amount, left empty
+            ' strTxnAmt is the leg amount and strTxnAmtFCY the converted amount, left empty
             ' where no conversion applies. Because Option Strict is Off, the Decimal results
             ' of Math.Round are stored as text. AwayFromZero rounds a midpoint upward in size,
             ' so 1000.005 at 2 decimals becomes 1000.01.
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                stringValue = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 ' This branch relies on decRepayCurrencyExchangeRate, which is loaded only on
                 ' the cash-collateral path. With amount 1000, repay rate 2 and base rate 2.1,
-                ' stringValue is 1050.00 and stringValue1 is 500.00.
-                stringValue = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                ' strTxnAmt is 1050.00 and strTxnAmtFCY is 500.00.
+                strTxnAmt = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' The amount is converted with the repay rate, not the base rate; for example,
                 ' 100 at a repay rate of 1.5 gives 150.00.
-                stringValue = Math.Round(decLoanRepayAmt * decRepayCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decLoanRepayAmt * decRepayCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
                 ' The amount is converted to base at the INV currency rate; for example, 100
                 ' at 1.25 gives 125.00, and 100.00 is kept as the converted figure.
-                stringValue = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                strTxnAmt = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             End If
 
             ' The debit's base-currency value is negated and stored so that adding the credit
             ' value later leaves only the difference; for example, a debit of 1000.01 is
             ' stored as -1000.01.
-            decCreditCardAmtInSettCurrency = Decimal.Parse(stringValue) * -1
+            decFundBalance = Decimal.Parse(strTxnAmt) * -1
 
-            ' The GL code "263" and empty branch, cheque and ISO fields are fixed for
-            ' customer-account legs; only the P&L leg fills the branch and cheque slots.
-            stringCasa_Glcode = "263"
+            ' The transaction code "263" and empty PL category, account officer and product
+            ' category are fixed for customer-account legs; only the P&L leg fills the PL
+            ' category and account officer.
+            strTransactionCode = "263"
             stringNarration = "TRF TO CUST ACCT"
-            stringBranchCode = ""
-            stringChequeNo = ""
-            stringCurrencyIsoCode = ""
-            stringCrDrSeq = "Dr"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
+            strType = "Dr"
 
             ' The final argument is True only for the last entry appended to the request. The
             ' debit leg is never last, so it always passes False.
-            blnCrDrRequestStringStatus = False
+            blnIsLastRow = False
             strRequest += GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, _
-                         stringValue, stringValue1, stringAdditionalNarrationForConversionSign, stringCasa_Glcode, stringNarration, stringBranchCode, _
-                         stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnCrDrRequestStringStatus)
+                         strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
+                         strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             REM Narration based on it what may be the FT flow (FCY->LCY etc.)
             stringFundTransferFlow = GetFundTransferFlow(RepayCurrencyCode, DebitCurrencyCode)
             ' The credit leg is checked separately, with the repay currency against the same
@@ -283,88 +279,88 @@ Partial Public Class clsCoreBankingIntegration
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Loan Repayment cannot proceed"
                 Return
             End If
-            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(RepayCurrencyCode)
+            intTxnCurrDecimal = GetCurrencyDecimal(RepayCurrencyCode)
             ' From here on the credit leg uses the standard base rate for the repay currency,
             ' whereas the debit leg's LCY->FCY and FCY->LCY branches use the repay rate.
             decCurrencyExchangeRate = GetCurrencyConversionRate(RepayCurrencyCode, BaseCurrencyCode)
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                stringValue = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 ' In this branch the posted amount is the repay amount unconverted; the
                 ' converted figure is amount divided by rate, so 1000 at 2.5 gives 400.00.
-                stringValue = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = Math.Round(decLoanRepayAmt / decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                strTxnAmt = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decLoanRepayAmt / decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' For example, 100 at a rate of 1.48 gives 148.00; this base value is what
                 ' gets netted against the debit.
-                stringValue = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                stringValue = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                strTxnAmt = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             End If
             ' The net is credit minus debit in base terms. For example, a debit of 1000.00 and
             ' a credit of 998.50 leave -1.50, which becomes a 1.50 P&L leg.
-            decCreditCardAmtInSettCurrency = decCreditCardAmtInSettCurrency + Decimal.Parse(stringValue)
+            decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
 
             REM Preparation for Credit Request
-            stringCasa_Glcode = "263"
+            strTransactionCode = "263"
             stringNarration = "TRF FRM INV ACCT"
-            stringBranchCode = ""
-            stringChequeNo = ""
-            stringCurrencyIsoCode = ""
-            stringCrDrSeq = "Cr"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
+            strType = "Cr"
             ' When the net is exactly zero, no P&L leg will follow, so the credit leg becomes
             ' the last entry and takes the True flag.
-            If Math.Abs(decCreditCardAmtInSettCurrency) = 0 Then
-                blnCrDrRequestStringStatus = True
+            If Math.Abs(decFundBalance) = 0 Then
+                blnIsLastRow = True
             Else
-                blnCrDrRequestStringStatus = False
+                blnIsLastRow = False
             End If
 
             ' The credit leg is posted to the repayment account in the repay currency, with
             ' the amounts computed for that currency.
             strRequest += GetCrDrRequestStringForFundTransferAPI(strRepayAccountNo, strRepayCurrencyShortName, _
-                          stringValue, stringValue1, stringAdditionalNarrationForConversionSign, stringCasa_Glcode, stringNarration, stringBranchCode, _
-                          stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnCrDrRequestStringStatus)
+                          strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
+                          strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
             REM Currency PL booking
-            If Math.Abs(decCreditCardAmtInSettCurrency) > 0 Then
+            If Math.Abs(decFundBalance) > 0 Then
                 ' The P&L difference is expressed in base currency, so it is rounded to the
                 ' base currency's decimals rather than those of either leg.
-                decINVCurrencyRoundingDecimal = GetCurrencyDecimal(BaseCurrencyCode)
-                ' Only the magnitude is sent; the side is carried by stringCrDrSeq. For
+                intTxnCurrDecimal = GetCurrencyDecimal(BaseCurrencyCode)
+                ' Only the magnitude is sent; the side is carried by strType. For
                 ' example, -1.50 is sent as 1.50.
-                stringValue = Math.Round(Math.Abs(decCreditCardAmtInSettCurrency), decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
-                stringCasa_Glcode = "263"
+                strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
+                strTransactionCode = "263"
                 ' The narration joins the client code, the "-CCY PL-" tag and the order
                 ' number; for example, client C001 and order AC501 give "C001-CCY PL-AC501".
                 stringNarration = stringClientUCCCode & "-CCY PL-" & (parstrAssetClass & CStr(lngTransactionNo))
-                stringBranchCode = "53004"
-                ' The P&L leg has no account number and sends branch "53004", with the RM
-                ' mapping code travelling in the cheque-number slot.
-                stringChequeNo = strMappingCode
-                stringCurrencyIsoCode = ""
+                strPLCategory = "53004"
+                ' The P&L leg has no account number and sends PL category "53004", with the RM
+                ' mapping code as the account officer.
+                strAccountOfficer = strRMMapCode
+                strProductCategory = ""
                 ' A negative net means the debit's base value exceeded the credit's, so the
                 ' P&L leg is a credit; a positive net makes it a debit.
-                If decCreditCardAmtInSettCurrency < 0 Then
-                    stringCrDrSeq = "Cr"
+                If decFundBalance < 0 Then
+                    strType = "Cr"
                 Else
-                    stringCrDrSeq = "Dr"
+                    strType = "Dr"
                 End If
 
                 ' The P&L leg is always the last entry when present, so it always passes True.
-                blnCrDrRequestStringStatus = True
+                blnIsLastRow = True
                 strRequest += GetCrDrRequestStringForFundTransferAPI("", stringBaseCurrencyShortName, _
-                                 stringValue, stringValue1, stringAdditionalNarrationForConversionSign, stringCasa_Glcode, stringNarration, stringBranchCode, _
-                                 stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnCrDrRequestStringStatus)
+                                 strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
+                                 strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             End If
         End With
 
@@ -384,68 +380,63 @@ Partial Public Class clsCoreBankingIntegration
     Private Sub GetRequestStringForBalanceTransfer(ByVal parstrAssetClass As String, ByVal parlngCreditFacilitySettHeaderID As Long, ByVal parlngCreditFacilitySettDetailID As Long, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String, ByRef parstrRequest As String, ByRef parlngOrderNo As Long)
 
         Dim datSourceTable As DataTable = Nothing
-        Dim blnStatus As Boolean = False
-        Dim blnCrDrRequestStringStatus As Boolean
-        Dim blnTreatAsChequeDeposit As Boolean
+        Dim blnIsLastRow As Boolean
         Dim decTransferAmt As Decimal
         Dim decCurrencyExchangeRate As Decimal
         Dim decExchRateForTransfer As Decimal
-        Dim decSOFAmountInINVCurrency As Decimal
+        Dim decFundBalance As Decimal
         Dim INVCurrencyCode As Integer
         Dim SOFCurrencyCode As Integer
         Dim DebitCurrencyCode As Integer
         Dim BaseCurrencyCode As Integer
-        Dim decINVCurrencyRoundingDecimal As Integer
+        Dim intTxnCurrDecimal As Integer
         Dim lngTransactionNo As Long
         Dim strINVBankAccountNo As String
         Dim strINVCurrencyShortName As String
         Dim strSOFBankAccountNo As String
         Dim strSOFCurrencyShortName As String
         Dim stringOrderNo As String = String.Empty
-        Dim strOrderNo As String = String.Empty
+        Dim strTxnCode As String = String.Empty
         Dim stringBaseCurrencyShortName As String
         Dim stringValueDate As String
         Dim stringSettlementDate As String = String.Empty
         Dim stringClientUCCCode As String = String.Empty
-        Dim stringValue As String
-        Dim stringValue1 As String
-        Dim stringCasa_Glcode As String
-        Dim stringBranchCode As String
-        Dim stringChequeNo As String
+        Dim strTxnAmt As String
+        Dim strTxnAmtFCY As String
+        Dim strTransactionCode As String
+        Dim strPLCategory As String
+        Dim strAccountOfficer As String
         Dim stringNarration As String
         Dim stringFundTransferFlow As String
-        Dim stringAuthFlag As String
-        Dim strMappingCode As String
-        Dim stringCrDrSeq As String
-        Dim stringCurrencyIsoCode As String
-        Dim stringAdditionalNarrationForConversionSign As String
+        Dim strRMMapCode As String
+        Dim strType As String
+        Dim strProductCategory As String
+        Dim strExchangeRate As String
 
         stringValueDate = String.Empty
-        stringValue = String.Empty
-        stringValue1 = String.Empty
-        stringAuthFlag = String.Empty
+        strTxnAmt = String.Empty
+        strTxnAmtFCY = String.Empty
         strINVBankAccountNo = String.Empty
         strSOFBankAccountNo = String.Empty
         strINVCurrencyShortName = String.Empty
         strSOFCurrencyShortName = String.Empty
         INVCurrencyCode = 0
         SOFCurrencyCode = 0
-        stringAdditionalNarrationForConversionSign = String.Empty
-        stringCasa_Glcode = String.Empty
+        strExchangeRate = String.Empty
+        strTransactionCode = String.Empty
         stringNarration = String.Empty
-        stringBranchCode = String.Empty
-        stringChequeNo = String.Empty
-        stringCurrencyIsoCode = String.Empty
-        stringCrDrSeq = String.Empty
-        blnCrDrRequestStringStatus = False
-        strMappingCode = String.Empty
+        strPLCategory = String.Empty
+        strAccountOfficer = String.Empty
+        strProductCategory = String.Empty
+        strType = String.Empty
+        blnIsLastRow = False
+        strRMMapCode = String.Empty
         decTransferAmt = 0
-        blnTreatAsChequeDeposit = False
         decExchRateForTransfer = 0
         lngTransactionNo = 0
-        decINVCurrencyRoundingDecimal = 2
+        intTxnCurrDecimal = 2
         stringFundTransferFlow = String.Empty
-        decSOFAmountInINVCurrency = 0
+        decFundBalance = 0
         decCurrencyExchangeRate = 0
 
         REM Get Currency details from Base Currency Country
@@ -488,7 +479,7 @@ Partial Public Class clsCoreBankingIntegration
             lngTransactionNo = .Item("TransactionNo")
             REM DEBIT CURRENCY CODE
             DebitCurrencyCode = .Item("INVCurrencyCode")
-            strMappingCode = .Item("RMMapCode")
+            strRMMapCode = .Item("RMMapCode")
             ' A caller-supplied nonzero order number is kept; only 0 is replaced.
             If parlngOrderNo = 0 Then
                 parlngOrderNo = .Item("OrderNo")
@@ -512,7 +503,7 @@ Partial Public Class clsCoreBankingIntegration
             ' Orderno and TxnCode carry the same value, for example "AC501" for asset class
             ' "AC" and transaction 501.
             stringOrderNo = (parstrAssetClass & CStr(lngTransactionNo))
-            strOrderNo = (parstrAssetClass & CStr(lngTransactionNo))
+            strTxnCode = (parstrAssetClass & CStr(lngTransactionNo))
 
             REM As part of Request Generation Process ValueDate & Settlement date has to in the same date
             REM made the settlement date same as value date as all transactions goes in one voucher only
@@ -523,7 +514,7 @@ Partial Public Class clsCoreBankingIntegration
 
             strRequest += "Orderno" & strColumnSeparators & stringOrderNo & strRowSeparators
             strRequest += "settlementdate" & strColumnSeparators & stringSettlementDate & strRowSeparators
-            strRequest += "TxnCode" & strColumnSeparators & strOrderNo & strRowSeparators
+            strRequest += "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
             strRequest += "BookingDate" & strColumnSeparators & stringValueDate & strRowSeparators
 
             REM Preparation for Debit Request
@@ -540,47 +531,47 @@ Partial Public Class clsCoreBankingIntegration
                 Return
             End If
             ' Precision and base rate are taken from the INV currency for the debit leg.
-            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(INVCurrencyCode)
+            intTxnCurrDecimal = GetCurrencyDecimal(INVCurrencyCode)
             decCurrencyExchangeRate = GetCurrencyConversionRate(INVCurrencyCode, BaseCurrencyCode)
             ' On the debit leg every branch uses the standard base rate;
             ' decExchRateForTransfer is not used until the credit leg.
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                stringValue = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
-                stringValue = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmt = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 ' For example, 1000 at a rate of 2.5 posts 1000.00 with a converted figure of
                 ' 400.00.
-                stringValue1 = Math.Round(decTransferAmt / decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                strTxnAmtFCY = Math.Round(decTransferAmt / decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' For example, 100 at 1.48 gives 148.00 in base currency.
-                stringValue = Math.Round(decTransferAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decTransferAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                stringValue = Math.Round(decTransferAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                strTxnAmt = Math.Round(decTransferAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             End If
 
             ' The debit's base value is stored negated, so the credit value added later leaves
             ' the difference; 1000.00 is stored as -1000.00.
-            decSOFAmountInINVCurrency = Decimal.Parse(stringValue) * -1
+            decFundBalance = Decimal.Parse(strTxnAmt) * -1
 
-            stringCasa_Glcode = "263"
+            strTransactionCode = "263"
             stringNarration = "TRF TO CUST ACCT"
-            stringBranchCode = ""
-            stringChequeNo = ""
-            stringCurrencyIsoCode = ""
-            stringCrDrSeq = "Dr"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
+            strType = "Dr"
 
             ' The debit leg is never the last entry, so it always passes False.
-            blnCrDrRequestStringStatus = False
+            blnIsLastRow = False
             strRequest += GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, _
-                         stringValue, stringValue1, stringAdditionalNarrationForConversionSign, stringCasa_Glcode, stringNarration, stringBranchCode, _
-                         stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnCrDrRequestStringStatus)
+                         strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
+                         strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
             REM Narration based on it what may be the FT flow (FCY->LCY etc.)
             stringFundTransferFlow = GetFundTransferFlow(SOFCurrencyCode, DebitCurrencyCode)
@@ -596,80 +587,80 @@ Partial Public Class clsCoreBankingIntegration
                 Return
             End If
             ' The credit leg switches to the SOF currency's precision and base rate.
-            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(SOFCurrencyCode)
+            intTxnCurrDecimal = GetCurrencyDecimal(SOFCurrencyCode)
             decCurrencyExchangeRate = GetCurrencyConversionRate(SOFCurrencyCode, BaseCurrencyCode)
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                stringValue = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 ' This uses the settlement's own transfer rate. With amount 1000, transfer
-                ' rate 2 and base rate 2.1, stringValue is 1050.00 and stringValue1 is 500.00.
-                stringValue = Math.Round(decTransferAmt / decExchRateForTransfer * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = Math.Round(decTransferAmt / decExchRateForTransfer, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                ' rate 2 and base rate 2.1, strTxnAmt is 1050.00 and strTxnAmtFCY is 500.00.
+                strTxnAmt = Math.Round(decTransferAmt / decExchRateForTransfer * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decTransferAmt / decExchRateForTransfer, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' The transfer rate, not the base rate, converts to base here; 100 at a
                 ' transfer rate of 1.5 gives 150.00.
-                stringValue = Math.Round(decTransferAmt * decExchRateForTransfer, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
+                strTxnAmt = Math.Round(decTransferAmt * decExchRateForTransfer, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                stringValue = Math.Round(decTransferAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringAdditionalNarrationForConversionSign = decCurrencyExchangeRate
+                strTxnAmt = Math.Round(decTransferAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strExchangeRate = decCurrencyExchangeRate
             End If
             ' The net is credit minus debit in base terms. For example, a debit of 1000.00 and
             ' a credit of 1050.00 give +50.00.
-            decSOFAmountInINVCurrency = decSOFAmountInINVCurrency + Decimal.Parse(stringValue)
+            decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
 
             REM Preparation for Credit Request
-            stringCasa_Glcode = "263"
+            strTransactionCode = "263"
             stringNarration = "TRF FRM INV ACCT"
-            stringBranchCode = ""
-            stringChequeNo = ""
-            stringCurrencyIsoCode = ""
-            stringCrDrSeq = "Cr"
+            strPLCategory = ""
+            strAccountOfficer = ""
+            strProductCategory = ""
+            strType = "Cr"
             ' With no difference, the credit leg is the last entry and takes the True flag;
             ' otherwise the P&L leg follows it.
-            If Math.Abs(decSOFAmountInINVCurrency) = 0 Then
-                blnCrDrRequestStringStatus = True
+            If Math.Abs(decFundBalance) = 0 Then
+                blnIsLastRow = True
             Else
-                blnCrDrRequestStringStatus = False
+                blnIsLastRow = False
             End If
 
             ' The credit leg is posted to the SOF bank account in the SOF currency.
             strRequest += GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, _
-                             stringValue, stringValue1, stringAdditionalNarrationForConversionSign, stringCasa_Glcode, stringNarration, stringBranchCode, _
-                             stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnCrDrRequestStringStatus)
+                             strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
+                             strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
             REM Currency PL booking for credit side
-            If Math.Abs(decSOFAmountInINVCurrency) > 0 Then
+            If Math.Abs(decFundBalance) > 0 Then
                 ' The difference is rounded to the base currency's decimals, and only its
                 ' magnitude is sent.
-                decINVCurrencyRoundingDecimal = GetCurrencyDecimal(BaseCurrencyCode)
-                stringValue = Math.Round(Math.Abs(decSOFAmountInINVCurrency), decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
-                stringValue1 = ""
-                stringAdditionalNarrationForConversionSign = ""
-                stringCasa_Glcode = "263"
+                intTxnCurrDecimal = GetCurrencyDecimal(BaseCurrencyCode)
+                strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
+                strTransactionCode = "263"
                 stringNarration = stringClientUCCCode & "-CCY PL-" & (parstrAssetClass & CStr(lngTransactionNo))
-                stringBranchCode = "53004"
-                stringChequeNo = strMappingCode
-                stringCurrencyIsoCode = ""
+                strPLCategory = "53004"
+                strAccountOfficer = strRMMapCode
+                strProductCategory = ""
                 ' A negative net produces a credit P&L leg and a positive one a debit; for
                 ' example, +50.00 is posted as a debit of 50.00.
-                If decSOFAmountInINVCurrency < 0 Then
-                    stringCrDrSeq = "Cr"
+                If decFundBalance < 0 Then
+                    strType = "Cr"
                 Else
-                    stringCrDrSeq = "Dr"
+                    strType = "Dr"
                 End If
 
                 ' When present, the P&L leg is always the final entry of the request, so it
                 ' always passes True.
-                blnCrDrRequestStringStatus = True
+                blnIsLastRow = True
                 strRequest += GetCrDrRequestStringForFundTransferAPI("", stringBaseCurrencyShortName, _
-                                 stringValue, stringValue1, stringAdditionalNarrationForConversionSign, stringCasa_Glcode, stringNarration, stringBranchCode, _
-                                 stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnCrDrRequestStringStatus)
+                                 strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
+                                 strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             End If
         End With
 
