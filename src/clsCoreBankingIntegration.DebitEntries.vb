@@ -49,46 +49,46 @@ Partial Public Class clsCoreBankingIntegration
         Dim intBaseCCYCode As Integer
         Dim intInvestmentCCYCode As Integer
         Dim strBaseCCY As String
-        Dim lngCurrencyFundTransferFlow As String
-        Dim lngBaseCCYDecimals As Integer
-        Dim lngBaseCCYConversionRate As Decimal
+        Dim strFundTransferFlow As String
+        Dim intTxnCurrDecimal As Integer
+        Dim decConversionRate As Decimal
         Dim lngTransactionLogId As Integer
-        Dim dblPosAmount As Decimal
+        Dim decFundBalance As Decimal
         Dim strRMMapCode As String
 
         Dim strTransactionType As String = String.Empty
-        Dim strCustomerIDRefNo As String = String.Empty
+        Dim strClientUCCCode As String = String.Empty
         Dim strOrderNo As String = String.Empty
-        Dim strCreditDebitDate As String = String.Empty
-        Dim strTxnMnemonic As String = String.Empty
-        Dim strDebitCreditInd As String = String.Empty
-        Dim strCreditDebitAmount As String = String.Empty
-        Dim strCCYAmount As String = String.Empty
-        Dim strAcctID As String = String.Empty
-        Dim strCreditDebitAccountNo As String = String.Empty
-        Dim strCreditClientUCC As String = String.Empty
-        Dim strCCYCode As String = String.Empty
+        Dim strSettlementDate As String = String.Empty
+        Dim strTxnCode As String = String.Empty
+        Dim strBookingDate As String = String.Empty
+        Dim strTxnAmt As String = String.Empty
+        Dim strTxnAmtFCY As String = String.Empty
+        Dim strSOFBankAccountNo As String = String.Empty
+        Dim strINVBankAccountNo As String = String.Empty
+        Dim strSOFCurrencyShortName As String = String.Empty
+        Dim strINVCurrencyShortName As String = String.Empty
         Dim intDebitCurrencyCode As Integer = 0
         Dim intCreditCurrencyCode As Integer = 0
-        Dim strConvRate As String = String.Empty
-        Dim strPAYCODE As String = String.Empty
-        Dim strNarrative1 As String = String.Empty
-        Dim strNarrative2 As String = String.Empty
-        Dim strNarrative3 As String = String.Empty
-        Dim strEmailAddress As String = String.Empty
-        Dim strDebit_Credit_Ind As String = String.Empty
-        Dim blnOpposingEntry As Boolean = False
-        Dim datCreditDebitAmtInBaseCurrency As Decimal = 0
-        Dim datCreditDebitAmtInBaseConversionRate As Decimal = 0
+        Dim strExchangeRate As String = String.Empty
+        Dim strTransactionCode As String = String.Empty
+        Dim strNarration As String = String.Empty
+        Dim strPLCategory As String = String.Empty
+        Dim strAccountOfficer As String = String.Empty
+        Dim strProductCategory As String = String.Empty
+        Dim strType As String = String.Empty
+        Dim blnIsLastRow As Boolean = False
+        Dim decTransactionAmt As Decimal = 0
+        Dim decExchRateForTrans As Decimal = 0
 
         'Base Changes
-        lngBaseCCYDecimals = 2
+        intTxnCurrDecimal = 2
         ' The base currency code and short name are looked up once and reused for conversion
         ' rates and for the gain/loss leg.
         lngTransactionLogId = 0
-        lngCurrencyFundTransferFlow = String.Empty
-        dblPosAmount = 0
-        lngBaseCCYConversionRate = 0
+        strFundTransferFlow = String.Empty
+        decFundBalance = 0
+        decConversionRate = 0
         intBaseCCYCode = GetBaseCurrencyCode()
         strBaseCCY = GetBaseCurrencyShortName()
         strRMMapCode = String.Empty
@@ -104,11 +104,9 @@ Partial Public Class clsCoreBankingIntegration
             ' Order number and transaction code are both the asset class joined to the order
             ' number, for example MF and 1234 give MF1234.
             strOrderNo = parstrAssetClass & parlngOrderNo
-            strTxnMnemonic = parstrAssetClass & parlngOrderNo
+            strTxnCode = parstrAssetClass & parlngOrderNo
 
-            ' strDebitCreditInd holds the booking date here, which is sent under BookingDate,
-            ' not a debit/credit indicator.
-            strDebitCreditInd = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
+            strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
             ' Source-of-funds fields feed the debit leg and investment fields feed the credit
             ' leg. intInvestmentCCYCode equals the credit currency code, so the credit leg's
@@ -121,21 +119,20 @@ Partial Public Class clsCoreBankingIntegration
                     ' settle on the day after the last EOD; every other purchase and every
                     ' non-purchase uses the order's SettlementDate.
                     If (parstrAssetClass = "MF" And blIsExchangeBasedOrder = False) Or (parstrAssetClass = "MA") Then
-                        strCreditDebitDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
+                        strSettlementDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
                     Else
-                        strCreditDebitDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
+                        strSettlementDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
                     End If
                 Else
-                    strCreditDebitDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
+                    strSettlementDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
                 End If
 
-                strCustomerIDRefNo = .Item("ClientUCCCode")
-                strAcctID = .Item("SOFBankAccountNo")
-                strCreditDebitAccountNo = .Item("INVBankAccountNo")
-                ' strCreditClientUCC holds the source-of-funds currency short name, which
-                ' becomes the debit leg's currency.
-                strCreditClientUCC = .Item("SOFCurrencyShortName")
-                strCCYCode = .Item("INVCurrencyShortName")
+                strClientUCCCode = .Item("ClientUCCCode")
+                strSOFBankAccountNo = .Item("SOFBankAccountNo")
+                strINVBankAccountNo = .Item("INVBankAccountNo")
+                ' The source-of-funds currency becomes the debit leg's currency.
+                strSOFCurrencyShortName = .Item("SOFCurrencyShortName")
+                strINVCurrencyShortName = .Item("INVCurrencyShortName")
                 intDebitCurrencyCode = .Item("SOFCurrencyCode")
                 intCreditCurrencyCode = .Item("INVCurrencyCode")
 
@@ -143,9 +140,9 @@ Partial Public Class clsCoreBankingIntegration
                 ' All legs start from the transaction's equity portion at confirmation or the
                 ' order's at apply; any other stage fails before a request is built.
                 If parintOrderStage = enuOrderStage.OrderConfirmation Then
-                    datCreditDebitAmtInBaseCurrency = .Item("TransactionEquityPortionAmt")
+                    decTransactionAmt = .Item("TransactionEquityPortionAmt")
                 ElseIf parintOrderStage = enuOrderStage.OrderApply Then
-                    datCreditDebitAmtInBaseCurrency = .Item("OrderEquityPortionAmt")
+                    decTransactionAmt = .Item("OrderEquityPortionAmt")
                 Else
                     parintIntegrationStatus = enuIntegrationStatus.Failure
                     parstrErrorMessage = "Un-Authorized Debit Entry not required at mentioned order stage"
@@ -155,165 +152,165 @@ Partial Public Class clsCoreBankingIntegration
                 strRMMapCode = CType(.Item("RMMapCode"), String)
                 ' CCYExchRateforTrans is the order's own rate, used only by the debit leg's
                 ' LCY->FCY and FCY->LCY conversions.
-                datCreditDebitAmtInBaseConversionRate = .Item("CCYExchRateforTrans")
+                decExchRateForTrans = .Item("CCYExchRateforTrans")
             End With
 
             ' The header fields are written first, and the currency legs are appended to the
             ' same request string below.
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
-            strRequest = "CustID" & strColumnSeparators & strCustomerIDRefNo & strRowSeparators
+            strRequest = "CustID" & strColumnSeparators & strClientUCCCode & strRowSeparators
             strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
-            strRequest = strRequest & "settlementdate" & strColumnSeparators & strCreditDebitDate & strRowSeparators
-            strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnMnemonic & strRowSeparators
-            strRequest = strRequest & "BookingDate" & strColumnSeparators & strDebitCreditInd & strRowSeparators
+            strRequest = strRequest & "settlementdate" & strColumnSeparators & strSettlementDate & strRowSeparators
+            strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+            strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
 
             ' Finding the Entries of the Transactions 
-            lngCurrencyFundTransferFlow = GetFundTransferFlow(intDebitCurrencyCode, intInvestmentCCYCode)
+            strFundTransferFlow = GetFundTransferFlow(intDebitCurrencyCode, intInvestmentCCYCode)
 
-            If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/SYRIRO doesn't support one foreign currency to another foreign currency transfer. Un-Authorized debit entry cannot proceed"
                 Exit Sub
-            ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Un-Authorized debit entry cannot proceed"
                 Exit Sub
             Else
                 ' Rounding uses the debit currency's decimal places, and conversion uses that
                 ' currency's rate to the base currency.
-                lngBaseCCYDecimals = GetCurrencyDecimal(intDebitCurrencyCode)
-                lngBaseCCYConversionRate = GetCurrencyConversionRate(intDebitCurrencyCode, intBaseCCYCode)
+                intTxnCurrDecimal = GetCurrencyDecimal(intDebitCurrencyCode)
+                decConversionRate = GetCurrencyConversionRate(intDebitCurrencyCode, intBaseCCYCode)
 
-                If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = ""
-                    strConvRate = ""
-                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+                If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+                    strTxnAmt = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = ""
+                    strExchangeRate = ""
+                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                     ' With amount 1000, order rate 4, debit-to-base rate 3.75 and 2 decimals,
                     ' the currency amount is 1000 / 4 = 250.00. The posted amount is 250 *
                     ' 3.75 = 937.50, sent with rate 3.75.
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency / datCreditDebitAmtInBaseConversionRate * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = Math.Round((datCreditDebitAmtInBaseCurrency / datCreditDebitAmtInBaseConversionRate), lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strConvRate = lngBaseCCYConversionRate
-                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+                    strTxnAmt = Math.Round(decTransactionAmt / decExchRateForTrans * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = Math.Round((decTransactionAmt / decExchRateForTrans), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strExchangeRate = decConversionRate
+                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                     ' FCY->LCY multiplies by the order's rate and LCY->LCY posts the amount
                     ' unchanged; both send an empty currency amount and rate.
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * datCreditDebitAmtInBaseConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = ""
-                    strConvRate = ""
-                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+                    strTxnAmt = Math.Round(decTransactionAmt * decExchRateForTrans, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = ""
+                    strExchangeRate = ""
+                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
                     ' FCY->FCY posts the amount times the debit-to-base rate and sends the
                     ' unconverted amount as the currency amount.
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strConvRate = lngBaseCCYConversionRate
+                    strTxnAmt = Math.Round(decTransactionAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strExchangeRate = decConversionRate
                 End If
                 ' The running balance starts as the negated debit. The rounded string is
                 ' parsed back, so the balance uses the posted figure; both the implicit
                 ' decimal-to-string conversion and Decimal.Parse follow the current culture.
-                dblPosAmount = Decimal.Parse(strCreditDebitAmount) * (-1)
+                decFundBalance = Decimal.Parse(strTxnAmt) * (-1)
 
-                strPAYCODE = "263"
-                strNarrative1 = "PUR " & parstrAssetClass & parlngOrderNo
-                strNarrative2 = ""
-                strNarrative3 = ""
-                strEmailAddress = ""
-                strDebit_Credit_Ind = "Dr"
-                ' The debit leg is not marked as an opposing entry.
-                blnOpposingEntry = False
-                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strAcctID, strCreditClientUCC, strCreditDebitAmount, strCCYAmount, strConvRate, strPAYCODE, strNarrative1, strNarrative2, strNarrative3, strEmailAddress, strDebit_Credit_Ind, blnOpposingEntry)
+                strTransactionCode = "263"
+                strNarration = "PUR " & parstrAssetClass & parlngOrderNo
+                strPLCategory = ""
+                strAccountOfficer = ""
+                strProductCategory = ""
+                strType = "Dr"
+                ' The debit leg is never the last row.
+                blnIsLastRow = False
+                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             End If
 
             ' Credit leg: the flow is judged again for the investment account's currency. A
             ' failure here exits after the debit leg was appended, but nothing is sent.
-            lngCurrencyFundTransferFlow = GetFundTransferFlow(intCreditCurrencyCode, intInvestmentCCYCode)
-            If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            strFundTransferFlow = GetFundTransferFlow(intCreditCurrencyCode, intInvestmentCCYCode)
+            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/SYRIRO doesn't support one foreign currency to another foreign currency transfer. Un-Authorized debit entry cannot proceed"
                 Exit Sub
-            ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Un-Authorized debit entry cannot proceed"
                 Exit Sub
             Else
                 ' Credit leg decimals and rate come from the credit currency; unlike the debit
                 ' leg, the order's own rate is not used.
-                lngBaseCCYDecimals = GetCurrencyDecimal(intCreditCurrencyCode)
-                lngBaseCCYConversionRate = GetCurrencyConversionRate(intCreditCurrencyCode, intBaseCCYCode)
-                If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = ""
-                    strConvRate = ""
-                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+                intTxnCurrDecimal = GetCurrencyDecimal(intCreditCurrencyCode)
+                decConversionRate = GetCurrencyConversionRate(intCreditCurrencyCode, intBaseCCYCode)
+                If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+                    strTxnAmt = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = ""
+                    strExchangeRate = ""
+                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                     ' With amount 1000, credit-to-base rate 3.75 and 2 decimals, the posted
                     ' amount stays 1000.00 and the currency amount is 1000 / 3.75 = 266.67.
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = Math.Round((datCreditDebitAmtInBaseCurrency / lngBaseCCYConversionRate), lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strConvRate = lngBaseCCYConversionRate
-                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+                    strTxnAmt = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = Math.Round((decTransactionAmt / decConversionRate), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strExchangeRate = decConversionRate
+                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                     ' FCY->LCY multiplies by the credit-to-base rate and sends no currency
                     ' amount or rate.
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = ""
-                    strConvRate = ""
-                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strCCYAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                    strConvRate = lngBaseCCYConversionRate
+                    strTxnAmt = Math.Round(decTransactionAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = ""
+                    strExchangeRate = ""
+                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+                    strTxnAmt = Math.Round(decTransactionAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strTxnAmtFCY = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                    strExchangeRate = decConversionRate
                 End If
                 ' The balance becomes credit minus debit; with the figures 937.50 and 1000.00
                 ' above it is 62.50.
-                dblPosAmount += Decimal.Parse(strCreditDebitAmount)
+                decFundBalance += Decimal.Parse(strTxnAmt)
 
-                strPAYCODE = "263"
-                strNarrative1 = "PUR " & parstrAssetClass & parlngOrderNo
-                strNarrative2 = ""
-                strNarrative3 = ""
-                strEmailAddress = ""
-                strDebit_Credit_Ind = "Cr"
-                ' The credit leg is an opposing entry only when debit and credit are equal,
+                strTransactionCode = "263"
+                strNarration = "PUR " & parstrAssetClass & parlngOrderNo
+                strPLCategory = ""
+                strAccountOfficer = ""
+                strProductCategory = ""
+                strType = "Cr"
+                ' The credit leg is the last row only when debit and credit are equal,
                 ' which is exactly when no gain/loss leg follows.
-                If Math.Abs(dblPosAmount) = 0 Then
-                    blnOpposingEntry = True
+                If Math.Abs(decFundBalance) = 0 Then
+                    blnIsLastRow = True
                 Else
-                    blnOpposingEntry = False
+                    blnIsLastRow = False
                 End If
-                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strCreditDebitAccountNo, strCCYCode, strCreditDebitAmount, strCCYAmount, strConvRate, strPAYCODE, strNarrative1, strNarrative2, strNarrative3, strEmailAddress, strDebit_Credit_Ind, blnOpposingEntry)
+                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             End If
 
             ' Any difference is posted as a third leg in base currency with no account number,
             ' rounded to the base currency's decimals. A balance of 62.50 gives a debit of
             ' 62.50 and a negative balance gives a credit, so the three legs net to zero.
-            If Math.Abs(dblPosAmount) > 0 Then
-                lngBaseCCYDecimals = GetCurrencyDecimal(intBaseCCYCode)
+            If Math.Abs(decFundBalance) > 0 Then
+                intTxnCurrDecimal = GetCurrencyDecimal(intBaseCCYCode)
 
-                strCreditDebitAmount = Math.Round(Math.Abs(dblPosAmount), lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
-                strCCYAmount = ""
-                strConvRate = ""
-                strPAYCODE = "263"
-                ' The narratives carry the customer reference with the order code, the fixed
-                ' code 53004 and the RM map code.
-                strNarrative1 = strCustomerIDRefNo & "-CCY PL-" & parstrAssetClass & parlngOrderNo
-                strNarrative2 = "53004"
+                strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                strTxnAmtFCY = ""
+                strExchangeRate = ""
+                strTransactionCode = "263"
+                ' The narration carries the customer reference with the order code; the PL
+                ' category is the fixed code 53004 and the account officer the RM map code.
+                strNarration = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parlngOrderNo
+                strPLCategory = "53004"
                 ' SKT_PRO_NOTIF_REFNO 
-                strNarrative3 = strRMMapCode
-                strEmailAddress = ""
+                strAccountOfficer = strRMMapCode
+                strProductCategory = ""
 
-                If dblPosAmount < 0 Then
-                    strDebit_Credit_Ind = "Cr"
+                If decFundBalance < 0 Then
+                    strType = "Cr"
                 Else
-                    strDebit_Credit_Ind = "Dr"
+                    strType = "Dr"
                 End If
 
-                ' The gain/loss leg is always flagged as an opposing entry.
-                blnOpposingEntry = True
+                ' The gain/loss leg is always the last row.
+                blnIsLastRow = True
 
                 strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCCY, _
-                                                strCreditDebitAmount, strCCYAmount, strConvRate, _
-                                                strPAYCODE, _
-                                                strNarrative1, strNarrative2, strNarrative3, strEmailAddress, _
-                                                strDebit_Credit_Ind, _
-                                                blnOpposingEntry)
+                                                strTxnAmt, strTxnAmtFCY, strExchangeRate, _
+                                                strTransactionCode, _
+                                                strNarration, strPLCategory, strAccountOfficer, strProductCategory, _
+                                                strType, _
+                                                blnIsLastRow)
             End If
 
             ' The same lngTransactionLogId variable goes to the middleware call and, on
