@@ -31,8 +31,6 @@ Partial Public Class clsCoreBankingIntegration
 
         Dim rsetDebitBank As DataTable = Nothing
         Dim rsetCreditBank As DataTable = Nothing
-        Dim rsetAccountNos As DataTable = Nothing
-        Dim booIntegrationEnabledForBankAccount As Boolean = False
         Dim intBaseCcyCode As Integer
         Dim intDrBankCcyCode, intCrBankCcyCode As Integer
         Dim intDrCurrencyCode As Integer
@@ -42,37 +40,33 @@ Partial Public Class clsCoreBankingIntegration
         Dim decFundsAvailRate, decNetPLAmt As Decimal
         Dim strCustomerID As String = parstrCustomerID
         Dim strDebitBankAccountCode, strCreditBankAccountCode, strFundTransferFlow As String
-        Dim strAmount, strFCYAmount, strConversionRate, strTxnCode As String
-        Dim strDrNarrat, strCrNarrat, strPLNarrat, strPLRefNo As String
-        Dim strDrCr As String
+        Dim strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode As String
+        Dim strNarration, strPLCategory, strAccountOfficer, strProductCategory As String
+        Dim strType As String
         Dim strOrderNo As String
-        Dim strNotedate As String
         Dim lngPLReferenceNo As Long
-        Dim booPLAutoAuthorize As Boolean
+        Dim blnIsLastRow As Boolean
         Dim decFundAmountTransfer As Decimal
-        Dim booFundsAvailForBalTraDone As Boolean
         Dim decExchangeRate As Decimal
 
-        strAmount = ""
-        strFCYAmount = ""
-        strNotedate = ""
+        strTxnAmt = ""
+        strTxnAmtFCY = ""
         strDebitBankAccountCode = ""
         strCreditBankAccountCode = ""
         strDrBankShortName = ""
         strCrBankShortName = ""
         intDrBankCcyCode = 0
         intCrBankCcyCode = 0
-        strConversionRate = ""
-        strTxnCode = ""
-        strDrNarrat = ""
-        strCrNarrat = ""
-        strPLNarrat = ""
-        strPLRefNo = ""
-        strDrCr = ""
-        booPLAutoAuthorize = False
+        strExchangeRate = ""
+        strTransactionCode = ""
+        strNarration = ""
+        strPLCategory = ""
+        strAccountOfficer = ""
+        strProductCategory = ""
+        strType = ""
+        blnIsLastRow = False
         strOrderNo = ""
         decFundAmountTransfer = 0
-        booFundsAvailForBalTraDone = False
         decExchangeRate = 0
         lngPLReferenceNo = 0
         ' Default of two decimals; replaced by GetCurrencyDecimal for each leg's currency before
@@ -172,37 +166,37 @@ Partial Public Class clsCoreBankingIntegration
         ' or rate. For LCY->FCY, 1000 at rate 4 gives Amount 1000, FCY amount 250 and conversion
         ' rate 4.
         If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strAmount = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = ""
-            strConversionRate = ""
+            strTxnAmt = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
-            strAmount = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = Math.Round((decFundAmountTransfer / decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strConversionRate = decFundsAvailRate
+            strTxnAmt = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round((decFundAmountTransfer / decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decFundsAvailRate
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-            strAmount = Math.Round((decFundAmountTransfer * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = ""
-            strConversionRate = ""
+            strTxnAmt = Math.Round((decFundAmountTransfer * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strAmount = Math.Round((decFundAmountTransfer * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strConversionRate = decFundsAvailRate
+            strTxnAmt = Math.Round((decFundAmountTransfer * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decFundsAvailRate
         End If
 
         ' The running P&L figure starts as the negated debit Amount and the credit Amount is added
         ' later, so a zero result means the two legs balance.
-        decNetPLAmt = (Decimal.Parse(strAmount) * (-1))
+        decNetPLAmt = (Decimal.Parse(strTxnAmt) * (-1))
 
         '' For Debit Bank
-        strTxnCode = "263"
-        strDrNarrat = "TRF FROM ACCT"
-        strCrNarrat = ""
-        strPLNarrat = ""
-        strPLRefNo = ""
-        strDrCr = "Dr"
-        booPLAutoAuthorize = False
+        strTransactionCode = "263"
+        strNarration = "TRF FROM ACCT"
+        strPLCategory = ""
+        strAccountOfficer = ""
+        strProductCategory = ""
+        strType = "Dr"
+        blnIsLastRow = False
 
-        strRequest = strRequest + GetCrDrRequestStringForFundTransferAPI(strDebitBankAccountCode, strDrBankShortName, strAmount, strFCYAmount, strConversionRate, strTxnCode, strDrNarrat, strCrNarrat, strPLNarrat, strPLRefNo, strDrCr, booPLAutoAuthorize)
+        strRequest = strRequest + GetCrDrRequestStringForFundTransferAPI(strDebitBankAccountCode, strDrBankShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
         ''To ACCT
         strFundTransferFlow = GetFundTransferFlow(intCrBankCcyCode, intDrCurrencyCode)
@@ -224,69 +218,69 @@ Partial Public Class clsCoreBankingIntegration
         ' uses it alone. Example for LCY->FCY with 1000, pardecExchaRate 4 and a credit-currency
         ' rate of 4.1: FCY amount is 1000 / 4 = 250 and Amount is 250 × 4.1 = 1025.
         If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strAmount = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = ""
-            strConversionRate = ""
+            strTxnAmt = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
-            strAmount = Math.Round(((decFundAmountTransfer / decExchangeRate) * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = Math.Round(decFundAmountTransfer / decExchangeRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strConversionRate = decFundsAvailRate
+            strTxnAmt = Math.Round(((decFundAmountTransfer / decExchangeRate) * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decFundAmountTransfer / decExchangeRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decFundsAvailRate
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-            strAmount = Math.Round((decFundAmountTransfer * decExchangeRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = ""
-            strConversionRate = ""
+            strTxnAmt = Math.Round((decFundAmountTransfer * decExchangeRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strAmount = Math.Round((decFundAmountTransfer * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strConversionRate = decFundsAvailRate
+            strTxnAmt = Math.Round((decFundAmountTransfer * decFundsAvailRate), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decFundAmountTransfer, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strExchangeRate = decFundsAvailRate
         End If
 
         ' Net P&L is the credit Amount minus the debit Amount. A debit Amount of 1000 and the
         ' credit Amount 1025 from the example give 25.
-        decNetPLAmt = (decNetPLAmt + Decimal.Parse(strAmount))
+        decNetPLAmt = (decNetPLAmt + Decimal.Parse(strTxnAmt))
 
-        strTxnCode = "263"
-        strDrNarrat = "TRF TO ACCT"
-        strCrNarrat = ""
-        strPLNarrat = ""
-        strPLRefNo = ""
-        strDrCr = "Cr"
-        ' The credit leg is auto-authorised only when the legs balance exactly; otherwise it is
-        ' sent as not auto-authorised and a P&L leg is appended below.
+        strTransactionCode = "263"
+        strNarration = "TRF TO ACCT"
+        strPLCategory = ""
+        strAccountOfficer = ""
+        strProductCategory = ""
+        strType = "Cr"
+        ' The credit leg is the last row only when the legs balance exactly; otherwise a P&L leg
+        ' is appended below.
         If (Math.Abs(decNetPLAmt) = 0) Then
-            booPLAutoAuthorize = True
+            blnIsLastRow = True
         Else
-            booPLAutoAuthorize = False
+            blnIsLastRow = False
         End If
 
-        strRequest = (strRequest) + GetCrDrRequestStringForFundTransferAPI(strCreditBankAccountCode, strCrBankShortName, strAmount, strFCYAmount, strConversionRate, strTxnCode, strDrNarrat, strCrNarrat, strPLNarrat, strPLRefNo, strDrCr, booPLAutoAuthorize)
+        strRequest = (strRequest) + GetCrDrRequestStringForFundTransferAPI(strCreditBankAccountCode, strCrBankShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
         ''for P&L account
         If Math.Abs(decNetPLAmt) > 0 Then
 
             intCurrencyDecimal = GetCurrencyDecimal(intBaseCcyCode)
-            strAmount = Math.Round(Math.Abs(decNetPLAmt), intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strFCYAmount = ""
-            strConversionRate = ""
-            strTxnCode = "263"
+            strTxnAmt = Math.Round(Math.Abs(decNetPLAmt), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = ""
+            strExchangeRate = ""
+            strTransactionCode = "263"
 
             ' Narration is the customer ID, "-CCY PL-" and lngPLReferenceNo, e.g. "C100-CCY PL-0"
             ' with its initial value of 0.
-            strDrNarrat = strCustomerID & "-CCY PL-" & lngPLReferenceNo
-            strCrNarrat = "53004"
+            strNarration = strCustomerID & "-CCY PL-" & lngPLReferenceNo
+            strPLCategory = "53004"
 
-            strPLNarrat = strOrderNo
-            strPLRefNo = ""
+            strAccountOfficer = strOrderNo
+            strProductCategory = ""
             ' A negative net (debit Amount larger) posts P&L as Cr and a positive net posts it as
             ' Dr; the net 25 from the example gives a Dr leg of 25.
             If decNetPLAmt < 0 Then
-                strDrCr = "Cr"
+                strType = "Cr"
             Else
-                strDrCr = "Dr"
+                strType = "Dr"
             End If
-            booPLAutoAuthorize = True
+            blnIsLastRow = True
 
-            strRequest = (strRequest) + GetCrDrRequestStringForFundTransferAPI("", strBaseCcyShortName, strAmount, strFCYAmount, strConversionRate, strTxnCode, strDrNarrat, strCrNarrat, strPLNarrat, strPLRefNo, strDrCr, booPLAutoAuthorize)
+            strRequest = (strRequest) + GetCrDrRequestStringForFundTransferAPI("", strBaseCcyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
         End If
 
     End Sub
