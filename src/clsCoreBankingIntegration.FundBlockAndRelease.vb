@@ -25,15 +25,15 @@ Partial Public Class clsCoreBankingIntegration
         Dim dtbCBInputParameters As DataTable = Nothing
         Dim decAmountToBlock As Decimal = 0.0
         Dim intPreviousOrderAuthID As Integer = 0
-        Dim intCurrentOrderAuthID As Integer
+        Dim intInterfaceID As Integer
         Dim intDecimalPoint As Integer = 2
         Dim intInvTrfCurCode As Integer = 0
 
         Dim strClientUCC As String = String.Empty
         Dim strAccNo As String = String.Empty
         Dim strAccCcy As String = String.Empty
-        Dim lngOAuthID As Integer = 0
-        Dim strBR As String = String.Empty
+        Dim intRequestID As Integer = 0
+        Dim strNewBlockRef As String = String.Empty
         Dim strRefNo As String = String.Empty
         Dim strBlockRef As String = String.Empty
         Dim strFundTransferFlow As String = String.Empty
@@ -161,7 +161,7 @@ Partial Public Class clsCoreBankingIntegration
                 strRefNo = "300" & parlngOrderNo
             End If
 
-            intCurrentOrderAuthID = 0
+            intInterfaceID = 0
 
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
 
@@ -178,7 +178,7 @@ Partial Public Class clsCoreBankingIntegration
                     ' The decimal is turned into text by default string conversion, so its
                     ' format follows the current culture.
                     strRequest &= "Amount" & strColumnSeparators & decAmountToBlock & ""
-                    intCurrentOrderAuthID = enuCoreBankingInterfaces.CoreBankingInterface_FundBlockAmend
+                    intInterfaceID = enuCoreBankingInterfaces.CoreBankingInterface_FundBlockAmend
                 Else
                     ' Release Fund
                     Call ReleaseFund(parstrAssetClass, parlngOrderNo, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
@@ -198,7 +198,7 @@ Partial Public Class clsCoreBankingIntegration
                     ' The request is rebuilt after ReleaseFund because that call overwrites
                     ' the shared strRequest, and its Success is replaced by this block's
                     ' result.
-                    intCurrentOrderAuthID = enuCoreBankingInterfaces.CoreBankingInterface_FundBlock
+                    intInterfaceID = enuCoreBankingInterfaces.CoreBankingInterface_FundBlock
                 End If
             Else
                 ' Fund block
@@ -212,13 +212,13 @@ Partial Public Class clsCoreBankingIntegration
                 strRequest &= "RefDesc2" & strColumnSeparators & "" & strRowSeparators
                 strRequest &= "HoldExpiryDate" & strColumnSeparators & ""
 
-                intCurrentOrderAuthID = enuCoreBankingInterfaces.CoreBankingInterface_FundBlock
+                intInterfaceID = enuCoreBankingInterfaces.CoreBankingInterface_FundBlock
             End If
 
-            ' The interface ID chooses amend or block. Whatever lngOAuthID holds after this
+            ' The interface ID chooses amend or block. Whatever intRequestID holds after this
             ' call is what the log records.
             strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, strRequestHeader, _
-                                                            strRequest, intCurrentOrderAuthID, lngOAuthID)
+                                                            strRequest, intInterfaceID, intRequestID)
             If Trim(strResponse) = "" Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Core Banking - Response Not Received"
@@ -242,14 +242,14 @@ Partial Public Class clsCoreBankingIntegration
 
             ' The returned RefNo becomes the stored block reference, which later amend and
             ' release calls send back.
-            strBR = xData.GetElementsByTagName("RefNo")(0).InnerText
+            strNewBlockRef = xData.GetElementsByTagName("RefNo")(0).InnerText
             parintIntegrationStatus = enuIntegrationStatus.Success
-            Call UpdateBlockRefNoInMWI(parstrAssetClass, parlngOrderNo, strBR, decAmountToBlock)
+            Call UpdateBlockRefNoInMWI(parstrAssetClass, parlngOrderNo, strNewBlockRef, decAmountToBlock)
 
             ' The log uses the fund block interface name for both new blocks and amendments.
             Call MaintainCoreBankingOrderIntgLogDtl(parstrAssetClass, parlngOrderNo, parintOrderStage, _
                 Interface_Name.Interface_FB_Fund_Block, False, _
-                        0, lngOAuthID, strBR, False, 0, "", "")
+                        0, intRequestID, strNewBlockRef, False, 0, "", "")
 
         End If
 
@@ -268,7 +268,7 @@ Partial Public Class clsCoreBankingIntegration
         Dim strClientUCC As String = String.Empty
         Dim strAccNo As String = String.Empty
         Dim strBlockRef As String = String.Empty
-        Dim lngOAuthID As Integer = 0
+        Dim intRequestID As Integer = 0
 
         ' Unlike FundBlock, a missing API here is reported as Ignored rather than leaving the
         ' status unchanged.
@@ -330,7 +330,7 @@ Partial Public Class clsCoreBankingIntegration
         strRequest &= "RefNo" & strColumnSeparators & strBlockRef
 
         strResponse = ProcessIntegraRequestAndReturnIntegraResponse(parstrUserName, strRequestHeader, _
-                                                            strRequest, enuCoreBankingInterfaces.CoreBankingInterface_FundUnBlock, lngOAuthID)
+                                                            strRequest, enuCoreBankingInterfaces.CoreBankingInterface_FundUnBlock, intRequestID)
         If Trim(strResponse) = "" Then
             parintIntegrationStatus = enuIntegrationStatus.Failure
             parstrErrorMessage = "Core Banking - Response Not Received"
@@ -358,7 +358,7 @@ Partial Public Class clsCoreBankingIntegration
         ' cleared.
         Call MaintainCoreBankingOrderIntgLogDtl(parstrAssetClass, parlngOrderNo, parintOrderStage, _
                 Interface_Name.Interface_FB_Fund_Unblock, False, _
-                        0, lngOAuthID, strBlockRef, False, 0, "", "")
+                        0, intRequestID, strBlockRef, False, 0, "", "")
 
     End Sub
 
