@@ -11,10 +11,6 @@ Imports IntegraIntegrationLib
 #End Region
 
 Partial Public Class clsCoreBankingIntegration
-#Region "Fund Transfer Flow Constants"
-
-#End Region
-
     ''' <summary>
     ''' Returns early with Failure and a message for a missing order, an unsupported order stage, an
     ''' unsupported currency flow, an empty reply or a non-"S" status. When no entry is required

@@ -14,14 +14,6 @@ Imports IntegraIntegrationLib
 
 Partial Public Class clsCoreBankingIntegration
 
-#Region " Variable Declarations "
-
-#Region "Private Variables And Objects "
-
-#End Region
-
-#End Region
-
 #Region " Private Methods"
 
     ''' <summary>

@@ -18,16 +18,6 @@ Imports IntegraIntegrationLib
 
 Partial Public Class clsCoreBankingIntegration
 
-    'KEY CONSTANTS
-
-    'Header Constants
-
-    'Request and Response String
-
-    'XML Related
-
-    'Response String
-
     ''' <summary>
     ''' Posts a corporate-action settlement as a debit from the investment account and a credit to
     ''' the source-of-funds (CASA) account, adding a profit/loss leg when the converted amounts do

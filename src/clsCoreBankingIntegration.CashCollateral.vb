@@ -18,14 +18,6 @@ Imports IntegraIntegrationLib
 
 Partial Public Class clsCoreBankingIntegration
 
-#Region "Variables and Public Types"
-
-#Region "General Public Functions and Variables"
-
-#End Region
-
-#End Region
-
 #Region "AutoAuthorizedDebitEntry For Interest + Loan Repayment (from Credit Facility)"
 
     ''' <summary>

@@ -10,10 +10,6 @@ Option Explicit On
 
 Partial Public Class clsCoreBankingIntegration
 
-#Region "Global Variables"
-
-#End Region
-
 #Region "Loan Repayment Related Functions"
 
     ''' <summary>

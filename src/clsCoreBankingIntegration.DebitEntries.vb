@@ -16,14 +16,6 @@ Imports enumApiFunctionID = IntegraIntegrationLib.clsIntMiddleware.Interface_Nam
 ''' </summary>
 Partial Public Class clsCoreBankingIntegration
 
-#Region " Constants "
-
-#End Region
-
-#Region " Class Variables on Instance level"
-
-#End Region
-
 #Region " Core Banking Interface Methods "
 
 #Region " Authorized/Un-Authorized Debit Entries "

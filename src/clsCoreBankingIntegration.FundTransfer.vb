@@ -8,7 +8,6 @@
 Imports System.Xml
 Imports IntegraIntegrationLib
 Partial Public Class clsCoreBankingIntegration
-    '------- Added on 5-FEB-2012 to send custom Row and Column Separators to the subclasses
 
 ''' <summary>
 ''' Results come back only through parintIntegrationStatus and parstrErrorMessage. DataOutput may be

@@ -15,31 +15,6 @@ Imports MWIPWD.clsCipher
 
 Partial Public Class clsCoreBankingIntegration
 
-#Region " Form Level Objects "
-
-    '//Stores Sql Command Object
-
-    '//Store Data Access Object
-
-    '//Stores the Machine Name
-    '//Stores the Machine IP number
-
-    '//Stores Request XML
-
-    '//Store SQL Query
-
-    '/Store Vantage Interface response
-
-    '// Variable used for exception handling
-
-    ' Xml Variable for response of MwiPayFxInt
-
-    '//Stores Request Header
-
-    '//Stores Delimeters for Row and Column Separator
-
-#End Region
-
 #Region "Private Methods"
 
     '----------------------------------------------------------------------
@@ -312,9 +287,9 @@ Partial Public Class clsCoreBankingIntegration
         Dim lngIntegrationLogId As Integer
         Dim dr As DataRow
 
-        ' Gated on API code 12; when unavailable the method returns Ignored without sending a
-        ' request or writing a log row.
-        If APIAvailable(intIntegrationType, 12) = False Then
+        ' Gated on the loan creation API; when unavailable the method returns Ignored without
+        ' sending a request or writing a log row.
+        If APIAvailable(intIntegrationType, Interface_Name.LoanCreationInCoreBanking) = False Then
             parintIntegrationStatus = enuIntegrationStatus.Ignored
             parstrErrorMessage = "API for Loan Creation In Core Banking does not exists"
             Exit Sub
@@ -443,8 +418,8 @@ Partial Public Class clsCoreBankingIntegration
         Dim dt As DataTable
         Dim strWEFDate As String = String.Empty
 
-        ' Gated on API code 14; returns Ignored when unavailable.
-        If APIAvailable(intIntegrationType, 14) = False Then
+        ' Gated on the principal increase API; returns Ignored when unavailable.
+        If APIAvailable(intIntegrationType, Interface_Name.LoanPrincipleAmountIncrease) = False Then
             parintIntegrationStatus = enuIntegrationStatus.Ignored
             parstrErrorMessage = "API for Loan Principal Increase does not exists"
             Exit Sub
@@ -575,8 +550,8 @@ Partial Public Class clsCoreBankingIntegration
         ' The message of the last entry that failed; a failed entry fails the whole batch.
         Dim strFailureMessage As String = ""
 
-        ' Uses the same API code 15 as the single-loan overload.
-        If APIAvailable(intIntegrationType, 15) = False Then
+        ' Uses the same loan prepayment API as the single-loan overload.
+        If APIAvailable(intIntegrationType, Interface_Name.LoanPrepayment) = False Then
             parintIntegrationStatus = enuIntegrationStatus.Ignored
             parstrErrorMessage = "API for Loan Prepayment does not exists"
             Exit Sub
@@ -682,7 +657,7 @@ Partial Public Class clsCoreBankingIntegration
         Dim lngIntegrationLogId As Integer
         Dim strPaymentAmount, strTransactionType As String
 
-        If APIAvailable(intIntegrationType, 15) = False Then
+        If APIAvailable(intIntegrationType, Interface_Name.LoanPrepayment) = False Then
             parintIntegrationStatus = enuIntegrationStatus.Ignored
             parstrErrorMessage = "API for Loan Prepayment does not exists"
             Exit Sub

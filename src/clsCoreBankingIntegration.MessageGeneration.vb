@@ -15,10 +15,6 @@ Imports IntegraIntegrationLib
 
 Partial Public Class clsCoreBankingIntegration
 
-#Region " Private Objects "
-
-#End Region
-
 #Region "Setcharegemessagegeneration"
 
     ''' <summary>

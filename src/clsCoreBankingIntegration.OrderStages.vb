@@ -12,9 +12,6 @@ Imports IntegraIntegrationLib
 Imports System.Data.SqlClient
 
 Partial Public Class clsCoreBankingIntegration
-#Region "Global"
-#End Region
-
 #Region "Credit Facility Settlement"
     ''' <summary>
     ''' Logs each decision point under a number from 1 to 13. DataOutput is used only by the

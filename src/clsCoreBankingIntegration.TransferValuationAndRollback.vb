@@ -299,7 +299,7 @@ Partial Public Class clsCoreBankingIntegration
 
         ' When the integration type does not offer this API, the call is Ignored before any
         ' database work.
-        If Not APIAvailable((intIntegrationType), 22) Then
+        If Not APIAvailable(intIntegrationType, Interface_Name.CoreBkngSecHoldingsValuationOnlineInterfaceName) Then
             ''API NOT AVAILABLE SO IGNORE
             parintIntegrationStatus = enuIntegrationStatus.Ignored
             parstrErrorMessage = "API for Security Holdings Valuation Update does not exists"
