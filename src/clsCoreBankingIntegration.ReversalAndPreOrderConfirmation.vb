@@ -22,7 +22,6 @@ Partial Public Class clsCoreBankingIntegration
     ''' together with pintLogID, step 1 and lngLogID as the request call leaves it.
     ''' </summary>
     Private Sub CoreBankingReverseAPI(ByVal parintInterfaceID As IntegraIntegrationLib.clsIntMiddleware.Interface_Name, ByVal pstrInterface_Name As String, ByVal pintLogID As Integer, ByVal pstrResponseAPIRefNo As String, ByVal parstrUserName As String, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String)
-        Dim blnIsUnderWorkingHours As Boolean = False
         Dim lngLogID As Integer = 0
         Dim strCoreBankingRefNo As String
         Try
@@ -85,25 +84,23 @@ Partial Public Class clsCoreBankingIntegration
 
         ' Works only on purchases. For any other transaction type the method returns without
         ' touching the ByRef status or message, so they keep whatever the caller passed in.
-        Dim dtDataTable1 As DataTable = Nothing
-        Dim dtDataTable2 As DataTable = Nothing
-        Dim dsDataSet As DataTable = Nothing
+        Dim dtVantageParameters As DataTable = Nothing
+        Dim dtOutputFromVantage As DataTable = Nothing
+        Dim dtParentLoan As DataTable = Nothing
         Dim lngCreditAppNo As Long
         Dim strSanctionNo As String
-        Dim strIntegratedSystemRefNo As String
+        Dim strCoreBankingFlag As String
         Dim strCoreBankingLoanNo As String
         Dim strParameter As String = String.Empty
-        Dim strUMRN As String
-        Dim lngTransactionId As Long
+        Dim strUnauthorizedDebitEntryTransactionId As String
 
         ' These start empty or zero because they are passed on to later steps. A sanction number
         ' that is still empty after loan creation is filled from the parent order further down.
         strSanctionNo = String.Empty
-        strIntegratedSystemRefNo = String.Empty
+        strCoreBankingFlag = String.Empty
         strCoreBankingLoanNo = String.Empty
-        strUMRN = String.Empty
+        strUnauthorizedDebitEntryTransactionId = String.Empty
         lngCreditAppNo = 0
-        lngTransactionId = 0
 
         If parstrTransactionType.ToUpper() = "PURCHASE" Then
             ' At OrderConfirmation, MA and non-exchange MF orders go straight to disbursement.
@@ -112,10 +109,10 @@ Partial Public Class clsCoreBankingIntegration
             If parintOrderStage = enuOrderStage.OrderConfirmation And ((parstrAssetClass = "MA") Or (parstrAssetClass = "MF" And Not parblIsExchangeBasedOrder)) Then
                 'Online Interface with Vantage
 
-                dtDataTable1 = FetchParameterForIntegrationWithVantage(parstrAssetClass, 0, parstrUserName, parlngOrderNo, parblIsConfirmedOrder)
+                dtVantageParameters = FetchParameterForIntegrationWithVantage(parstrAssetClass, 0, parstrUserName, parlngOrderNo, parblIsConfirmedOrder)
                 ' With no parameter row, nothing is called and the status is left untouched.
-                If dtDataTable1.Rows.Count > 0 Then
-                    strParameter = dtDataTable1.Rows(0)("Parameter")
+                If dtVantageParameters.Rows.Count > 0 Then
+                    strParameter = dtVantageParameters.Rows(0)("Parameter")
 
                     ' A blank parameter is failed here rather than being passed to the
                     ' disbursement call.
@@ -127,11 +124,11 @@ Partial Public Class clsCoreBankingIntegration
                     LoanDisbursmentInVantage(parstrAssetClass, parlngOrderNo, parintOrderStage, strParameter, parintIntegrationStatus, parstrErrorMessage)
                 End If
             Else
-                ' strUMRN is handed to this call and later to AuthorizeUnathorizedDebitEntry,
-                ' which ties the entry to its authorisation. The fund release runs between the
-                ' two.
+                ' strUnauthorizedDebitEntryTransactionId is filled by this call and handed to
+                ' AuthorizeUnathorizedDebitEntry, which ties the entry to its authorisation. The fund
+                ' release runs between the two.
                 UnathorizedDebitEntry(parstrAssetClass, parlngOrderNo, parstrUserName, parintOrderStage, _
-                parintIntegrationStatus, parstrErrorMessage, strUMRN)
+                parintIntegrationStatus, parstrErrorMessage, strUnauthorizedDebitEntryTransactionId)
                 If parintIntegrationStatus = enuIntegrationStatus.Failure Then
                     Exit Sub
                 End If
@@ -142,16 +139,16 @@ Partial Public Class clsCoreBankingIntegration
                     Exit Sub
                 End If
                 AuthorizeUnathorizedDebitEntry(parstrAssetClass, parlngOrderNo, parintOrderStage, _
-                 strUMRN, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
+                 strUnauthorizedDebitEntryTransactionId, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
                 If parintIntegrationStatus = enuIntegrationStatus.Failure Then
                     Exit Sub
                 End If
 
                 ' Parameters are fetched again after the debit steps. This time CreditAppNo is
                 ' read as well, for loan creation.
-                dtDataTable1 = FetchParameterForIntegrationWithVantage(parstrAssetClass, 0, parstrUserName, parlngOrderNo, parblIsConfirmedOrder)
-                If dtDataTable1.Rows.Count > 0 Then
-                    With dtDataTable1.Rows(0)
+                dtVantageParameters = FetchParameterForIntegrationWithVantage(parstrAssetClass, 0, parstrUserName, parlngOrderNo, parblIsConfirmedOrder)
+                If dtVantageParameters.Rows.Count > 0 Then
+                    With dtVantageParameters.Rows(0)
                         strParameter = .Item("Parameter")
                         lngCreditAppNo = .Item("CreditAppNo")
 
@@ -160,10 +157,10 @@ Partial Public Class clsCoreBankingIntegration
                             parstrErrorMessage = "Incorrect parameter for Loan Creation In Vantage"
                             Exit Sub
                         End If
-                        ' dtDataTable2 is still Nothing before this call. The branches below read
+                        ' dtOutputFromVantage is still Nothing before this call. The branches below read
                         ' its first row for the core banking loan and the principal amount.
                         LoanCreationInVantage(parstrAssetClass, parlngOrderNo, parintOrderStage, lngCreditAppNo, strParameter, _
-                         strSanctionNo, dtDataTable2, parintIntegrationStatus, parstrErrorMessage)
+                         strSanctionNo, dtOutputFromVantage, parintIntegrationStatus, parstrErrorMessage)
                         If parintIntegrationStatus = enuIntegrationStatus.Failure Then
                             Exit Sub
                         End If
@@ -176,7 +173,7 @@ Partial Public Class clsCoreBankingIntegration
                             '-----------Preparation of SOAP request for Loan Creation  at both Vantage Banking and 'Core Banking System
                             If (parstrAssetClass = "DB" And parblIsChildOrder = False) Or (parstrAssetClass = "MF" And parblIsExchangeBasedOrder) Then
                                 LoanCreationInCoreBanking(parstrAssetClass, parlngOrderNo, parstrUserName, _
-                                parintOrderStage, dtDataTable2, strIntegratedSystemRefNo, strCoreBankingLoanNo, _
+                                parintOrderStage, dtOutputFromVantage, strCoreBankingFlag, strCoreBankingLoanNo, _
                                 parintIntegrationStatus, parstrErrorMessage)
                                 If parintIntegrationStatus = enuIntegrationStatus.Failure Then
                                     Exit Sub
@@ -191,10 +188,10 @@ Partial Public Class clsCoreBankingIntegration
                                     " From [dbo].[TblLeverageOrderDetails] " & _
                                     "Where [AssetClass] = 'DB' And [OrderNo] = " & parlngParentOrderNo
 
-                                dsDataSet = objDataAccess.GetTableBySQLQuery(strSQLQuery)
+                                dtParentLoan = objDataAccess.GetTableBySQLQuery(strSQLQuery)
                                 ' A child order cannot go further without its parent's loan
                                 ' record.
-                                If dsDataSet.Rows.Count <= 0 Then
+                                If dtParentLoan.Rows.Count <= 0 Then
                                     parintIntegrationStatus = enuIntegrationStatus.Failure
                                     parstrErrorMessage = "Parent order details not found"
                                     Exit Sub
@@ -203,17 +200,17 @@ Partial Public Class clsCoreBankingIntegration
                                 ' A sanction number set by loan creation is kept. Only when it is
                                 ' empty does the parent's LoanAccountNo replace it.
                                 If String.IsNullOrEmpty(strSanctionNo) Then
-                                    strSanctionNo = CType(dsDataSet.Rows(0)("LoanAccountNo"), String)
+                                    strSanctionNo = CType(dtParentLoan.Rows(0)("LoanAccountNo"), String)
                                 End If
 
                                 ' The child always uses the parent's core banking loan number. The
                                 ' principal increase then adds the PrincipalAmount from the first
-                                ' row of dtDataTable2 to that loan.
-                                strCoreBankingLoanNo = CType(dsDataSet.Rows(0)("CoreBankingLoanNo"), String)
+                                ' row of dtOutputFromVantage to that loan.
+                                strCoreBankingLoanNo = CType(dtParentLoan.Rows(0)("CoreBankingLoanNo"), String)
 
                                 'Call Perform Loan Principal Increase in Core Banking System for Child Order
                                 LoanPrincipalIncreaseInCoreBanking(parstrAssetClass, parlngOrderNo, parintOrderStage, _
-                                strSanctionNo, strCoreBankingLoanNo, CType(dtDataTable2.Rows(0)("PrincipalAmount"), Decimal), _
+                                strSanctionNo, strCoreBankingLoanNo, CType(dtOutputFromVantage.Rows(0)("PrincipalAmount"), Decimal), _
                                 parstrUserName, parintIntegrationStatus, parstrErrorMessage)
                                 If parintIntegrationStatus = enuIntegrationStatus.Failure Then
                                     Exit Sub
@@ -221,12 +218,12 @@ Partial Public Class clsCoreBankingIntegration
                             End If
 
                             'Loan Disbursment Interface(If not Done )
-                            dtDataTable1 = FetchParameterForIntegrationWithVantage(parstrAssetClass, 0, parstrUserName, parlngOrderNo, parblIsConfirmedOrder)
+                            dtVantageParameters = FetchParameterForIntegrationWithVantage(parstrAssetClass, 0, parstrUserName, parlngOrderNo, parblIsConfirmedOrder)
                             ' This is the third fetch, so disbursement uses parameters read after
                             ' the loan steps. It runs only when a row comes back, and a blank
                             ' parameter fails as before.
-                            If dtDataTable1.Rows.Count > 0 Then
-                                strParameter = dtDataTable1.Rows(0)("Parameter")
+                            If dtVantageParameters.Rows.Count > 0 Then
+                                strParameter = dtVantageParameters.Rows(0)("Parameter")
 
                                 If String.IsNullOrEmpty(strParameter) Then
                                     parintIntegrationStatus = enuIntegrationStatus.Failure
@@ -244,7 +241,7 @@ Partial Public Class clsCoreBankingIntegration
                             ' step follows it.
                             If (parstrAssetClass = "MA") Or (parstrAssetClass = "MF" And Not parblIsExchangeBasedOrder) Then
                                 LoanCreationInCoreBanking(parstrAssetClass, parlngOrderNo, parstrUserName, _
-                                parintOrderStage, dtDataTable2, strIntegratedSystemRefNo, strCoreBankingLoanNo, _
+                                parintOrderStage, dtOutputFromVantage, strCoreBankingFlag, strCoreBankingLoanNo, _
                                 parintIntegrationStatus, parstrErrorMessage)
                             End If
                         End If
