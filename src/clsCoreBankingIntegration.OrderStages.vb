@@ -20,13 +20,12 @@ Partial Public Class clsCoreBankingIntegration
     ''' </summary>
     Private Sub ProcessOrderInCoreBankingPI(ByVal parstrAssetClass As String, ByVal parlngOrderNo As Long, ByVal parintOrderStage As CoreBankingIntegrationLib.clsCoreBankingIntegration.enuOrderStage, ByVal parlngCreditFacilitySettHeaderID As Long, ByVal parlngCreditFacilitySettDetailID As Long, ByVal parstrUserName As String, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String, ByVal DataOutput As Dictionary(Of String, String))
         'Code added to process order for Portfolio Investment
-        Dim dtb As DataTable = Nothing
+        Dim dtbOrderDetails As DataTable = Nothing
         ' Child flag and parent order number are filled only for asset class "DB". For other
         ' classes they stay False and 0 and are passed to PreOrderConfirmation as such.
         Dim bolIsChildOrder As Boolean = False
-        ' Holds the order's TransactionType, not a parent order number. It stays empty for
-        ' settlement and refund stages, which skip the order lookup.
-        Dim ValidateParentOrderNo As String = String.Empty
+        ' Stays empty for settlement and refund stages, which skip the order lookup.
+        Dim strTransactionType As String = String.Empty
         Dim bolIsExchangeBasedOrder As Boolean = False
         Dim lngParentOrderNo As Long = 0
         Dim lngAccountCode As Long = 0
@@ -57,19 +56,19 @@ Partial Public Class clsCoreBankingIntegration
                 parintOrderStage = enuOrderStage.OrderReject Then
 
                 'Check if the order is child order or not
-                dtb = GetOrderDetails(parstrAssetClass, parlngOrderNo)
+                dtbOrderDetails = GetOrderDetails(parstrAssetClass, parlngOrderNo)
                 ' A missing order fails the call before any funds move, and this case is
                 ' logged as point 2.
-                If dtb.Rows.Count <= 0 Then
+                If dtbOrderDetails.Rows.Count <= 0 Then
                     parintIntegrationStatus = enuIntegrationStatus.Failure
                     parstrErrorMessage = "Order details not found"
                     LogRequest("ProcessOrderInCoreBanking", 2, enuLogType.Others, New String() {"parintIntegrationStatus", "parstrErrorMessage"}, parintIntegrationStatus, parstrErrorMessage)
                     Exit Sub
                 End If
-                With dtb.Rows(0)
+                With dtbOrderDetails.Rows(0)
                     ' Columns are converted implicitly, so a DBNull here raises an exception,
                     ' which the Catch below turns into Failure.
-                    ValidateParentOrderNo = .Item("TransactionType")
+                    strTransactionType = .Item("TransactionType")
                     lngAccountCode = .Item("AccountCode")
                     ' Only "DB" rows are read for the child flag and parent number; other
                     ' classes keep the defaults.
@@ -88,7 +87,7 @@ Partial Public Class clsCoreBankingIntegration
                 ' Read for every asset class. For "MF" it decides whether the funds are
                 ' handled at the apply stage (not exchange-based) or at the confirmation stage
                 ' (exchange-based).
-                bolIsExchangeBasedOrder = dtb.Rows(0).Item("IsExchangeBasedOrder")
+                bolIsExchangeBasedOrder = dtbOrderDetails.Rows(0).Item("IsExchangeBasedOrder")
             End If
 
             ' Pre-trade stages block funds for purchases only. For example, a "Purchase" order
@@ -101,7 +100,7 @@ Partial Public Class clsCoreBankingIntegration
                 LogRequest("ProcessOrderInCoreBanking", 3, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "parstrUserName", _
                     "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
                 ' ToUpper lets "Purchase" or "purchase" from the order row match.
-                If ValidateParentOrderNo.ToUpper = "PURCHASE" Then
+                If strTransactionType.ToUpper = "PURCHASE" Then
                     LogRequest("ProcessOrderInCoreBanking", 3, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "parstrUserName", _
                                     "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
                     FundBlock(parstrAssetClass, parlngOrderNo, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
@@ -121,14 +120,14 @@ Partial Public Class clsCoreBankingIntegration
                 ' The apply stage acts only on purchases of non-exchange "MF" or of "MA". For
                 ' "DB", exchange-based "MF" and non-purchases, the status stays as the caller
                 ' passed it.
-                LogRequest("ProcessOrderInCoreBanking", 5, enuLogType.Others, New String() {"strTransactionType", "parstrAssetClass", "blIsExchangeBasedOrder"}, ValidateParentOrderNo, parstrAssetClass, bolIsExchangeBasedOrder)
-                If ValidateParentOrderNo.ToUpper = "PURCHASE" Then
+                LogRequest("ProcessOrderInCoreBanking", 5, enuLogType.Others, New String() {"strTransactionType", "parstrAssetClass", "blIsExchangeBasedOrder"}, strTransactionType, parstrAssetClass, bolIsExchangeBasedOrder)
+                If strTransactionType.ToUpper = "PURCHASE" Then
                     If (parstrAssetClass = "MF" And bolIsExchangeBasedOrder = False) Or parstrAssetClass = "MA" Then
                         LogRequest("ProcessOrderInCoreBanking", 6, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", _
-                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
+                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
                         ' Passes False as the flag that both confirmation branches pass as
                         ' True.
-                        PreOrderConfirmation(parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, lngParentOrderNo, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, False, parintIntegrationStatus, parstrErrorMessage)
+                        PreOrderConfirmation(parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, lngParentOrderNo, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, False, parintIntegrationStatus, parstrErrorMessage)
                         LogRequest("ProcessOrderInCoreBanking", 7, enuLogType.Others, New String() {"parstrAssetClass", "enuFundTransferLocation.OrderConfirmation", _
                             "parlngOrderNo", "parlngCreditFacilitySettHeaderID", "parlngCreditFacilitySettDetailID", "parstrUserName", "parintIntegrationStatus", _
                             "parstrErrorMessage"}, parstrAssetClass, enuFundTransferLocation.OrderConfirmation, parlngOrderNo, parlngCreditFacilitySettHeaderID, parlngCreditFacilitySettDetailID, parstrUserName, _
@@ -146,28 +145,28 @@ Partial Public Class clsCoreBankingIntegration
 
             ElseIf parintOrderStage = enuOrderStage.OrderConfirmation Then
                 'Balance Transfer
-                If ValidateParentOrderNo.ToUpper = "PURCHASE" Then
+                If strTransactionType.ToUpper = "PURCHASE" Then
                     ' The two purchase branches make the same calls and differ only in their
                     ' log points (8 and 9 against 10 and 11). A purchase in any other asset
                     ' class does nothing here.
                     If parstrAssetClass = "DB" Or (parstrAssetClass = "MF" And bolIsExchangeBasedOrder = True) Then
 
                         LogRequest("ProcessOrderInCoreBankingPI", 8, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", _
-                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
-                        PreOrderConfirmation(parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, lngParentOrderNo, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, True, parintIntegrationStatus, parstrErrorMessage)
+                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
+                        PreOrderConfirmation(parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, lngParentOrderNo, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, True, parintIntegrationStatus, parstrErrorMessage)
                         ' Any result other than Failure lets the debit follow.
                         If parintIntegrationStatus <> enuIntegrationStatus.Failure Then
                             LogRequest("ProcessOrderInCoreBankingPI", 9, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", _
-                                  "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
+                                  "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
                             AutoAuthorizedDebitEntry(parstrAssetClass, enuFundTransferLocation.OrderConfirmation, parlngOrderNo, parlngCreditFacilitySettHeaderID, parlngCreditFacilitySettDetailID, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
                         End If
                     ElseIf parstrAssetClass = "MA" Or (parstrAssetClass = "MF" And bolIsExchangeBasedOrder = False) Then
                         LogRequest("ProcessOrderInCoreBankingPI", 10, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", _
-                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
-                        PreOrderConfirmation(parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, lngParentOrderNo, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, True, parintIntegrationStatus, parstrErrorMessage)
+                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
+                        PreOrderConfirmation(parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, lngParentOrderNo, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, True, parintIntegrationStatus, parstrErrorMessage)
                         If parintIntegrationStatus <> enuIntegrationStatus.Failure Then
                             LogRequest("ProcessOrderInCoreBankingPI", 11, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", _
-                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
+                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
                             AutoAuthorizedDebitEntry(parstrAssetClass, enuFundTransferLocation.OrderConfirmation, parlngOrderNo, parlngCreditFacilitySettHeaderID, parlngCreditFacilitySettDetailID, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
                         End If
                     End If
@@ -176,7 +175,7 @@ Partial Public Class clsCoreBankingIntegration
                     ' balance transfer follows only when that entry succeeded and
                     ' IsClientWithNoCreditFacility returns True for the account. "MA"
                     ' redemptions post nothing here.
-                    If ValidateParentOrderNo.ToUpper = "REDEMPTION" Then
+                    If strTransactionType.ToUpper = "REDEMPTION" Then
                         If parstrAssetClass = "DB" Or parstrAssetClass = "MF" Then
                             AutoAuthorizedDebitEntry(parstrAssetClass, enuFundTransferLocation.OrderConfirmation, parlngOrderNo, parlngCreditFacilitySettHeaderID, parlngCreditFacilitySettDetailID, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
                             If parintIntegrationStatus = enuIntegrationStatus.Success Then
@@ -191,7 +190,7 @@ Partial Public Class clsCoreBankingIntegration
                 ' ran, such as an "MA" redemption, it depends on the status the caller passed
                 ' in.
                 If parintIntegrationStatus = enuIntegrationStatus.Success Then
-                    SecurityHoldingsValuationUpdateOnline(parstrAssetClass, parlngOrderNo, parintOrderStage, ValidateParentOrderNo, datLastEODDatePlusOneDay, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
+                    SecurityHoldingsValuationUpdateOnline(parstrAssetClass, parlngOrderNo, parintOrderStage, strTransactionType, datLastEODDatePlusOneDay, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
                 End If
 
             ElseIf parintOrderStage = enuOrderStage.RedemptionProceedsSettlement Then
@@ -210,7 +209,7 @@ Partial Public Class clsCoreBankingIntegration
             End If
             ' Final log point 12 records the outcome for every stage that did not exit early.
             LogRequest("ProcessOrderInCoreBankingPI", 12, enuLogType.Others, New String() {"parstrAssetClass", "parlngOrderNo", "strTransactionType", "blIsChildOrder", _
-                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, ValidateParentOrderNo, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
+                                   "blIsExchangeBasedOrder", "parstrUserName", "parintOrderStage", "parintIntegrationStatus", "parstrErrorMessage"}, parstrAssetClass, parlngOrderNo, strTransactionType, bolIsChildOrder, bolIsExchangeBasedOrder, parstrUserName, parintOrderStage, parintIntegrationStatus, parstrErrorMessage)
 
         Catch ex As Exception
             ' Any exception from the order lookup or a called routine ends as Failure, with
