@@ -245,7 +245,7 @@ Partial Public Class clsCoreBankingIntegration
         Dim strProceedType As String = String.Empty
         ' False only for Maturity proceeds received on the loan's maturity date, which skip
         ' the per-loan core banking repayment call.
-        Dim blnLoanRepaymentCalled As Boolean = True
+        Dim blnLoanRepaymentRequired As Boolean = True
         Dim lngCount As Integer = 0
         Dim datMaturityDate As Date = Nothing
         Dim dtbSettDetailIDs As DataTable = Nothing
@@ -254,9 +254,8 @@ Partial Public Class clsCoreBankingIntegration
         ' Collects one message per Leverage loan, keyed "key" plus the core banking loan
         ' number. Hashtable.Add throws on a duplicate key, so two details that share a loan
         ' number raise an exception.
-        Dim hshLoanRepaymentHasls As New Hashtable
+        Dim hshLoanRepayments As New Hashtable
         Dim strErrMsg As String = ""
-        Dim intErrCode As Integer = 0
         ' Checked after each per-loan repayment call to decide whether to keep that loan's
         ' message, and again after the loop to decide whether to make one batched repayment
         ' call.
@@ -328,12 +327,12 @@ Partial Public Class clsCoreBankingIntegration
                         ' the core banking repayment is skipped.
                         If UCase(strProceedType) = UCase("Maturity") Then
                             If datMaturityDate = dtReceiptDate Then
-                                blnLoanRepaymentCalled = False
+                                blnLoanRepaymentRequired = False
                             Else
-                                blnLoanRepaymentCalled = True
+                                blnLoanRepaymentRequired = True
                             End If
                         Else
-                            blnLoanRepaymentCalled = True
+                            blnLoanRepaymentRequired = True
                         End If
 
                         ' The first posting for each detail is the debit at the LoanRepayment
@@ -350,12 +349,12 @@ Partial Public Class clsCoreBankingIntegration
                             ' Only "Leverage" loans get a core banking repayment. Other loan
                             ' types go straight to the loan-system parameter step.
                             If UCase(strLoantype) = UCase("Leverage") Then
-                                If blnLoanRepaymentCalled = True Then
+                                If blnLoanRepaymentRequired = True Then
                                     LoanRepaymentInCoreBanking(parstrAssetClass, parlngOrderNo, parintOrderStage, strCoreBankingLoanNo, decLoanAmtTobePassed, strSettelementType, parstrUserName, parintIntegrationStatus, parstrErrorMessage, isCreateSingleBatch, strErrMsg)
                                     ' The loan's message is kept for the batched call only
                                     ' when single-batch mode is still set.
                                     If isCreateSingleBatch = True Then
-                                        hshLoanRepaymentHasls.Add("key" & strCoreBankingLoanNo, strErrMsg)
+                                        hshLoanRepayments.Add("key" & strCoreBankingLoanNo, strErrMsg)
                                     End If
                                 End If
                             End If
@@ -411,7 +410,7 @@ Partial Public Class clsCoreBankingIntegration
 
                 ' The per-loan messages collected in the loop go to core banking in one
                 ' batched repayment call, even when none were collected.
-                If isCreateSingleBatch = True Then LoanRepaymentInCoreBanking(parstrAssetClass, parlngOrderNo, parintOrderStage, parstrUserName, parintIntegrationStatus, parstrErrorMessage, hshLoanRepaymentHasls)
+                If isCreateSingleBatch = True Then LoanRepaymentInCoreBanking(parstrAssetClass, parlngOrderNo, parintOrderStage, parstrUserName, parintIntegrationStatus, parstrErrorMessage, hshLoanRepayments)
             End If
 
         End If
