@@ -87,7 +87,7 @@ Partial Public Class clsCoreBankingIntegration
     ''' </summary>
     Public Function BalanceEnquiry(parstrCustomerID As String, parstrBankAccountNo As String, parstrUserName As String, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String) As Decimal
         BalanceEnquiry = 0
-        Dim parintBankCurrencyCode As Integer = 0
+        Dim intBankCurrencyCode As Integer = 0
         If (intIntegrationType = 0) Then
             parintIntegrationStatus = enuIntegrationStatus.Success
             Return 0
@@ -95,7 +95,7 @@ Partial Public Class clsCoreBankingIntegration
         ' The function name is passed ByRef, so GetBankBalance writes the balance straight into
         ' the return value. On failure the caller must read parintIntegrationStatus, because the
         ' return value alone does not show it.
-        GetBankBalance(parstrCustomerID, parstrBankAccountNo, parstrUserName, BalanceEnquiry, parintBankCurrencyCode, parintIntegrationStatus, parstrErrorMessage)
+        GetBankBalance(parstrCustomerID, parstrBankAccountNo, parstrUserName, BalanceEnquiry, intBankCurrencyCode, parintIntegrationStatus, parstrErrorMessage)
     End Function
     ''' <summary>
     ''' parstrParam1 and parstrParam2 are forwarded to GetCurrencyRate unchanged, and the rate it
@@ -118,7 +118,7 @@ Partial Public Class clsCoreBankingIntegration
     Public Function BalanceEnquiryInTransactionCurency(parstrCustomerID As String, parstrBankAccountNo As String, parintTransactionCurrencyCode As Integer, pardecCurrencyConversionRate As Decimal, parstrUserName As String, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String) As Decimal
         BalanceEnquiryInTransactionCurency = 0
         Dim decBankBalance As Decimal = 0
-        Dim parintBankCurrencyCode As Integer = 0
+        Dim intBankCurrencyCode As Integer = 0
         Dim decConvAmount As Decimal = 0
 
 
@@ -127,11 +127,11 @@ Partial Public Class clsCoreBankingIntegration
             Return 0
         End If
 
-        GetBankBalance(parstrCustomerID, parstrBankAccountNo, parstrUserName, decBankBalance, parintBankCurrencyCode, parintIntegrationStatus, parstrErrorMessage)
+        GetBankBalance(parstrCustomerID, parstrBankAccountNo, parstrUserName, decBankBalance, intBankCurrencyCode, parintIntegrationStatus, parstrErrorMessage)
 
-        ' parintBankCurrencyCode holds what GetBankBalance set. If it left the code at 0, any
+        ' intBankCurrencyCode holds what GetBankBalance set. If it left the code at 0, any
         ' non-zero transaction currency counts as different and the multiplication is applied.
-        If parintTransactionCurrencyCode <> parintBankCurrencyCode Then
+        If parintTransactionCurrencyCode <> intBankCurrencyCode Then
             decConvAmount = decBankBalance * pardecCurrencyConversionRate
         Else
             decConvAmount = decBankBalance
@@ -225,9 +225,9 @@ Partial Public Class clsCoreBankingIntegration
     ''' asset class slot.
     ''' </summary>
     Public Sub ProcessSIPCharges(parlngSIPCalendarID As Long, parstrUserName As String, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String)
-        Dim strCAType As String
-        strCAType = "SIP"
-        RollbackProcedureTopLayer(strCAType, parlngSIPCalendarID, parstrUserName, enuOrderStage.SIPCharges, parintIntegrationStatus, parstrErrorMessage)
+        Dim strAccountType As String
+        strAccountType = "SIP"
+        RollbackProcedureTopLayer(strAccountType, parlngSIPCalendarID, parstrUserName, enuOrderStage.SIPCharges, parintIntegrationStatus, parstrErrorMessage)
         If parintIntegrationStatus = enuIntegrationStatus.Failure Then Exit Sub
         AutoAuthorizedDebitEntryForSIPChargesCASAToINV(parlngSIPCalendarID, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
         If parintIntegrationStatus = enuIntegrationStatus.Success Then
@@ -236,7 +236,7 @@ Partial Public Class clsCoreBankingIntegration
         End If
         ' The bottom layer runs whatever the legs returned, and it receives their final status and
         ' message.
-        RollbackProcedureBottomLayer(strCAType, parlngSIPCalendarID, parstrUserName, enuOrderStage.SIPCharges, parintIntegrationStatus, parstrErrorMessage)
+        RollbackProcedureBottomLayer(strAccountType, parlngSIPCalendarID, parstrUserName, enuOrderStage.SIPCharges, parintIntegrationStatus, parstrErrorMessage)
     End Sub
     ''' <summary>
     ''' Loads the settlement details first, so a missing record fails before the top rollback layer
@@ -244,7 +244,7 @@ Partial Public Class clsCoreBankingIntegration
     ''' </summary>
     Public Sub ProcessCorporateActionSettlement(parstrAssetClass As String, parstrCAType As String, parlngTransactionNo As Long, pardecActualReceiptAmt As Decimal, parstrUserName As String, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String)
         Dim objTable As DataTable = Nothing
-        Dim lngCustomerID As Long = 0
+        Dim lngAccountCode As Long = 0
         ' Single quotes in the string parameters are doubled before they are embedded in the
         ' query. The numbers are concatenated as text.
         objTable = objDataAccess.GetTableBySQLQuery("Exec [dbo].[usp_GetCouponMaturitySettDtl] @AssetClass = '" & Replace(parstrAssetClass, "'", "''") & "', @CAType = '" & Replace(parstrCAType, "'", "''") & "', @TransactionNo = " & parlngTransactionNo & ", @ActualReceiptAmt = " & pardecActualReceiptAmt & "")
@@ -256,7 +256,7 @@ Partial Public Class clsCoreBankingIntegration
         Dim objRow As DataRow = objTable.Rows(0)
         ' AccountCode from the first settlement row is used as the customer ID in the credit
         ' facility check.
-        lngCustomerID = objRow("AccountCode")
+        lngAccountCode = objRow("AccountCode")
         objRow = Nothing
         RollbackProcedureTopLayer(parstrCAType, parlngTransactionNo, parstrUserName, enuOrderStage.CorporateActionSettlement, parintIntegrationStatus, parstrErrorMessage)
         If parintIntegrationStatus = enuIntegrationStatus.Failure Then Exit Sub
@@ -267,7 +267,7 @@ Partial Public Class clsCoreBankingIntegration
             ' The second leg, which passes the amount on to the customer account, runs only if the
             ' first leg succeeded and IsClientWithNoCreditFacility returns True. Otherwise only
             ' the first leg is posted.
-            If IsClientWithNoCreditFacility(lngCustomerID, "", 0) = True Then
+            If IsClientWithNoCreditFacility(lngAccountCode, "", 0) = True Then
                 AutoAuthorizedDebitEntryForCorporateActionSettINVToCASA(parstrAssetClass, parstrCAType, parlngTransactionNo, pardecActualReceiptAmt, parstrUserName, objTable, parintIntegrationStatus, parstrErrorMessage)
             End If
         End If
@@ -309,7 +309,6 @@ Partial Public Class clsCoreBankingIntegration
 
                 If dsRollBackdata.Tables.Count > 0 Then
                     If dsRollBackdata.Tables(0).Rows.Count > 0 Then
-                        Dim blnISReverseAPiCalled As Boolean = False
                         For Each objRow As DataRow In dsRollBackdata.Tables(0).Rows
                             Dim strInterface As String = Convert.ToString(objRow.Item("InterfaceName"))
                             Dim stringResponseApirefno As String = Convert.ToString(objRow.Item("ResponseAPIRefNo"))
