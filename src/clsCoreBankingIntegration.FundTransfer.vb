@@ -26,7 +26,7 @@ Public Sub ProcessFundTransfer(ByVal parstrBatchID As String, ByVal parstrUserNa
         Dim intRequestID As Integer = 0
         ' Stays 0 when both currencies match, and that 0 is still passed on to the balance
         ' enquiry.
-        Dim decRateDiffInPercentage As Decimal
+        Dim decExchangeRate As Decimal
         Dim strCustID, strFromAccNo, strToAccNo, strFromCurrID, strToCurrID, strFromAmt, strToAmt As String
         Dim strNarration1, strNarration2, strNarration3, strNarration4 As String
         Dim strTransactionCode, strTransactionRefNo, strTransactionValueDate, strOrderNo As String
@@ -49,7 +49,7 @@ Public Sub ProcessFundTransfer(ByVal parstrBatchID As String, ByVal parstrUserNa
         strNarration4 = ""
         strTransactionRefNo = ""
         xmnHeader = Nothing
-        decRateDiffInPercentage = 0
+        decExchangeRate = 0
         lngFromCurrID = 0
         lngToCurrID = 0
         intIsChargeApplicable = 0
@@ -114,10 +114,10 @@ Public Sub ProcessFundTransfer(ByVal parstrBatchID As String, ByVal parstrUserNa
                 If strFromCurrID <> strToCurrID Then
                     ' The status and message are passed along, so this call may already write to
                     ' them.
-                    decRateDiffInPercentage = CurrencyRate(strFromCurrID, strToCurrID, "S", "", "", parstrUserName, parintIntegrationStatus, parstrErrorMessage)
+                    decExchangeRate = CurrencyRate(strFromCurrID, strToCurrID, "S", "", "", parstrUserName, parintIntegrationStatus, parstrErrorMessage)
 
                     ' A rate of zero or below is treated as having no rate.
-                    If decRateDiffInPercentage <= 0 Then
+                    If decExchangeRate <= 0 Then
                         parintIntegrationStatus = enuIntegrationStatus.Failure
                         parstrErrorMessage = "Exchange rate not available in Core-Banking"
                         Exit Sub
@@ -127,14 +127,14 @@ Public Sub ProcessFundTransfer(ByVal parstrBatchID As String, ByVal parstrUserNa
                     ' from the order. For example, 100 at rate 3.75 with 2 decimals becomes
                     ' 375.00.
                     If strFundTransferType = "SW" Then
-                        strToAmt = Math.Round((Convert.ToDecimal(strToAmt) * decRateDiffInPercentage), intToAmtRoundOff, MidpointRounding.AwayFromZero)
+                        strToAmt = Math.Round((Convert.ToDecimal(strToAmt) * decExchangeRate), intToAmtRoundOff, MidpointRounding.AwayFromZero)
                     End If
 
                 End If
                 Dim decFundsBalance As Decimal
                 ' Asks for the balance in the transaction currency, using the rate found above,
                 ' which is 0 when both currencies match.
-                decFundsBalance = BalanceEnquiryInTransactionCurency(strCustID, strFromAccNo, lngFromCurrID, decRateDiffInPercentage, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
+                decFundsBalance = BalanceEnquiryInTransactionCurency(strCustID, strFromAccNo, lngFromCurrID, decExchangeRate, parstrUserName, parintIntegrationStatus, parstrErrorMessage)
                 ' A balance exactly equal to the rounded debit amount is enough to continue.
                 If decFundsBalance < strFromAmt Then
                     parintIntegrationStatus = enuIntegrationStatus.Failure
