@@ -253,7 +253,7 @@ Partial Public Class clsCoreBankingIntegration
             blnIsLastRow = False
         End If
 
-        strRequest = (strRequest) + GetCrDrRequestStringForFundTransferAPI(strCreditBankAccountCode, strCrBankShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+        strRequest = strRequest + GetCrDrRequestStringForFundTransferAPI(strCreditBankAccountCode, strCrBankShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
         ''for P&L account
         If Math.Abs(decNetPLAmt) > 0 Then
@@ -280,7 +280,7 @@ Partial Public Class clsCoreBankingIntegration
             End If
             blnIsLastRow = True
 
-            strRequest = (strRequest) + GetCrDrRequestStringForFundTransferAPI("", strBaseCcyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest + GetCrDrRequestStringForFundTransferAPI("", strBaseCcyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
         End If
 
     End Sub
@@ -325,7 +325,7 @@ Partial Public Class clsCoreBankingIntegration
         ' with 'SEC'. Single quotes in the asset class are doubled, and the date goes in as
         ' yyyyMMdd, which the server reads alike under any date format.
         strSQLQuery = "Exec [dbo].[usp_GetDataForSecHoldingValuation_ALLETO] @HoldValUpdSourceID = 2, @ValuationDate = '" & pardatValuationDate.ToString("yyyyMMdd") & "', @SECOrCCYWise = 'CCY', @AssetClass = '" & Replace(parstrAssetClass, "'", "''") & "', @OrderNo = " & parlngOrderNo & ""
-        rsetData = objDataAccess.GetTableBySQLQuery((strSQLQuery))
+        rsetData = objDataAccess.GetTableBySQLQuery(strSQLQuery)
 
         ' Only the first row of the CCY-wise result is read below.
         If rsetData.Rows.Count <= 0 Then
@@ -402,7 +402,7 @@ Partial Public Class clsCoreBankingIntegration
         ' Reached only after success. The SEC-wise query's first row is inserted with source 2 and
         ' the external reference as the response ID. Client, currency, amount and security code
         ' values go in unquoted, so they must be numeric.
-        rsetData = objDataAccess.GetTableBySQLQuery((strSQLQuery))
+        rsetData = objDataAccess.GetTableBySQLQuery(strSQLQuery)
         With rsetData.Rows(0)
             strSQLQuery = "Insert Into [dbo].[tblSecHoldingValuation_ALLETO] ([shvSource], [shvDate], [shvJHClient1], [shvJHClient2], [shvJHClient3], " + _
             " [shvCurrencyCode], [shvValuationAmt], [shvAssetClass], [shvOrderNo], [shvResponseID], [shvSecurityCode], [shvJHClient4]) " + _
@@ -441,7 +441,7 @@ Partial Public Class clsCoreBankingIntegration
         " And [OrderNo] = " & parlngOrderNo & " And [ReqStatusID] = 0"
         ' Log headers with ReqStatusID 0 are the pending ones; they are read without locks through
         ' the log access object.
-        rsetData = objDataAccess_Log.GetTableBySQLQuery((strSQLQuery))
+        rsetData = objDataAccess_Log.GetTableBySQLQuery(strSQLQuery)
 
         ' Only the first pending row is rolled back, as the comments above explain.
         If rsetData.Rows.Count > 0 Then
