@@ -132,7 +132,7 @@ Partial Public Class clsCoreBankingIntegration
         ' Fetch Last EOD Date+1
         datLastEODDatePlusOneDay = GetLastEODDatePlusOneDay()
 
-        ' Stored only; none of the methods here read it back.
+        ' The entry points read it back, and 0 means core banking integration is off.
         intIntegrationType = parintIntegrationID
 
         ' A caller-supplied command replaces the default, so later lookups run on that command
@@ -209,8 +209,6 @@ Partial Public Class clsCoreBankingIntegration
         'Created: 05-Oct-2011
         '--------------------------------------------------------------------
 
-        Dim decCurrencyConversionRate As Decimal = 0.0
-
         ' The codes are passed in reverse order, with the To code first and the From code
         ' second. The date is today's date written as yyyy-MMM-dd with English month
         ' abbreviations, whatever the current culture.
@@ -218,9 +216,7 @@ Partial Public Class clsCoreBankingIntegration
             parintFromCurrencyCode & ", '" & Now.Date.ToString("yyyy-MMM-dd", Globalization.CultureInfo.InvariantCulture) & "')"
 
         ' The scalar result is turned into Decimal with CDec.
-        decCurrencyConversionRate = CDec(objDataAccess.ExecuteScalar(strSQLQuery))
-
-        Return decCurrencyConversionRate
+        Return CDec(objDataAccess.ExecuteScalar(strSQLQuery))
 
     End Function
 
