@@ -34,10 +34,10 @@ Partial Public Class clsCoreBankingIntegration
         'Declaration
         Dim strClientUCCCode As String = String.Empty
         Dim strLastEODDatePlusOneDay As String = String.Empty
-        Dim strTxnCode As String = String.Empty
-        Dim strType As String = String.Empty
-        Dim strTxnAmt As String = String.Empty
-        Dim strTxnAmtFCY As String = String.Empty
+        Dim strOrderNo As String = String.Empty
+        Dim strCrDrFlag As String = String.Empty
+        Dim strActualExchangeAmt As String = String.Empty
+        Dim strbaseamount As String = String.Empty
         Dim strSettlementDate As String = String.Empty
         Dim strTransactionCode As String = String.Empty
         Dim strRefNo As String = String.Empty
@@ -47,21 +47,22 @@ Partial Public Class clsCoreBankingIntegration
         Dim strSOFCurrencyShortName As String = String.Empty
         Dim intINVCurrencyCode As Integer = 0
         Dim intSOFCurrencyCode As Integer = 0
-        Dim strExchangeRate As String = String.Empty
-        Dim strNarration As String = String.Empty
+        Dim strConversionRate As String = String.Empty
+        Dim strTransactionRemarks As String = String.Empty
         Dim strPLCategory As String = String.Empty
         Dim strProductCategory As String = String.Empty
         Dim strAccountOfficer As String = String.Empty
         Dim blnIsLastRow As Boolean = False
         Dim decFundBalance As Decimal = 0
-        Dim strOrderNo As String = String.Empty
+        Dim blnCoreOrd As Boolean = False
+        Dim strCoreOrder As String = String.Empty
         Dim decConversionRate As Decimal = 0
         Dim decActualReceiptAmt As Decimal = 0
-        Dim decExchRateForTransfer As Decimal = 0
+        Dim decNetConversionRate As Decimal = 0
         Dim lngTransactionNo As Long = 0
         ' Holds the number of decimal places used to round the current leg; it is reloaded for
         ' each leg from GetCurrencyDecimal.
-        Dim intTxnCurrDecimal As Integer = 2
+        Dim intCaseOfDebit As Integer = 2
         Dim strFundTransferFlow As String = String.Empty
         Dim intBaseCurrencyCode As Integer
         Dim strBaseCurrencyShortName As String
@@ -89,7 +90,7 @@ Partial Public Class clsCoreBankingIntegration
 
             ' CCYExchRateForTransfer is used only on the CASA credit leg, and only for its
             ' LCY->FCY and FCY->LCY formulas; every other formula uses GetCurrencyConversionRate.
-            decExchRateForTransfer = .Item("CCYExchRateForTransfer")
+            decNetConversionRate = .Item("CCYExchRateForTransfer")
 
             strINVBankAccountNo = .Item("INVBankAccountNo")
             strSOFBankAccountNo = .Item("SOFBankAccountNo")
@@ -108,17 +109,17 @@ Partial Public Class clsCoreBankingIntegration
         strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
         ' Order number and TxnCode carry the same value: asset class, CA type and row
         ' TransactionNo concatenated, so "X", "Y" and 55 give "XY55".
+        strCoreOrder = parstrAssetClass & parstrCAType & lngTransactionNo
         strOrderNo = parstrAssetClass & parstrCAType & lngTransactionNo
-        strTxnCode = parstrAssetClass & parstrCAType & lngTransactionNo
 
         strLastEODDatePlusOneDay = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
         ' Header entries are written first and in this order; the leg strings are appended after
         ' them.
         strRequest = "CustID" & strColumnSeparators & strClientUCCCode & strRowSeparators
-        strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
+        strRequest = strRequest & "Orderno" & strColumnSeparators & strCoreOrder & strRowSeparators
         strRequest = strRequest & "settlementdate" & strColumnSeparators & strSettlementDate & strRowSeparators
-        strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+        strRequest = strRequest & "TxnCode" & strColumnSeparators & strOrderNo & strRowSeparators
         strRequest = strRequest & "BookingDate" & strColumnSeparators & strLastEODDatePlusOneDay & strRowSeparators
 
         ' First leg: the investment account debit.
@@ -139,54 +140,54 @@ Partial Public Class clsCoreBankingIntegration
 
         ' Precision and rate are looked up for the investment currency against the base currency
         ' before a formula is chosen.
-        intTxnCurrDecimal = GetCurrencyDecimal(intINVCurrencyCode)
+        intCaseOfDebit = GetCurrencyDecimal(intINVCurrencyCode)
         decConversionRate = GetCurrencyConversionRate(intINVCurrencyCode, intBaseCurrencyCode)
 
         ' Each branch sets the posted amount and, for cross-currency legs, a base amount and rate;
         ' LCY->LCY and FCY->LCY send an empty base amount and rate. Option Strict Off turns the
         ' rounded decimals into strings implicitly.
         If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
             ' Example: a receipt of 1000 at rate 4 posts amount 1000 with base amount 250, and
             ' rate 4 is sent alongside.
-            strTxnAmt = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decActualReceiptAmt / decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round(decActualReceiptAmt / decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
             ' Example: a receipt of 100 at rate 3.5 posts 350. Midpoints round away from zero, so
             ' 10.125 at 2 decimals becomes 10.13.
-            strTxnAmt = Math.Round(decActualReceiptAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
             ' FCY->FCY posts the receipt times the rate as the amount and the unconverted receipt
             ' as the base amount.
-            strTxnAmt = Math.Round(decActualReceiptAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         End If
 
         ' The debit starts the balance as a negative value so the credit can be netted against it.
         ' If the flow matched none of the four branches, the amount string is still empty here and
         ' Decimal.Parse throws a FormatException.
-        decFundBalance = Decimal.Parse(strTxnAmt) * (-1)
+        decFundBalance = Decimal.Parse(strActualExchangeAmt) * (-1)
         strTransactionCode = "263"
-        strNarration = "TRF TO CUST ACCT"
+        strTransactionRemarks = "TRF TO CUST ACCT"
         strPLCategory = ""
         strAccountOfficer = ""
         strProductCategory = ""
-        strType = "Dr"
+        strCrDrFlag = "Dr"
         ' The debit leg is never the last row.
         blnIsLastRow = False
 
-        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, strActualExchangeAmt, strbaseamount, strConversionRate, strTransactionCode, strTransactionRemarks, strPLCategory, strAccountOfficer, strProductCategory, strCrDrFlag, blnIsLastRow)
 
         ' Second leg: the CASA credit; the same two rejection results stop the method before
         ' sending.
@@ -207,44 +208,44 @@ Partial Public Class clsCoreBankingIntegration
 
         ' Precision and rate are reloaded for the CASA currency, replacing the investment-leg
         ' values.
-        intTxnCurrDecimal = GetCurrencyDecimal(intSOFCurrencyCode)
+        intCaseOfDebit = GetCurrencyDecimal(intSOFCurrencyCode)
         decConversionRate = GetCurrencyConversionRate(intSOFCurrencyCode, intBaseCurrencyCode)
 
         If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
-            ' Unlike the first leg, these cross-currency formulas go through the row's
-            ' transfer rate. Example: receipt 1000, transfer rate 4 and rate 4.1 give base amount 250
+            ' Unlike the first leg, these cross-currency formulas go through the row's net
+            ' transfer rate. Example: receipt 1000, net rate 4 and rate 4.1 give base amount 250
             ' and amount 1025, the product using the unrounded quotient.
-            strTxnAmt = Math.Round((decActualReceiptAmt / decExchRateForTransfer) * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round((decActualReceiptAmt / decExchRateForTransfer), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round((decActualReceiptAmt / decNetConversionRate) * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round((decActualReceiptAmt / decNetConversionRate), intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-            ' Example: a receipt of 100 at transfer rate 3.5 posts 350.
-            strTxnAmt = Math.Round(decActualReceiptAmt * decExchRateForTransfer, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            ' Example: a receipt of 100 at net rate 3.5 posts 350.
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decNetConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         End If
 
         ' The balance is the credit minus the debit; a debit of 1000.00 and a credit of 998.50
         ' leave -1.50.
-        decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
+        decFundBalance = decFundBalance + Decimal.Parse(strActualExchangeAmt)
         strTransactionCode = "263"
-        strNarration = "TRF FRM INV ACCT"
+        strTransactionRemarks = "TRF FRM INV ACCT"
         strPLCategory = ""
         strAccountOfficer = ""
         strProductCategory = ""
-        strType = "Cr"
+        strCrDrFlag = "Cr"
         ' Exactly one leg in each request is marked as the last row: this credit when the
         ' legs net to zero, otherwise the profit/loss leg below.
         If Math.Abs(decFundBalance) = 0 Then
@@ -253,31 +254,31 @@ Partial Public Class clsCoreBankingIntegration
             blnIsLastRow = False
         End If
 
-        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, strActualExchangeAmt, strbaseamount, strConversionRate, strTransactionCode, strTransactionRemarks, strPLCategory, strAccountOfficer, strProductCategory, strCrDrFlag, blnIsLastRow)
 
         'PnL
         If Math.Abs(decFundBalance) > 0 Then
 
             ' A nonzero balance is booked in base currency for its absolute value; the -1.50
             ' example posts 1.50 as Cr, while a positive balance posts Dr.
-            intTxnCurrDecimal = GetCurrencyDecimal(intBaseCurrencyCode)
-            strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            intCaseOfDebit = GetCurrencyDecimal(intBaseCurrencyCode)
+            strActualExchangeAmt = Math.Round(Math.Abs(decFundBalance), intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
             strTransactionCode = "263"
-            ' The narration joins the client code, "-CCY PL-" and the order number. The account number
+            ' Remarks join the client code, "-CCY PL-" and the order number. The account number
             ' passed below is empty, and the account officer field carries the RM map code.
-            strNarration = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parstrCAType & lngTransactionNo
+            strTransactionRemarks = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parstrCAType & lngTransactionNo
             strPLCategory = "53004"
             strAccountOfficer = strRMMapCode
             strProductCategory = ""
             If decFundBalance < 0 Then
-                strType = "Cr"
+                strCrDrFlag = "Cr"
             Else
-                strType = "Dr"
+                strCrDrFlag = "Dr"
             End If
             blnIsLastRow = True
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strActualExchangeAmt, strbaseamount, strConversionRate, strTransactionCode, strTransactionRemarks, strPLCategory, strAccountOfficer, strProductCategory, strCrDrFlag, blnIsLastRow)
 
         End If
         ' intRequestID is passed to the request call and later to the log entry, which ties the
@@ -329,10 +330,10 @@ Partial Public Class clsCoreBankingIntegration
         'Variables required
         Dim strClientUCCCode As String = String.Empty
         Dim strLastEODDatePlusOneDay As String = String.Empty
-        Dim strTxnCode As String = String.Empty
-        Dim strType As String = String.Empty
-        Dim strTxnAmt As String = String.Empty
-        Dim strTxnAmtFCY As String = String.Empty
+        Dim strOrderNo As String = String.Empty
+        Dim strCrDrFlag As String = String.Empty
+        Dim strActualExchangeAmt As String = String.Empty
+        Dim strbaseamount As String = String.Empty
         Dim strSettlementDate As String = String.Empty
         Dim strTransactionCode As String = String.Empty
         Dim strRefNo As String = String.Empty
@@ -342,17 +343,18 @@ Partial Public Class clsCoreBankingIntegration
         Dim strSOFCurrencyShortName As String = String.Empty
         Dim intINVCurrencyCode As Integer = 0
         Dim intSOFCurrencyCode As Integer = 0
-        Dim strExchangeRate As String = String.Empty
-        Dim strNarration As String = String.Empty
+        Dim strConversionRate As String = String.Empty
+        Dim strTransactionRemarks As String = String.Empty
         Dim strPLCategory As String = String.Empty
         Dim strProductCategory As String = String.Empty
         Dim strAccountOfficer As String = String.Empty
         Dim blnIsLastRow As Boolean = False
         Dim decFundBalance As Decimal = 0
-        Dim strOrderNo As String = String.Empty
+        Dim strCoreOrder As String = String.Empty
         Dim decConversionRate As Decimal = 0
         Dim decActualReceiptAmt As Decimal = 0
-        Dim intTxnCurrDecimal As Integer = 2
+        Dim lngSIPHdrCalID As Long
+        Dim intCaseOfDebit As Integer = 2
         Dim strFundTransferFlow As String = String.Empty
         Dim intBaseCurrencyCode As Integer
         Dim strBaseCurrencyShortName As String
@@ -360,6 +362,7 @@ Partial Public Class clsCoreBankingIntegration
         Dim strRMMapCode As String = String.Empty
 
         Dim lngTransactionNo As Long
+        Dim lngSIPCalID As Long
         Dim strAccountType As String
         Dim dt As DataTable = Nothing
         Dim intRequestID As Integer
@@ -368,6 +371,8 @@ Partial Public Class clsCoreBankingIntegration
         strBaseCurrencyShortName = GetBaseCurrencyShortName()
         intExposureCurrencyCode = 0
         lngTransactionNo = 0
+        lngSIPCalID = 0
+        lngSIPHdrCalID = 0
         strAccountType = String.Empty
 
         ' The calendar ID is concatenated into the statement text, and the date argument is passed
@@ -389,8 +394,9 @@ Partial Public Class clsCoreBankingIntegration
                 ' UpfrontFeesAmt is the amount moved; it reuses the receipt-amount variable.
                 decActualReceiptAmt = .Item("UpfrontFeesAmt")
                 strRMMapCode = .Item("RMMapCode")
-                ' siphdrcalid serves as the transaction number, and the
+                ' siphdrcalid serves as both the header ID and the transaction number, and the
                 ' account type is fixed to "SIP".
+                lngSIPHdrCalID = .Item("siphdrcalid")
                 lngTransactionNo = .Item("siphdrcalid")
                 strAccountType = "SIP"
 
@@ -405,16 +411,16 @@ Partial Public Class clsCoreBankingIntegration
 
         strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
         ' Order number and TxnCode are "SIP" plus the header ID, so 1234 gives "SIP1234"; the same
-        ' text follows "PUR " in the narration on both legs.
+        ' text follows "PUR " in the remarks on both legs.
+        strCoreOrder = strAccountType & lngTransactionNo
         strOrderNo = strAccountType & lngTransactionNo
-        strTxnCode = strAccountType & lngTransactionNo
 
         strLastEODDatePlusOneDay = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
         strRequest = "CustID" & strColumnSeparators & strClientUCCCode & strRowSeparators
-        strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
+        strRequest = strRequest & "Orderno" & strColumnSeparators & strCoreOrder & strRowSeparators
         strRequest = strRequest & "settlementdate" & strColumnSeparators & strSettlementDate & strRowSeparators
-        strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+        strRequest = strRequest & "TxnCode" & strColumnSeparators & strOrderNo & strRowSeparators
         strRequest = strRequest & "BookingDate" & strColumnSeparators & strLastEODDatePlusOneDay & strRowSeparators
 
         ' First leg here is the CASA debit, with its flow computed against the investment
@@ -434,45 +440,45 @@ Partial Public Class clsCoreBankingIntegration
             Exit Sub
         End If
 
-        intTxnCurrDecimal = GetCurrencyDecimal(intSOFCurrencyCode)
+        intCaseOfDebit = GetCurrencyDecimal(intSOFCurrencyCode)
         decConversionRate = GetCurrencyConversionRate(intSOFCurrencyCode, intBaseCurrencyCode)
 
         If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
             ' The receipt is divided by the rate and multiplied back before rounding, so a receipt
             ' of 1000 at rate 4 posts 1000 with base amount 250.
-            strTxnAmt = Math.Round((decActualReceiptAmt / decConversionRate) * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round((decActualReceiptAmt / decConversionRate), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round((decActualReceiptAmt / decConversionRate) * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round((decActualReceiptAmt / decConversionRate), intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         End If
 
         ' The negated debit starts the netting balance, as in the corporate-action method; the
         ' same empty-string parse behaviour applies if no branch matched.
-        decFundBalance = Decimal.Parse(strTxnAmt) * (-1)
+        decFundBalance = Decimal.Parse(strActualExchangeAmt) * (-1)
         strTransactionCode = "263"
-        strNarration = "PUR " & strAccountType & lngTransactionNo
+        strTransactionRemarks = "PUR " & strAccountType & lngTransactionNo
         strPLCategory = ""
         strAccountOfficer = ""
         strProductCategory = ""
-        strType = "Dr"
+        strCrDrFlag = "Dr"
         blnIsLastRow = False
 
-        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, strActualExchangeAmt, strbaseamount, strConversionRate, strTransactionCode, strTransactionRemarks, strPLCategory, strAccountOfficer, strProductCategory, strCrDrFlag, blnIsLastRow)
 
         ' Second leg is the investment credit; its flow passes the investment currency as both
         ' arguments.
@@ -491,71 +497,71 @@ Partial Public Class clsCoreBankingIntegration
             Exit Sub
         End If
 
-        ' Precision and rate switch to the investment currency; with no transfer rate in this
+        ' Precision and rate switch to the investment currency; with no net transfer rate in this
         ' method, every formula uses GetCurrencyConversionRate.
-        intTxnCurrDecimal = GetCurrencyDecimal(intINVCurrencyCode)
+        intCaseOfDebit = GetCurrencyDecimal(intINVCurrencyCode)
         decConversionRate = GetCurrencyConversionRate(intINVCurrencyCode, intBaseCurrencyCode)
 
         If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decActualReceiptAmt / decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round(decActualReceiptAmt / decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
 
         ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strTxnAmt = Math.Round(decActualReceiptAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decActualReceiptAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strActualExchangeAmt = Math.Round(decActualReceiptAmt * decConversionRate, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = Math.Round(decActualReceiptAmt, intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strConversionRate = decConversionRate
 
         End If
 
         ' The balance is the credit minus the debit; zero sets the flag on this leg, and any other
         ' value adds the profit/loss leg.
-        decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
+        decFundBalance = decFundBalance + Decimal.Parse(strActualExchangeAmt)
         strTransactionCode = "263"
-        strNarration = "PUR " & strAccountType & lngTransactionNo
+        strTransactionRemarks = "PUR " & strAccountType & lngTransactionNo
         strPLCategory = ""
         strAccountOfficer = ""
         strProductCategory = ""
-        strType = "Cr"
+        strCrDrFlag = "Cr"
         If Math.Abs(decFundBalance) = 0 Then
             blnIsLastRow = True
         Else
             blnIsLastRow = False
         End If
 
-        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+        strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, strActualExchangeAmt, strbaseamount, strConversionRate, strTransactionCode, strTransactionRemarks, strPLCategory, strAccountOfficer, strProductCategory, strCrDrFlag, blnIsLastRow)
 
         ' The profit/loss leg mirrors the corporate-action one: the absolute balance in base
-        ' currency, Cr when negative and Dr when positive, with a narration ending in the SIP order
+        ' currency, Cr when negative and Dr when positive, with remarks ending in the SIP order
         ' number.
         If Math.Abs(decFundBalance) > 0 Then
 
-            intTxnCurrDecimal = GetCurrencyDecimal(intBaseCurrencyCode)
-            strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = ""
-            strExchangeRate = ""
+            intCaseOfDebit = GetCurrencyDecimal(intBaseCurrencyCode)
+            strActualExchangeAmt = Math.Round(Math.Abs(decFundBalance), intCaseOfDebit, MidpointRounding.AwayFromZero)
+            strbaseamount = ""
+            strConversionRate = ""
             strTransactionCode = "263"
-            strNarration = strClientUCCCode & "-CCY PL-" & strAccountType & lngTransactionNo
+            strTransactionRemarks = strClientUCCCode & "-CCY PL-" & strAccountType & lngTransactionNo
             strPLCategory = "53004"
             strAccountOfficer = strRMMapCode
             strProductCategory = ""
             If decFundBalance < 0 Then
-                strType = "Cr"
+                strCrDrFlag = "Cr"
             Else
-                strType = "Dr"
+                strCrDrFlag = "Dr"
             End If
             blnIsLastRow = True
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strActualExchangeAmt, strbaseamount, strConversionRate, strTransactionCode, strTransactionRemarks, strPLCategory, strAccountOfficer, strProductCategory, strCrDrFlag, blnIsLastRow)
 
         End If
 

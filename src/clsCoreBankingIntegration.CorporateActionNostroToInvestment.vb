@@ -68,13 +68,13 @@ Partial Public Class clsCoreBankingIntegration
         Dim intTxnCurrDecimal As Integer
         Dim intSetCurrencyCode As Integer
         Dim intInvCurrencyCode As Integer
-        Dim lngTransactionNo As Long
+        Dim intTransactionNo As Long
         Dim strBaseCurrencyShortName As String
         Dim strBookingDate As String
         Dim strSetCurrShortName As String
         Dim strINVCurrShortName As String
         Dim strOrderNo As String
-        Dim strTransactionCode As String
+        Dim strCrDrRelatedTransactionCode As String
         Dim strTxnAmt As String
         Dim strTxnAmtFCY As String
         Dim strExchangeRate As String
@@ -87,7 +87,7 @@ Partial Public Class clsCoreBankingIntegration
         Dim strProductCategory As String
         Dim blnIsLastRow As Boolean
         Dim strRMMapCode As String
-        Dim strFundTransferFlow As String
+        Dim lngFundTransferFlow As String
         Dim strCustID As String
         Dim strSettlementDate As String
         Dim strTxnCode As String
@@ -112,7 +112,7 @@ Partial Public Class clsCoreBankingIntegration
         intSetCurrencyCode = 0
         intInvCurrencyCode = 0
         strExchangeRate = String.Empty
-        strTransactionCode = String.Empty
+        strCrDrRelatedTransactionCode = String.Empty
         strNarration = String.Empty
         strPLCategory = String.Empty
         strAccountOfficer = String.Empty
@@ -121,9 +121,9 @@ Partial Public Class clsCoreBankingIntegration
         blnIsLastRow = False
         strRMMapCode = String.Empty
         decFundTransferTxnAmt = 0
-        lngTransactionNo = 0
+        intTransactionNo = 0
         intTxnCurrDecimal = 2
-        strFundTransferFlow = String.Empty
+        lngFundTransferFlow = String.Empty
         decFundBalance = 0
         decConversionRate = 0
         ' The base currency is the reference for the rates and for the profit-and-loss leg's
@@ -144,7 +144,7 @@ Partial Public Class clsCoreBankingIntegration
             strINVCurrShortName = rowSetDtl.Item("INVCurrencyShortName")
             intSetCurrencyCode = rowSetDtl.Item("SETCurrencyCode")
             intInvCurrencyCode = rowSetDtl.Item("INVCurrencyCode")
-            lngTransactionNo = rowSetDtl.Item("TransactionNo")
+            intTransactionNo = rowSetDtl.Item("TransactionNo")
             intSecCurrencyCode = rowSetDtl.Item("SECCurrencyCode")
             strRMMapCode = rowSetDtl.Item("RMMapCode")
 
@@ -152,8 +152,8 @@ Partial Public Class clsCoreBankingIntegration
 
             ' Order number and transaction code are the same text. For example, asset class
             ' "EQ", type "DIV" and transaction 123 give "EQDIV123".
-            strOrderNo = parstrAssetClass & parstrCAType & lngTransactionNo
-            strTxnCode = parstrAssetClass & parstrCAType & lngTransactionNo
+            strOrderNo = parstrAssetClass & parstrCAType & intTransactionNo
+            strTxnCode = parstrAssetClass & parstrCAType & intTransactionNo
             strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
             ' Header pairs come before any CrDr block, each ended by the header-level row
@@ -165,14 +165,14 @@ Partial Public Class clsCoreBankingIntegration
             strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
 
             ' ########## Deduct fund from Nostro (Settlement Bank) Account ##########
-            strFundTransferFlow = GetFundTransferFlow(intSetCurrencyCode, intSecCurrencyCode)
+            lngFundTransferFlow = GetFundTransferFlow(intSetCurrencyCode, intSecCurrencyCode)
             ' The debit leg's flow comes from the settlement currency against the security
             ' currency. Either stop label ends the method before any request is sent.
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
@@ -182,23 +182,23 @@ Partial Public Class clsCoreBankingIntegration
             intTxnCurrDecimal = GetCurrencyDecimal(intSetCurrencyCode)
             decConversionRate = GetCurrencyConversionRate(intSetCurrencyCode, intBaseCurrencyCode)
 
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
                 ' Math.Round returns a Decimal, which is implicitly converted to text here;
                 ' the same happens for the FCY amount and rate below.
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 ' For example, amount 1000 at rate 4 with 2 decimals gives TxnAmt 1000 and
                 ' TxnAmtFCY 250.
                 strTxnAmtFCY = Math.Round(decFundTransferTxnAmt / decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decConversionRate
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
                 ' For example, amount 1000.005 at rate 1.25 with 2 decimals gives TxnAmt
                 ' 1250.01 (from 1250.00625) and TxnAmtFCY 1000.01, because midpoints round
                 ' away from zero.
@@ -213,8 +213,8 @@ Partial Public Class clsCoreBankingIntegration
 
             ' The transaction code is passed through to the core as a literal; the credit and
             ' balancing legs use their own literals.
-            strTransactionCode = "601"
-            strNarration = UCase(parstrCAType) & " " & lngTransactionNo
+            strCrDrRelatedTransactionCode = "601"
+            strNarration = UCase(parstrCAType) & " " & intTransactionNo
             strPLCategory = ""
             strAccountOfficer = ""
             strProductCategory = ""
@@ -222,18 +222,18 @@ Partial Public Class clsCoreBankingIntegration
             ' The debit leg is never last, because a credit leg always follows.
             blnIsLastRow = False
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strNostroAccountNo, strSetCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strNostroAccountNo, strSetCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strCrDrRelatedTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
 
             ' ########## Credit fund into Investment Account ##########
-            strFundTransferFlow = GetFundTransferFlow(intInvCurrencyCode, intSecCurrencyCode)
+            lngFundTransferFlow = GetFundTransferFlow(intInvCurrencyCode, intSecCurrencyCode)
             ' The credit leg repeats the same checks and branches, but takes its flow,
             ' decimals and rate from the investment currency.
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Corporate Action Settlement (Nostro - Investment) cannot proceed"
                 Exit Sub
@@ -241,19 +241,19 @@ Partial Public Class clsCoreBankingIntegration
             intTxnCurrDecimal = GetCurrencyDecimal(intInvCurrencyCode)
             decConversionRate = GetCurrencyConversionRate(intInvCurrencyCode, intBaseCurrencyCode)
 
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = Math.Round(decFundTransferTxnAmt / decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decConversionRate
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+            ElseIf lngFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
                 strTxnAmt = Math.Round(decFundTransferTxnAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strTxnAmtFCY = Math.Round(decFundTransferTxnAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decConversionRate
@@ -263,8 +263,8 @@ Partial Public Class clsCoreBankingIntegration
             ' 1250.01 and a credit of 1250.00 leave -0.01.
             decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
 
-            strTransactionCode = "602"
-            strNarration = UCase(parstrCAType) & " " & lngTransactionNo
+            strCrDrRelatedTransactionCode = "602"
+            strNarration = UCase(parstrCAType) & " " & intTransactionNo
             strPLCategory = ""
             strAccountOfficer = ""
             strProductCategory = ""
@@ -277,7 +277,7 @@ Partial Public Class clsCoreBankingIntegration
                 blnIsLastRow = False
             End If
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVAccountNo, strINVCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVAccountNo, strINVCurrShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strCrDrRelatedTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
 
             ' ########## Credit PL into pool code if the currency after the debit and credit is not balanced in base currency ###########
             If Math.Abs(decFundBalance) > 0 Then
@@ -290,10 +290,10 @@ Partial Public Class clsCoreBankingIntegration
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
 
-                strTransactionCode = "263"
+                strCrDrRelatedTransactionCode = "263"
                 ' For example, customer "C1" with "EQDIV123" gives the narration "C1-CCY
                 ' PL-EQDIV123".
-                strNarration = strCustID & "-CCY PL-" & parstrAssetClass & parstrCAType & lngTransactionNo
+                strNarration = strCustID & "-CCY PL-" & parstrAssetClass & parstrCAType & intTransactionNo
                 ' The PL category is passed as a literal, and the account officer field
                 ' carries the row's RMMapCode.
                 strPLCategory = "53004"
@@ -312,7 +312,7 @@ Partial Public Class clsCoreBankingIntegration
 
                 ' The account number is sent empty; this leg is identified by its PL category
                 ' and account officer instead.
-                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strCrDrRelatedTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
             End If
 
             ' The request call fills intRequestID, which the log entry then records.
