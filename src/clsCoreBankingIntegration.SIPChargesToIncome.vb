@@ -22,7 +22,7 @@ Partial Public Class clsCoreBankingIntegration
                                                                  ByRef parintIntegrationStatus As enuIntegrationStatus, _
                                                                  ByRef parstrErrorMessage As String)
         Dim blnIsLastRow As Boolean
-        Dim decConversionRate As Decimal
+        Dim decForeignCurConversionRate As Decimal
         Dim decNetAmount As Decimal
         Dim decUpfrontFeesAmount As Decimal
         Dim dtSIPDtls As DataTable = Nothing
@@ -31,7 +31,9 @@ Partial Public Class clsCoreBankingIntegration
         Dim intCurrencyDecimal As Integer
         Dim intINVCurrencyCode As Integer
         Dim intInvestmentBankCurrencyCode As Integer
+        Dim lngOrderstageID As Long
         Dim lngOrderID As Long
+        Dim lngOrderNo As Long
         Dim strAccountOfficer As String
         Dim strAccountType As String
         Dim strBaseCurrencyShortName As String
@@ -41,23 +43,23 @@ Partial Public Class clsCoreBankingIntegration
         Dim strCustomerID As String = String.Empty
         Dim strINVBankAccountNo As String
         Dim strINVCurrencyShortName As String
-        Dim strExchangeRate As String
+        Dim strINVCurrencyConRate As String
         Dim strTransactionFlow As String
-        Dim strNarration As String
-        Dim strOrderNo As String = String.Empty
+        Dim strINVTxnNarration As String
+        Dim strOrderNumber As String = String.Empty
         Dim strPLCategory As String
         Dim strProductCategory As String
         Dim strRMMapCode As String
         Dim strSIDate As String = String.Empty
         Dim strTxnAmtFCY As String
-        Dim strTxnAmt As String
-        Dim strTransactionCode As String
+        Dim strINVFlatAmount As String
+        Dim strChargeCode As String
         Dim strFTRefNo As String
         Dim strTxnCode As String = String.Empty
 
         'Initializing variables
         strBookingDate = String.Empty
-        strTxnAmt = String.Empty
+        strINVFlatAmount = String.Empty
         strTxnAmtFCY = String.Empty
         strFTRefNo = String.Empty
         strINVBankAccountNo = String.Empty
@@ -66,13 +68,13 @@ Partial Public Class clsCoreBankingIntegration
         strIncomeCurrencyShortName = String.Empty
         intINVCurrencyCode = 0
         intIncomeBankCurrencyCode = 0
-        strExchangeRate = String.Empty
-        strTransactionCode = String.Empty
-        strNarration = String.Empty
+        strINVCurrencyConRate = String.Empty
+        strChargeCode = String.Empty
+        strINVTxnNarration = String.Empty
         strPLCategory = String.Empty
         strAccountOfficer = String.Empty
         strProductCategory = String.Empty
-        Dim strType As String = String.Empty
+        Dim strInvCrDrIndicator As String = String.Empty
         blnIsLastRow = False
         strRMMapCode = String.Empty
         ' Assigning Nothing to a Decimal gives 0, so the fee and the net amount start at zero.
@@ -82,12 +84,14 @@ Partial Public Class clsCoreBankingIntegration
         intCurrencyDecimal = 2
         strTransactionFlow = String.Empty
         decNetAmount = Nothing
-        decConversionRate = Nothing
+        decForeignCurConversionRate = Nothing
 
         intBaseCurrencyCode = GetBaseCurrencyCode()
         strBaseCurrencyShortName = GetBaseCurrencyShortName()
         intInvestmentBankCurrencyCode = 0
         lngOrderID = 0
+        lngOrderstageID = 0
+        lngOrderNo = 0
         strAccountType = String.Empty
 
         ' The calendar ID is a Long joined into the call text, so only digits reach the procedure.
@@ -124,8 +128,9 @@ Partial Public Class clsCoreBankingIntegration
                 'Getting RMMapCode
                 strRMMapCode = .Item("RMMapCode")
 
-                ' The order ID takes the calendar header ID. It is later used
+                ' Order number and order ID both take the calendar header ID. The ID is later used
                 ' to build the order number, the transaction code, the narrations and the log key.
+                lngOrderNo = .Item("siphdrcalid")
                 lngOrderID = .Item("siphdrcalid")
 
             End With
@@ -158,14 +163,14 @@ Partial Public Class clsCoreBankingIntegration
         strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
 
         ''Order Number & Transaction Code
-        strOrderNo = strAccountType & lngOrderID
+        strOrderNumber = strAccountType & lngOrderID
         strTxnCode = strAccountType & lngOrderID
 
         'Posting date
         strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
         strRequest = "CustID" & strColumnSeparators & strCustomerID & strRowSeparators
-        strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
+        strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNumber & strRowSeparators
         strRequest = strRequest & "settlementdate" & strColumnSeparators & strSIDate & strRowSeparators
         strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
         strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
@@ -199,65 +204,65 @@ Partial Public Class clsCoreBankingIntegration
 
         'Changes For BRD 19077 Backdated Transaction FX Sale and XRATE
         'On 23 May 2018 Foreing Currency conversion rate pass as latest End of Day currency conversion rate for JPY
-        decConversionRate = GetCurrencyConversionRate(intINVCurrencyCode, intBaseCurrencyCode)
+        decForeignCurConversionRate = GetCurrencyConversionRate(intINVCurrencyCode, intBaseCurrencyCode)
 
         If strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
             ' LCY->LCY: the fee is posted as is, and the FCY amount and rate are sent empty.
-            strTxnAmt = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVFlatAmount = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
             strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strINVCurrencyConRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
             ' LCY->FCY: the amount is divided and then multiplied by the rate, which gets back
             ' about the fee. For fee 1000 and rate 3, 333.333… × 3 = 999.999… rounds to 1000.00,
             ' the FCY amount is 333.33 and the rate is sent as 3. A zero rate would throw
             ' DivideByZeroException here.
-            strTxnAmt = Math.Round((decUpfrontFeesAmount / decConversionRate) * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount / decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strINVFlatAmount = Math.Round((decUpfrontFeesAmount / decForeignCurConversionRate) * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount / decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVCurrencyConRate = decForeignCurConversionRate
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
             ' FCY->LCY: the fee is converted by multiplying, for example 50 × 3.6725 = 183.625,
             ' which rounds away from zero to 183.63. No FCY amount or rate is sent.
-            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
             strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strINVCurrencyConRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
             ' FCY->FCY: the converted amount goes in the amount field, and the fee rounded in its
             ' own currency goes in the FCY amount field.
             strTxnAmtFCY = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strINVCurrencyConRate = decForeignCurConversionRate
         End If
 
         ' The string round-trips through the current culture on both sides. It is negated because
         ' this leg is a debit, so the credit leg can be added to it. If none of the four branches
         ' ran, the string would still be empty and Parse would throw.
-        decNetAmount = Decimal.Parse(strTxnAmt) * -1
+        decNetAmount = Decimal.Parse(strINVFlatAmount) * -1
 
-        strTransactionCode = "263"
-        strNarration = "PUR " & strAccountType & lngOrderID
+        strChargeCode = "263"
+        strINVTxnNarration = "PUR " & strAccountType & lngOrderID
         strPLCategory = ""
         ' The debit leg names the investment bank account directly and leaves the PL category,
         ' account officer and product category blank. This leg is never the last row.
         strAccountOfficer = ""
         strProductCategory = ""
-        strType = "Dr"
+        strInvCrDrIndicator = "Dr"
         blnIsLastRow = False
 
         strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, _
                                                                          strINVCurrencyShortName, _
-                                                                         strTxnAmt, _
+                                                                         strINVFlatAmount, _
                                                                          strTxnAmtFCY, _
-                                                                         strExchangeRate, _
-                                                                         strTransactionCode, _
-                                                                         strNarration, _
+                                                                         strINVCurrencyConRate, _
+                                                                         strChargeCode, _
+                                                                         strINVTxnNarration, _
                                                                          strPLCategory, _
                                                                          strAccountOfficer, _
                                                                          strProductCategory, _
-                                                                         strType, _
+                                                                         strInvCrDrIndicator, _
                                                                          blnIsLastRow)
 
         'Check Condition Based on Transaction Fund Transfer Flow
@@ -287,46 +292,46 @@ Partial Public Class clsCoreBankingIntegration
 
         'In Old Version Rate calculate base currency as per business logic.In New Version Incom Amount Need to consider rate as Base currency Because Row for Income bank Account Will be considered 
         'Changes For BRD 19077 Backdated Transaction FX Sale and XRATE
-        decConversionRate = GetCurrencyConversionRate(intIncomeBankCurrencyCode, intBaseCurrencyCode)
+        decForeignCurConversionRate = GetCurrencyConversionRate(intIncomeBankCurrencyCode, intBaseCurrencyCode)
 
         'For Credit Investment Account
         If strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-            strTxnAmt = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVFlatAmount = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
             strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strINVCurrencyConRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
             ' Unlike the debit leg, LCY->FCY credits the fee itself here and sends the divided
             ' amount only as the FCY amount, with the rate.
-            strTxnAmt = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount / decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strINVFlatAmount = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strTxnAmtFCY = Math.Round(decUpfrontFeesAmount / decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVCurrencyConRate = decForeignCurConversionRate
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
-            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
             strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strINVCurrencyConRate = ""
 
         ElseIf strTransactionFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-            strTxnAmt = Math.Round(decUpfrontFeesAmount * decConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVFlatAmount = Math.Round(decUpfrontFeesAmount * decForeignCurConversionRate, intCurrencyDecimal, MidpointRounding.AwayFromZero)
             strTxnAmtFCY = Math.Round(decUpfrontFeesAmount, intCurrencyDecimal, MidpointRounding.AwayFromZero)
-            strExchangeRate = decConversionRate
+            strINVCurrencyConRate = decForeignCurConversionRate
         End If
 
         ' Net = credit − debit. A debit of 100.00 and a credit of 100.50 give 0.50, and a credit
         ' of 99.50 gives −0.50.
-        decNetAmount = decNetAmount + Decimal.Parse(strTxnAmt)
-        strTransactionCode = "263"
+        decNetAmount = decNetAmount + Decimal.Parse(strINVFlatAmount)
+        strChargeCode = "263"
 
         ''Modified For Master Code Implemetation On 26 Oct 2016
-        strNarration = strCustomerID & "-UF-" & strAccountType & lngOrderID
+        strINVTxnNarration = strCustomerID & "-UF-" & strAccountType & lngOrderID
         ' The credit leg posts to a ledger rather than a bank account: the income account number
         ' goes in as the PL category, the RM map code as the account officer, and product
         ' category 22999 is used.
         strPLCategory = strIncomeBankAccountNo
         strAccountOfficer = strRMMapCode
         strProductCategory = "22999"
-        strType = "Cr"
+        strInvCrDrIndicator = "Cr"
 
         ' The credit leg is the last row only when both legs cancel exactly. Otherwise the
         ' P&L leg below is.
@@ -340,15 +345,15 @@ Partial Public Class clsCoreBankingIntegration
         ' above.
         strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", _
                                                                          strIncomeCurrencyShortName, _
-                                                                         strTxnAmt, _
+                                                                         strINVFlatAmount, _
                                                                          strTxnAmtFCY, _
-                                                                         strExchangeRate, _
-                                                                         strTransactionCode, _
-                                                                         strNarration, _
+                                                                         strINVCurrencyConRate, _
+                                                                         strChargeCode, _
+                                                                         strINVTxnNarration, _
                                                                          strPLCategory, _
                                                                          strAccountOfficer, _
                                                                          strProductCategory, _
-                                                                         strType, _
+                                                                         strInvCrDrIndicator, _
                                                                          blnIsLastRow)
 
         'Passing Income P&L entry if Net Amount is not 0; Cr when Net Amount < 0, Dr otherwise
@@ -360,20 +365,20 @@ Partial Public Class clsCoreBankingIntegration
             intCurrencyDecimal = GetCurrencyDecimal(intBaseCurrencyCode)
 
             'Absolute value of Net Amount is passed as amount
-            strTxnAmt = Math.Round(Math.Abs(decNetAmount), intCurrencyDecimal, MidpointRounding.AwayFromZero)
+            strINVFlatAmount = Math.Round(Math.Abs(decNetAmount), intCurrencyDecimal, MidpointRounding.AwayFromZero)
             strTxnAmtFCY = ""
-            strExchangeRate = ""
+            strINVCurrencyConRate = ""
 
-            strTransactionCode = "263"
-            strNarration = strCustomerID & "-CCY PL-" & strAccountType & lngOrderID
+            strChargeCode = "263"
+            strINVTxnNarration = strCustomerID & "-CCY PL-" & strAccountType & lngOrderID
             strPLCategory = "53004"
             strAccountOfficer = strRMMapCode
             strProductCategory = ""
 
             If decNetAmount < 0 Then
-                strType = "Cr"
+                strInvCrDrIndicator = "Cr"
             Else
-                strType = "Dr"
+                strInvCrDrIndicator = "Dr"
             End If
 
             ' The balancing leg is always the last row.
@@ -381,15 +386,15 @@ Partial Public Class clsCoreBankingIntegration
 
             strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", _
                                                                              strBaseCurrencyShortName, _
-                                                                             strTxnAmt, _
+                                                                             strINVFlatAmount, _
                                                                              strTxnAmtFCY, _
-                                                                             strExchangeRate, _
-                                                                             strTransactionCode, _
-                                                                             strNarration, _
+                                                                             strINVCurrencyConRate, _
+                                                                             strChargeCode, _
+                                                                             strINVTxnNarration, _
                                                                              strPLCategory, _
                                                                              strAccountOfficer, _
                                                                              strProductCategory, _
-                                                                             strType, _
+                                                                             strInvCrDrIndicator, _
                                                                              blnIsLastRow)
 
         End If
