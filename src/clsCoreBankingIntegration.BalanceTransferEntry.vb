@@ -18,16 +18,16 @@ Partial Public Class clsCoreBankingIntegration
     ''' and leaves parintIntegrationStatus and parstrErrorMessage unchanged.
     ''' </summary>
     Private Sub AutoAuthorizedDebitEntryForBalanceTransfer(ByVal parstrAssetClass As String, ByVal parlngOrderNo As Long, ByVal parstrUserName As String, ByVal parintOrderStage As enuOrderStage, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String)
-        Dim dtOrderDetails As DataTable = Nothing
+        Dim rsTemp As DataTable = Nothing
         Dim blnAutoAuthDebitEntryReqd As Boolean
 
         Dim lngClientCode As Long
         Dim strClientUCCCode As String
         Dim strSettlementDate As String
 
-        Dim strINVBankAccountNo As String
-        Dim strSOFBankAccountNo As String
-        Dim strBookingDate As String
+        Dim strDisbursalAcc As String
+        Dim strRepaymentAcc As String
+        Dim strLoadDate As String
         Dim strTransactionType As String
 
         Dim dblOrderAmt As Decimal
@@ -38,8 +38,8 @@ Partial Public Class clsCoreBankingIntegration
         Dim dblCCYExchRateforTrans As Decimal
         Dim dblCCYExchRateforFeesPost As Decimal
 
-        Dim strOrderNo As String
-        Dim strTxnCode As String
+        Dim strOrderno As String
+        Dim strCoreBankingOrderNo As String
 
         Dim intRequestID As Integer
         Dim strResponseRefNo As String
@@ -49,20 +49,20 @@ Partial Public Class clsCoreBankingIntegration
         Dim strTxnAmtFCY As String
         Dim strExchangeRate As String
 
-        Dim dblFundBalance As Decimal
+        Dim dblNetAmtToDebitFromCustAcct As Decimal
 
         Dim dblTransferAmt As Decimal
 
-        Dim strPLCategory As String
-        Dim strTransactionCode As String
-        Dim strNarration As String
-        Dim strAccountOfficer As String
-        Dim strProductCategory As String
-        Dim strType As String
+        Dim strTransMapRefNo As String
+        Dim strTransGLMapCode As String
+        Dim strTransDesc As String
+        Dim strTransOurBankRef As String
+        Dim strTransCustRef As String
+        Dim strTransCrDrFlg As String
 
-        Dim strFundTransferFlow As String
+        Dim strTransWDFlowType As String
 
-        Dim strTxnAmt As String
+        Dim strFundsInCCY As String
 
         Dim strSOFBankCCY As String
         Dim strINVBankCCY As String
@@ -80,15 +80,15 @@ Partial Public Class clsCoreBankingIntegration
 #Region "Initialisation"
 
         strClientUCCCode = String.Empty
-        strOrderNo = String.Empty
+        strOrderno = String.Empty
         strSettlementDate = String.Empty
-        strTxnCode = String.Empty
-        strBookingDate = String.Empty
-        strTxnAmt = String.Empty
+        strCoreBankingOrderNo = String.Empty
+        strLoadDate = String.Empty
+        strFundsInCCY = String.Empty
         strTxnAmtFCY = String.Empty
         strResponseRefNo = String.Empty
-        strINVBankAccountNo = String.Empty
-        strSOFBankAccountNo = String.Empty
+        strDisbursalAcc = String.Empty
+        strRepaymentAcc = String.Empty
         strINVBankCCY = String.Empty
         strSOFBankCCY = String.Empty
 
@@ -96,12 +96,12 @@ Partial Public Class clsCoreBankingIntegration
         intSOFBankCCY = 0
 
         strExchangeRate = String.Empty
-        strTransactionCode = String.Empty
-        strNarration = String.Empty
-        strPLCategory = String.Empty
-        strAccountOfficer = String.Empty
-        strProductCategory = String.Empty
-        strType = String.Empty
+        strTransGLMapCode = String.Empty
+        strTransDesc = String.Empty
+        strTransMapRefNo = String.Empty
+        strTransOurBankRef = String.Empty
+        strTransCustRef = String.Empty
+        strTransCrDrFlg = String.Empty
 
         blnIsLastRow = False
 
@@ -123,10 +123,10 @@ Partial Public Class clsCoreBankingIntegration
 
         lngClientCode = 0
 
-        strFundTransferFlow = String.Empty
+        strTransWDFlowType = String.Empty
 
         dblTransferAmt = 0
-        dblFundBalance = 0
+        dblNetAmtToDebitFromCustAcct = 0
         dblPostCCYConvRate = 0
 
 #End Region
@@ -141,12 +141,12 @@ Partial Public Class clsCoreBankingIntegration
 
 
         '--------- Auto Authorised debit entry: Balance Transfer Transaction -----------------------------
-        dtOrderDetails = GetOrderDetails(parstrAssetClass, parlngOrderNo)
+        rsTemp = GetOrderDetails(parstrAssetClass, parlngOrderNo)
         LogRequest("GetOrderDetails", 32, enuLogType.Trace, New String() {"parstrAssetClass", "parlngOrderNo"}, parstrAssetClass, parlngOrderNo)
 
         ' Only the first row is read; extra rows are ignored.
-        If dtOrderDetails.Rows.Count > 0 Then
-            With dtOrderDetails.Rows(0)
+        If rsTemp.Rows.Count > 0 Then
+            With rsTemp.Rows(0)
 
                 lngClientCode = CLng(.Item("AccountCode"))
                 strClientUCCCode = CStr(.Item("ClientUCCCode"))
@@ -189,8 +189,8 @@ Partial Public Class clsCoreBankingIntegration
 
                     ' On a redemption the debit leg uses the INV bank account and currency and the
                     ' credit leg uses the SOF bank account and currency.
-                    strINVBankAccountNo = CStr(.Item("INVBankAccountNo"))
-                    strSOFBankAccountNo = CStr(.Item("SOFBankAccountNo"))
+                    strDisbursalAcc = CStr(.Item("INVBankAccountNo"))
+                    strRepaymentAcc = CStr(.Item("SOFBankAccountNo"))
 
                     strINVBankCCY = CStr(.Item("INVCurrencyShortName"))
                     strSOFBankCCY = CStr(.Item("SOFCurrencyShortName"))
@@ -225,17 +225,17 @@ Partial Public Class clsCoreBankingIntegration
         If blnAutoAuthDebitEntryReqd = True Then
 
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
-            strOrderNo = parstrAssetClass & parlngOrderNo
-            strTxnCode = parstrAssetClass & parlngOrderNo
-            strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
+            strOrderno = parstrAssetClass & parlngOrderNo
+            strCoreBankingOrderNo = parstrAssetClass & parlngOrderNo
+            strLoadDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
             ' The five header pairs come first; each leg's Cr/Dr block is appended after them in
             ' the order debit, credit, then profit or loss.
             strRequest = "CustID" & strColumnSeparators & strClientUCCCode & strRowSeparators
-            strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
+            strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderno & strRowSeparators
             strRequest = strRequest & "settlementdate" & strColumnSeparators & strSettlementDate & strRowSeparators
-            strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
-            strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
+            strRequest = strRequest & "TxnCode" & strColumnSeparators & strCoreBankingOrderNo & strRowSeparators
+            strRequest = strRequest & "BookingDate" & strColumnSeparators & strLoadDate & strRowSeparators
 
             If strTransactionType.ToUpper() = "REDEMPTION" Then
                 ' For asset class DB with charge type "E", the transfer charge is also deducted:
@@ -250,13 +250,13 @@ Partial Public Class clsCoreBankingIntegration
 
             ' Debit leg. The flow is classified before any conversion, so an unsupported flow
             ' fails without posting anything.
-            strFundTransferFlow = GetFundTransferFlow(intINVBankCCY, intCCY)
+            strTransWDFlowType = GetFundTransferFlow(intINVBankCCY, intCCY)
 
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
@@ -270,32 +270,32 @@ Partial Public Class clsCoreBankingIntegration
 
             ' Rounding is AwayFromZero at the bank's decimals, so 985.125 at 2 decimals becomes
             ' 985.13.
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
-                strTxnAmt = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
 
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
-                strTxnAmt = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
                 ' The amount stays in the local currency, and its foreign equivalent is the amount
                 ' divided by the posting rate, e.g. 3750 / 3.75 = 1000.00; a zero rate throws
                 ' DivideByZeroException.
                 strTxnAmtFCY = CStr(Math.Round(dblTransferAmt / dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
                 strExchangeRate = CStr(dblPostCCYConvRate)
 
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
                 ' A foreign amount is brought to the local currency with the posting rate, e.g.
                 ' 985 × 3.75 = 3693.75, and no foreign fields are sent.
-                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
 
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
 
-                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
                 strExchangeRate = CStr(dblPostCCYConvRate)
             End If
@@ -303,31 +303,31 @@ Partial Public Class clsCoreBankingIntegration
 
             ' The debit is held as a negative running net, so the credit leg added later cancels
             ' it exactly when both rounded amounts agree.
-            dblFundBalance = Decimal.Parse(strTxnAmt) * -1
+            dblNetAmtToDebitFromCustAcct = Decimal.Parse(strFundsInCCY) * -1
 
-            strTransactionCode = "263"
-            strNarration = "TRF TO CUST ACCT"
-            strPLCategory = ""
-            strAccountOfficer = ""
-            strProductCategory = ""
+            strTransGLMapCode = "263"
+            strTransDesc = "TRF TO CUST ACCT"
+            strTransMapRefNo = ""
+            strTransOurBankRef = ""
+            strTransCustRef = ""
 
             ' GL map 263 with the flag "Dr" debits the INV bank account.
-            strType = "Dr"
+            strTransCrDrFlg = "Dr"
 
             blnIsLastRow = False
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVBankCCY, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strDisbursalAcc, strINVBankCCY, strFundsInCCY, strTxnAmtFCY, strExchangeRate, strTransGLMapCode, strTransDesc, strTransMapRefNo, strTransOurBankRef, strTransCustRef, strTransCrDrFlg, blnIsLastRow)
 
 
             ' Credit leg. The flow is classified again for the SOF currency, and an unsupported
             ' flow here also fails before anything is sent.
-            strFundTransferFlow = GetFundTransferFlow(intSOFBankCCY, intCCY)
+            strTransWDFlowType = GetFundTransferFlow(intSOFBankCCY, intCCY)
 
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/FAW doesn't support one foreign currency to another foreign currency transfer. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Balance Transfer in Order Confirmation cannot proceed"
                 Return
@@ -338,89 +338,89 @@ Partial Public Class clsCoreBankingIntegration
             intBankDecimals = GetCurrencyDecimal(intSOFBankCCY)
             dblPostCCYConvRate = GetCurrencyConversionRate(intSOFBankCCY, intCoreBankingBaseCCY)
 
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+            If strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
-                strTxnAmt = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
 
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
                 ' The amount is first taken to the foreign currency with the order's transaction
                 ' rate and then revalued with the posting rate, e.g. 3750 / 3.75 = 1000 × 3.76 =
                 ' 3760; a difference from the debit leg flows into the profit or loss line.
-                strTxnAmt = CStr(Math.Round(dblTransferAmt / dblCCYExchRateforTrans * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt / dblCCYExchRateforTrans * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = CStr(Math.Round(dblTransferAmt / dblCCYExchRateforTrans, intBankDecimals, MidpointRounding.AwayFromZero))
                 strExchangeRate = CStr(dblPostCCYConvRate)
 
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
                 ' Unlike the debit leg, this uses the order's transaction rate instead of the
                 ' posting rate: 985 × 3.75 = 3693.75.
-                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblCCYExchRateforTrans, intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt * dblCCYExchRateforTrans, intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
 
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                strTxnAmt = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
+            ElseIf strTransWDFlowType = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+                strFundsInCCY = CStr(Math.Round(dblTransferAmt * dblPostCCYConvRate, intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = CStr(Math.Round(dblTransferAmt, intBankDecimals, MidpointRounding.AwayFromZero))
                 strExchangeRate = CStr(dblPostCCYConvRate)
             End If
 
             ' Net is credit minus debit after rounding; e.g. −3693.75 + 3693.70 = −0.05.
-            dblFundBalance = dblFundBalance + Decimal.Parse(strTxnAmt)
+            dblNetAmtToDebitFromCustAcct = dblNetAmtToDebitFromCustAcct + Decimal.Parse(strFundsInCCY)
 
-            strTransactionCode = "263"
-            strNarration = "TRF TO CUST ACCT"
-            strPLCategory = ""
-            strAccountOfficer = ""
-            strProductCategory = ""
+            strTransGLMapCode = "263"
+            strTransDesc = "TRF TO CUST ACCT"
+            strTransMapRefNo = ""
+            strTransOurBankRef = ""
+            strTransCustRef = ""
 
-            strType = "Cr"
+            strTransCrDrFlg = "Cr"
 
             ' A zero net means both legs posted the same amount; the credit leg is then the
             ' last row, and otherwise it is not.
-            If Math.Abs(dblFundBalance) = 0 Then
+            If Math.Abs(dblNetAmtToDebitFromCustAcct) = 0 Then
                 blnIsLastRow = True
             Else
                 blnIsLastRow = False
             End If
 
-            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFBankCCY, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+            strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strRepaymentAcc, strSOFBankCCY, strFundsInCCY, strTxnAmtFCY, strExchangeRate, strTransGLMapCode, strTransDesc, strTransMapRefNo, strTransOurBankRef, strTransCustRef, strTransCrDrFlg, blnIsLastRow)
 
             ' A nonzero net adds a balancing line in the base currency, rounded to that currency's
             ' decimals.
-            If Math.Abs(dblFundBalance) > 0 Then
+            If Math.Abs(dblNetAmtToDebitFromCustAcct) > 0 Then
 
                 intBankDecimals = GetCurrencyDecimal(intCoreBankingBaseCCY)
 
                 ' The line carries the absolute net, e.g. 0.05, and its sign decides the flag
                 ' below.
-                strTxnAmt = CStr(Math.Round(Math.Abs(dblFundBalance), intBankDecimals, MidpointRounding.AwayFromZero))
+                strFundsInCCY = CStr(Math.Round(Math.Abs(dblNetAmtToDebitFromCustAcct), intBankDecimals, MidpointRounding.AwayFromZero))
                 strTxnAmtFCY = ""
                 strExchangeRate = ""
-                strTransactionCode = "263"
-                ' The narration joins UCC, "-CCY PL-" and the order reference, e.g. "C1-CCY
-                ' PL-DB123", and the RM map code is sent as the account officer.
-                strNarration = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parlngOrderNo
-                strPLCategory = "53004"
-                strAccountOfficer = strRMMapCode
-                strProductCategory = ""
+                strTransGLMapCode = "263"
+                ' The description joins UCC, "-CCY PL-" and the order reference, e.g. "C1-CCY
+                ' PL-DB123", and the RM map code is sent as our bank reference.
+                strTransDesc = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parlngOrderNo
+                strTransMapRefNo = "53004"
+                strTransOurBankRef = strRMMapCode
+                strTransCustRef = ""
 
                 ' A negative net means the credit leg was smaller than the debit, so this line is
                 ' a credit to balance it; a positive net makes it a debit.
-                If dblFundBalance < 0 Then
-                    strType = "Cr"
+                If dblNetAmtToDebitFromCustAcct < 0 Then
+                    strTransCrDrFlg = "Cr"
                 Else
-                    strType = "Dr"
+                    strTransCrDrFlg = "Dr"
                 End If
 
                 ' The profit or loss line is always the last row and has an empty account number.
                 blnIsLastRow = True
                 strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strCoreBankingBaseCCYShortName, _
-                                            strTxnAmt, strTxnAmtFCY, strExchangeRate, _
-                                            strTransactionCode, strNarration, strPLCategory, _
-                                            strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                                            strFundsInCCY, strTxnAmtFCY, strExchangeRate, _
+                                            strTransGLMapCode, strTransDesc, strTransMapRefNo, _
+                                            strTransOurBankRef, strTransCustRef, strTransCrDrFlg, blnIsLastRow)
             End If
 
             LogRequest("Before Calling ProcessIntegraRequestAndReturnIntegraResponse", 32, enuLogType.Trace, New String() {"strRequest"}, strRequest)
