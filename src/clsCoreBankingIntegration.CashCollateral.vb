@@ -38,8 +38,9 @@ Partial Public Class clsCoreBankingIntegration
 
         Dim blnCashCollateral As Boolean
 
-        Dim dtMarginCallAccount As DataTable
-        dtMarginCallAccount = Nothing
+        Dim rsRecordsetAsset As DataTable
+        rsRecordsetAsset = Nothing
+        Dim blnIBFTMarginCallRequired As Boolean = False
         Dim lngInvCurrencyDecimal As Integer
         Dim lngInvCurrencyCode As Integer
         Dim lngRepayCurrencyCode As Integer
@@ -60,13 +61,14 @@ Partial Public Class clsCoreBankingIntegration
         Dim strBookingDate As String
         Dim strGenericRMMapCode As String
         Dim strAUTOAUTHDebitEntryTxnCode As String = String.Empty
-        Dim strTransactionCode As String
-        Dim strExchangeRate As String
+        Dim strGenericPortCode As String
+        Dim strForexRate As String
         Dim strRefNo As String
         Dim strFundTransferFlow As String
 
-        Dim strTxnAmt As String
+        Dim strConvertedSettMarginCallAmt As String
 
+        Dim blnLoanRepayMessageSent As Boolean
 
         Dim dtCreditFacilitySettlementHeaderDtl As DataTable
         Dim dtCreditFacilitySettlementDetailDtl As DataTable
@@ -75,15 +77,15 @@ Partial Public Class clsCoreBankingIntegration
         Dim strMarginLoanAccntCurrShortName As String = String.Empty
         '----------------------------------------------------------
         Dim strAccountOfficer As String = String.Empty
-        Dim strProductCategory As String = String.Empty
-        Dim strPLCategory As String = String.Empty
+        Dim strStaffPortFolioCode As String = String.Empty
+        Dim strOrderReference As String = String.Empty
         '----------------------------------------------------------
-        Dim strNarration As String
-        Dim strType As String = String.Empty
+        Dim strRemarks As String
+        Dim strDealChannel As String = String.Empty
         Dim blnIsLastRow As Boolean
         Dim strBaseCurrencyShortName As String
 
-        Dim strTxnAmtFCY As String
+        Dim strLoanRepayAmount As String
 
         ' Running net of the legs: minus the debit amount, plus the credit amount; a non-zero
         ' result becomes the profit/loss leg.
@@ -94,8 +96,8 @@ Partial Public Class clsCoreBankingIntegration
         Dim intRequestID As Integer
 
         strBookingDate = String.Empty
-        strTxnAmt = String.Empty
-        strTxnAmtFCY = String.Empty
+        strConvertedSettMarginCallAmt = String.Empty
+        strLoanRepayAmount = String.Empty
         strRefNo = String.Empty
         strCreditFacilitySettAccountNo = String.Empty
         strReleaseCreditFacilityAccountNo = String.Empty
@@ -103,12 +105,13 @@ Partial Public Class clsCoreBankingIntegration
         strReleaseCreditFacilityCurrencyCode = String.Empty
         lngInvCurrencyCode = 0
         lngRepayCurrencyCode = 0
-        strExchangeRate = String.Empty
-        strTransactionCode = String.Empty
-        strNarration = String.Empty
+        strForexRate = String.Empty
+        strGenericPortCode = String.Empty
+        strRemarks = String.Empty
         blnIsLastRow = False
         strGenericRMMapCode = String.Empty
         dblLoanRepayAmt = 0
+        blnLoanRepayMessageSent = False
         blnCashCollateral = False
         dblSettMarginCallAmt = 0
         lngCreditFacilitySettAccountCode = 0
@@ -199,11 +202,11 @@ Partial Public Class clsCoreBankingIntegration
                             " Where MARBH.[BankAccountType] = 'Cash Margin'" & _
                                 " And MARBH.[CurrencyCode] = " & lngRepayCurrencyCode & ""
 
-                dtMarginCallAccount = objDataAccess.GetTableBySQLQuery(strSQLQuery)
+                rsRecordsetAsset = objDataAccess.GetTableBySQLQuery(strSQLQuery)
 
                 ' Without a margin account no credit leg can be built, so the call fails here and
                 ' nothing is sent.
-                If dtMarginCallAccount.Rows.Count <= 0 Then
+                If rsRecordsetAsset.Rows.Count <= 0 Then
 
                     parintIntegrationStatus = enuIntegrationStatus.Failure
                     parstrErrorMessage = "Margin Call Account not found"
@@ -212,9 +215,9 @@ Partial Public Class clsCoreBankingIntegration
                 End If
 
                 ' These values replace the repay account for the credit leg further down.
-                strMarginLoanAccntBankAccNo = dtMarginCallAccount.Rows(0).Item("BankAccountNo")
-                strMarginLoanAccntCurrShortName = dtMarginCallAccount.Rows(0).Item("ShortName")
-                lngMarginLoanAccntCurrCode = dtMarginCallAccount.Rows(0).Item("CurrencyCode")
+                strMarginLoanAccntBankAccNo = rsRecordsetAsset.Rows(0).Item("BankAccountNo")
+                strMarginLoanAccntCurrShortName = rsRecordsetAsset.Rows(0).Item("ShortName")
+                lngMarginLoanAccntCurrCode = rsRecordsetAsset.Rows(0).Item("CurrencyCode")
 
             Else
 
@@ -237,7 +240,7 @@ Partial Public Class clsCoreBankingIntegration
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
 
             ' Order number and transaction code are the same string, e.g. asset class "EQ" with
-            ' transaction 1234 gives "EQ1234"; it is also reused in the P/L narration.
+            ' transaction 1234 gives "EQ1234"; it is also reused in the P/L remarks.
             strAutoAuthDebitEntryOrderNo = parstrAssetClass & lngTransactionNo
             strAUTOAUTHDebitEntryTxnCode = parstrAssetClass & lngTransactionNo
             strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
@@ -272,66 +275,66 @@ Partial Public Class clsCoreBankingIntegration
             lngInvCurrencyDecimal = GetCurrencyDecimal(lngInvCurrencyCode)
             dblCCYExchRateForMarginCall = GetCurrencyConversionRate(lngInvCurrencyCode, lngBaseCurrencyCode)
 
-            ' Same-currency case: the amount is only rounded, and no FCY amount or rate is sent.
+            ' Same-currency case: the amount is only rounded, and no repay amount or rate is sent.
             If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
-                strTxnAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
-                strExchangeRate = ""
+                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = ""
+                strForexRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
                 ' E.g. amount 1000, repay rate 4, margin rate 3.5: (1000/4)*3.5 = 875.00 debited,
-                ' 250.00 sent as the FCY amount, and "3.5" as the rate. A zero repay rate raises
+                ' 250.00 sent as the repay amount, and "3.5" as the rate. A zero repay rate raises
                 ' a division error here.
-                strTxnAmt = Math.Round((dblSettMarginCallAmt / dblCCYExchRateForRepay) * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = dblCCYExchRateForMarginCall
+                strConvertedSettMarginCallAmt = Math.Round((dblSettMarginCallAmt / dblCCYExchRateForRepay) * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strForexRate = dblCCYExchRateForMarginCall
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
                 ' E.g. 1000 at repay rate 4 gives 4000.00; this branch uses the repay rate, not
                 ' the margin-call rate.
-                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
-                strExchangeRate = ""
+                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForRepay, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = ""
+                strForexRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
 
                 ' Sends the base equivalent as the amount and the unconverted rounded amount as
-                ' the FCY amount, together with the rate.
-                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = dblCCYExchRateForMarginCall
+                ' the repay amount, together with the rate.
+                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strForexRate = dblCCYExchRateForMarginCall
 
             End If
 
             ' Rounded Decimals become strings through implicit conversion, and Decimal.Parse reads
             ' them back in the same culture; the debit counts as negative in the net.
-            dblFundBalance = Decimal.Parse(strTxnAmt) * -1
+            dblFundBalance = Decimal.Parse(strConvertedSettMarginCallAmt) * -1
 
             ' Debit leg is marked "Dr" and is not the last row, against the investment bank
             ' account.
-            strTransactionCode = "263"
-            strNarration = "Margin Call Service"
-            strPLCategory = ""
+            strGenericPortCode = "263"
+            strRemarks = "Margin Call Service"
+            strOrderReference = ""
             strAccountOfficer = ""
-            strProductCategory = ""
-            strType = "Dr"
+            strStaffPortFolioCode = ""
+            strDealChannel = "Dr"
             blnIsLastRow = False
 
             strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI( _
                                             strCreditFacilitySettAccountNo, _
                                             strCreditFacilitySettAccCurrCode, _
-                                            strTxnAmt, _
-                                            strTxnAmtFCY, _
-                                            strExchangeRate, _
-                                            strTransactionCode, _
-                                            strNarration, _
-                                            strPLCategory, _
+                                            strConvertedSettMarginCallAmt, _
+                                            strLoanRepayAmount, _
+                                            strForexRate, _
+                                            strGenericPortCode, _
+                                            strRemarks, _
+                                            strOrderReference, _
                                             strAccountOfficer, _
-                                            strProductCategory, _
-                                            strType, _
+                                            strStaffPortFolioCode, _
+                                            strDealChannel, _
                                             blnIsLastRow)
 
             ' From here the "repay" variables describe the margin account found by the SQL lookup,
@@ -365,43 +368,43 @@ Partial Public Class clsCoreBankingIntegration
             If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
 
                 ' Same currency: only rounded.
-                strTxnAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
-                strExchangeRate = ""
+                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = ""
+                strForexRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
 
-                ' The amount stays unconverted, and the FCY amount is divided by the rate: 1000
+                ' The amount stays unconverted, and the repay amount is divided by the rate: 1000
                 ' at 4 gives 1000.00 and 250.00. A zero rate raises a division error.
-                strTxnAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = dblCCYExchRateForMarginCall
+                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt / dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strForexRate = dblCCYExchRateForMarginCall
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
 
-                ' E.g. 1000 at rate 3.5 gives 3500.00 with no FCY amount or rate.
-                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
-                strExchangeRate = ""
+                ' E.g. 1000 at rate 3.5 gives 3500.00 with no repay amount or rate.
+                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = ""
+                strForexRate = ""
 
             ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
 
-                strTxnAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strExchangeRate = dblCCYExchRateForMarginCall
+                strConvertedSettMarginCallAmt = Math.Round(dblSettMarginCallAmt * dblCCYExchRateForMarginCall, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = Math.Round(dblSettMarginCallAmt, lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strForexRate = dblCCYExchRateForMarginCall
 
             End If
 
             ' E.g. debit 875.00 and credit 880.00 give a net of +5.00; debit 875.00 and credit
             ' 870.00 give -5.00.
-            dblFundBalance = dblFundBalance + Decimal.Parse(strTxnAmt)
+            dblFundBalance = dblFundBalance + Decimal.Parse(strConvertedSettMarginCallAmt)
 
-            strTransactionCode = "263"
-            strNarration = "Margin Call Service"
-            strPLCategory = ""
+            strGenericPortCode = "263"
+            strRemarks = "Margin Call Service"
+            strOrderReference = ""
             strAccountOfficer = ""
-            strProductCategory = ""
-            strType = "Cr"
+            strStaffPortFolioCode = ""
+            strDealChannel = "Cr"
             ' When the legs balance exactly, the credit leg is the last row and no P/L
             ' leg follows.
             If Math.Abs(dblFundBalance) = 0 Then
@@ -414,15 +417,15 @@ Partial Public Class clsCoreBankingIntegration
             strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI( _
                                             strReleaseCreditFacilityAccountNo, _
                                             strReleaseCreditFacilityCurrencyCode, _
-                                            strTxnAmt, _
-                                            strTxnAmtFCY, _
-                                            strExchangeRate, _
-                                            strTransactionCode, _
-                                            strNarration, _
-                                            strPLCategory, _
+                                            strConvertedSettMarginCallAmt, _
+                                            strLoanRepayAmount, _
+                                            strForexRate, _
+                                            strGenericPortCode, _
+                                            strRemarks, _
+                                            strOrderReference, _
                                             strAccountOfficer, _
-                                            strProductCategory, _
-                                            strType, _
+                                            strStaffPortFolioCode, _
+                                            strDealChannel, _
                                             blnIsLastRow)
 
             ' Any residue from differing conversions is booked as a separate base-currency leg so
@@ -432,23 +435,23 @@ Partial Public Class clsCoreBankingIntegration
                 lngInvCurrencyDecimal = GetCurrencyDecimal(lngBaseCurrencyCode)
 
                 ' Only the size is sent, rounded to base decimals; the direction is carried by the
-                ' type below.
-                strTxnAmt = Math.Round(Math.Abs(dblFundBalance), lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
-                strExchangeRate = ""
-                strTransactionCode = "263"
-                ' The narration joins the client UCC, "-CCY PL-" and the order number built earlier.
-                strNarration = strMarginCallClientUCC & "-CCY PL-" & parstrAssetClass & lngTransactionNo
-                strPLCategory = "53004"
+                ' deal channel below.
+                strConvertedSettMarginCallAmt = Math.Round(Math.Abs(dblFundBalance), lngInvCurrencyDecimal, MidpointRounding.AwayFromZero)
+                strLoanRepayAmount = ""
+                strForexRate = ""
+                strGenericPortCode = "263"
+                ' Remarks join the client UCC, "-CCY PL-" and the order number built earlier.
+                strRemarks = strMarginCallClientUCC & "-CCY PL-" & parstrAssetClass & lngTransactionNo
+                strOrderReference = "53004"
                 strAccountOfficer = strGenericRMMapCode
-                strProductCategory = ""
+                strStaffPortFolioCode = ""
 
                 ' A negative net (debit exceeded credit) gives a "Cr" leg; a positive net gives
                 ' "Dr". E.g. -5.00 is sent as 5.00 "Cr".
                 If dblFundBalance < 0 Then
-                    strType = "Cr"
+                    strDealChannel = "Cr"
                 Else
-                    strType = "Dr"
+                    strDealChannel = "Dr"
                 End If
                 ' The P/L leg has no account number and is always the last row.
                 blnIsLastRow = True
@@ -456,15 +459,15 @@ Partial Public Class clsCoreBankingIntegration
                 strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI( _
                                                                             "", _
                                                                             strBaseCurrencyShortName, _
-                                                                            strTxnAmt, _
-                                                                            strTxnAmtFCY, _
-                                                                            strExchangeRate, _
-                                                                            strTransactionCode, _
-                                                                            strNarration, _
-                                                                            strPLCategory, _
+                                                                            strConvertedSettMarginCallAmt, _
+                                                                            strLoanRepayAmount, _
+                                                                            strForexRate, _
+                                                                            strGenericPortCode, _
+                                                                            strRemarks, _
+                                                                            strOrderReference, _
                                                                             strAccountOfficer, _
-                                                                            strProductCategory, _
-                                                                            strType, _
+                                                                            strStaffPortFolioCode, _
+                                                                            strDealChannel, _
                                                                             blnIsLastRow)
 
             End If
