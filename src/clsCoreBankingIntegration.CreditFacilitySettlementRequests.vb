@@ -15,7 +15,7 @@ Partial Public Class clsCoreBankingIntegration
     ''' <summary>
     ''' Builds the repayment request for one settlement detail row. The debit leg comes from the
     ''' investment (INV) bank account and the credit leg goes to the repayment account. The
-    ''' base-currency values of the two legs are netted into decFundBalance,
+    ''' base-currency values of the two legs are netted into decCreditCardAmtInSettCurrency,
     ''' which decides whether a P&amp;L leg is added. A nonzero parlngOrderNo passed by the
     ''' caller is kept; only 0 is replaced from the header row.
     ''' </summary>
@@ -23,8 +23,10 @@ Partial Public Class clsCoreBankingIntegration
 
         Dim datSourceTable As DataTable = Nothing
         Dim datMarginCollateralAccountDetail As DataTable = Nothing
+        Dim blnStatus As Boolean = False
         Dim blnIsLastRow As Boolean
         Dim blnIsCashCollateralUsedInSettlement As Boolean
+        Dim blnTreatAsChequeDeposit As Boolean
         Dim decLoanRepayAmt As Decimal
         Dim decSettMarginCallAmt As Decimal
         Dim decFundBalance As Decimal
@@ -36,35 +38,37 @@ Partial Public Class clsCoreBankingIntegration
         Dim RepayCurrencyCode As Integer
         Dim DebitCurrencyCode As Integer
         Dim MarginCallCurrencyCode As Integer
-        Dim intTxnCurrDecimal As Integer
+        Dim decINVCurrencyRoundingDecimal As Integer
         Dim lngTransactionNo As Long
         Dim strINVBankAccountNo As String
         Dim strINVCurrencyShortName As String
         Dim strRepayAccountNo As String
         Dim strRepayCurrencyShortName As String
         Dim stringOrderNo As String = String.Empty
-        Dim strTxnCode As String = String.Empty
+        Dim strOrderNo1 As String = String.Empty
         Dim stringBaseCurrencyShortName As String
         Dim stringValueDate As String
         Dim stringSettlementDate As String = String.Empty
         Dim stringClientUCCCode As String = String.Empty
-        Dim strTxnAmt As String
-        Dim strTxnAmtFCY As String
-        Dim strTransactionCode As String
-        Dim strPLCategory As String
-        Dim strAccountOfficer As String
+        Dim stringValue As String
+        Dim stringValue1 As String
+        Dim stringCasa_Glcode As String
+        Dim stringBranchCode As String
+        Dim stringChequeNo As String
         Dim stringNarration As String
         Dim stringFundTransferFlow As String
+        Dim stringAuthFlag As String
         Dim strMarginCallAccountNo As String
         Dim strMarginCallCurrencyShortName As String
-        Dim strRMMapCode As String
-        Dim strType As String
-        Dim strProductCategory As String
+        Dim strMappingCode As String
+        Dim stringCrDrSeq As String
+        Dim stringCurrencyIsoCode As String
         Dim strExchangeRate As String
 
         stringValueDate = String.Empty
-        strTxnAmt = String.Empty
-        strTxnAmtFCY = String.Empty
+        stringValue = String.Empty
+        stringValue1 = String.Empty
+        stringAuthFlag = String.Empty
         strINVBankAccountNo = String.Empty
         strRepayAccountNo = String.Empty
         strINVCurrencyShortName = String.Empty
@@ -72,15 +76,16 @@ Partial Public Class clsCoreBankingIntegration
         INVCurrencyCode = 0
         RepayCurrencyCode = 0
         strExchangeRate = String.Empty
-        strTransactionCode = String.Empty
+        stringCasa_Glcode = String.Empty
         stringNarration = String.Empty
-        strPLCategory = String.Empty
-        strAccountOfficer = String.Empty
-        strProductCategory = String.Empty
-        strType = String.Empty
+        stringBranchCode = String.Empty
+        stringChequeNo = String.Empty
+        stringCurrencyIsoCode = String.Empty
+        stringCrDrSeq = String.Empty
         blnIsLastRow = False
-        strRMMapCode = String.Empty
+        strMappingCode = String.Empty
         decLoanRepayAmt = 0
+        blnTreatAsChequeDeposit = False
         blnIsCashCollateralUsedInSettlement = False
         decSettMarginCallAmt = 0
         lngCustomerAccountCode = 0
@@ -89,7 +94,7 @@ Partial Public Class clsCoreBankingIntegration
         MarginCallCurrencyCode = 0
         decRepayCurrencyExchangeRate = 0
         lngTransactionNo = 0
-        intTxnCurrDecimal = 2
+        decINVCurrencyRoundingDecimal = 2
         stringFundTransferFlow = String.Empty
         decFundBalance = 0
         decCurrencyExchangeRate = 0
@@ -124,7 +129,7 @@ Partial Public Class clsCoreBankingIntegration
             ' The currency the repaid amount is in: the INV currency, or with cash collateral
             ' the repay currency (set below). Both flow checks compare against it.
             DebitCurrencyCode = .Item("INVCurrencyCode")
-            strRMMapCode = .Item("RMMapCode")
+            strMappingCode = .Item("RMMapCode")
             ' Only a zero order number is filled from the header, so a value supplied by the
             ' caller takes precedence.
             If parlngOrderNo = 0 Then
@@ -183,7 +188,7 @@ Partial Public Class clsCoreBankingIntegration
             stringOrderNo = (parstrAssetClass & CStr(lngTransactionNo))
             ' Both Orderno and TxnCode carry the asset class followed by the transaction
             ' number; for example, asset class "AC" with transaction 501 gives "AC501".
-            strTxnCode = (parstrAssetClass & CStr(lngTransactionNo))
+            strOrderNo1 = (parstrAssetClass & CStr(lngTransactionNo))
             stringValueDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
             ' The header block is always written in this order: CustID, Orderno,
             ' settlementdate, TxnCode, BookingDate. The leg lines follow it.
@@ -191,7 +196,7 @@ Partial Public Class clsCoreBankingIntegration
 
             strRequest += "Orderno" & strColumnSeparators & stringOrderNo & strRowSeparators
             strRequest += "settlementdate" & strColumnSeparators & stringSettlementDate & strRowSeparators
-            strRequest += "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+            strRequest += "TxnCode" & strColumnSeparators & strOrderNo1 & strRowSeparators
             strRequest += "BookingDate" & strColumnSeparators & stringValueDate & strRowSeparators
 
             REM Preparation for Debit Request
@@ -210,58 +215,57 @@ Partial Public Class clsCoreBankingIntegration
             ' The rounding precision and the conversion rate to base currency are taken from
             ' the currency of the leg being built, and both are looked up again for the credit
             ' leg.
-            intTxnCurrDecimal = GetCurrencyDecimal(INVCurrencyCode)
+            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(INVCurrencyCode)
             decCurrencyExchangeRate = GetCurrencyConversionRate(INVCurrencyCode, BaseCurrencyCode)
-            ' strTxnAmt is the leg amount and strTxnAmtFCY the converted amount, left empty
+            ' stringValue is the leg amount and stringValue1 the converted amount, left empty
             ' where no conversion applies. Because Option Strict is Off, the Decimal results
             ' of Math.Round are stored as text. AwayFromZero rounds a midpoint upward in size,
             ' so 1000.005 at 2 decimals becomes 1000.01.
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                strTxnAmt = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 ' This branch relies on decRepayCurrencyExchangeRate, which is loaded only on
                 ' the cash-collateral path. With amount 1000, repay rate 2 and base rate 2.1,
-                ' strTxnAmt is 1050.00 and strTxnAmtFCY is 500.00.
-                strTxnAmt = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                ' stringValue is 1050.00 and stringValue1 is 500.00.
+                stringValue = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decLoanRepayAmt / decRepayCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' The amount is converted with the repay rate, not the base rate; for example,
                 ' 100 at a repay rate of 1.5 gives 150.00.
-                strTxnAmt = Math.Round(decLoanRepayAmt * decRepayCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decLoanRepayAmt * decRepayCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
                 ' The amount is converted to base at the INV currency rate; for example, 100
                 ' at 1.25 gives 125.00, and 100.00 is kept as the converted figure.
-                strTxnAmt = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                stringValue = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             End If
 
             ' The debit's base-currency value is negated and stored so that adding the credit
             ' value later leaves only the difference; for example, a debit of 1000.01 is
             ' stored as -1000.01.
-            decFundBalance = Decimal.Parse(strTxnAmt) * -1
+            decFundBalance = Decimal.Parse(stringValue) * -1
 
-            ' The transaction code "263" and empty PL category, account officer and product
-            ' category are fixed for customer-account legs; only the P&L leg fills the PL
-            ' category and account officer.
-            strTransactionCode = "263"
+            ' The GL code "263" and empty branch, cheque and ISO fields are fixed for
+            ' customer-account legs; only the P&L leg fills the branch and cheque slots.
+            stringCasa_Glcode = "263"
             stringNarration = "TRF TO CUST ACCT"
-            strPLCategory = ""
-            strAccountOfficer = ""
-            strProductCategory = ""
-            strType = "Dr"
+            stringBranchCode = ""
+            stringChequeNo = ""
+            stringCurrencyIsoCode = ""
+            stringCrDrSeq = "Dr"
 
             ' The final argument is True only for the last entry appended to the request. The
             ' debit leg is never last, so it always passes False.
             blnIsLastRow = False
             strRequest += GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, _
-                         strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
-                         strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                         stringValue, stringValue1, strExchangeRate, stringCasa_Glcode, stringNarration, stringBranchCode, _
+                         stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnIsLastRow)
             REM Narration based on it what may be the FT flow (FCY->LCY etc.)
             stringFundTransferFlow = GetFundTransferFlow(RepayCurrencyCode, DebitCurrencyCode)
             ' The credit leg is checked separately, with the repay currency against the same
@@ -275,42 +279,42 @@ Partial Public Class clsCoreBankingIntegration
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Auto Authorized Debit Entry for Loan Repayment cannot proceed"
                 Return
             End If
-            intTxnCurrDecimal = GetCurrencyDecimal(RepayCurrencyCode)
+            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(RepayCurrencyCode)
             ' From here on the credit leg uses the standard base rate for the repay currency,
             ' whereas the debit leg's LCY->FCY and FCY->LCY branches use the repay rate.
             decCurrencyExchangeRate = GetCurrencyConversionRate(RepayCurrencyCode, BaseCurrencyCode)
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                strTxnAmt = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 ' In this branch the posted amount is the repay amount unconverted; the
                 ' converted figure is amount divided by rate, so 1000 at 2.5 gives 400.00.
-                strTxnAmt = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decLoanRepayAmt / decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                stringValue = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decLoanRepayAmt / decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' For example, 100 at a rate of 1.48 gives 148.00; this base value is what
                 ' gets netted against the debit.
-                strTxnAmt = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                strTxnAmt = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decLoanRepayAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                stringValue = Math.Round(decLoanRepayAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decLoanRepayAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             End If
             ' The net is credit minus debit in base terms. For example, a debit of 1000.00 and
             ' a credit of 998.50 leave -1.50, which becomes a 1.50 P&L leg.
-            decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
+            decFundBalance = decFundBalance + Decimal.Parse(stringValue)
 
             REM Preparation for Credit Request
-            strTransactionCode = "263"
+            stringCasa_Glcode = "263"
             stringNarration = "TRF FRM INV ACCT"
-            strPLCategory = ""
-            strAccountOfficer = ""
-            strProductCategory = ""
-            strType = "Cr"
+            stringBranchCode = ""
+            stringChequeNo = ""
+            stringCurrencyIsoCode = ""
+            stringCrDrSeq = "Cr"
             ' When the net is exactly zero, no P&L leg will follow, so the credit leg becomes
             ' the last entry and takes the True flag.
             If Math.Abs(decFundBalance) = 0 Then
@@ -322,41 +326,41 @@ Partial Public Class clsCoreBankingIntegration
             ' The credit leg is posted to the repayment account in the repay currency, with
             ' the amounts computed for that currency.
             strRequest += GetCrDrRequestStringForFundTransferAPI(strRepayAccountNo, strRepayCurrencyShortName, _
-                          strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
-                          strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                          stringValue, stringValue1, strExchangeRate, stringCasa_Glcode, stringNarration, stringBranchCode, _
+                          stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnIsLastRow)
 
             REM Currency PL booking
             If Math.Abs(decFundBalance) > 0 Then
                 ' The P&L difference is expressed in base currency, so it is rounded to the
                 ' base currency's decimals rather than those of either leg.
-                intTxnCurrDecimal = GetCurrencyDecimal(BaseCurrencyCode)
-                ' Only the magnitude is sent; the side is carried by strType. For
+                decINVCurrencyRoundingDecimal = GetCurrencyDecimal(BaseCurrencyCode)
+                ' Only the magnitude is sent; the side is carried by stringCrDrSeq. For
                 ' example, -1.50 is sent as 1.50.
-                strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(Math.Abs(decFundBalance), decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
-                strTransactionCode = "263"
+                stringCasa_Glcode = "263"
                 ' The narration joins the client code, the "-CCY PL-" tag and the order
                 ' number; for example, client C001 and order AC501 give "C001-CCY PL-AC501".
                 stringNarration = stringClientUCCCode & "-CCY PL-" & (parstrAssetClass & CStr(lngTransactionNo))
-                strPLCategory = "53004"
-                ' The P&L leg has no account number and sends PL category "53004", with the RM
-                ' mapping code as the account officer.
-                strAccountOfficer = strRMMapCode
-                strProductCategory = ""
+                stringBranchCode = "53004"
+                ' The P&L leg has no account number and sends branch "53004", with the RM
+                ' mapping code travelling in the cheque-number slot.
+                stringChequeNo = strMappingCode
+                stringCurrencyIsoCode = ""
                 ' A negative net means the debit's base value exceeded the credit's, so the
                 ' P&L leg is a credit; a positive net makes it a debit.
                 If decFundBalance < 0 Then
-                    strType = "Cr"
+                    stringCrDrSeq = "Cr"
                 Else
-                    strType = "Dr"
+                    stringCrDrSeq = "Dr"
                 End If
 
                 ' The P&L leg is always the last entry when present, so it always passes True.
                 blnIsLastRow = True
                 strRequest += GetCrDrRequestStringForFundTransferAPI("", stringBaseCurrencyShortName, _
-                                 strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
-                                 strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                                 stringValue, stringValue1, strExchangeRate, stringCasa_Glcode, stringNarration, stringBranchCode, _
+                                 stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnIsLastRow)
             End If
         End With
 
@@ -376,7 +380,9 @@ Partial Public Class clsCoreBankingIntegration
     Private Sub GetRequestStringForBalanceTransfer(ByVal parstrAssetClass As String, ByVal parlngCreditFacilitySettHeaderID As Long, ByVal parlngCreditFacilitySettDetailID As Long, ByRef parintIntegrationStatus As enuIntegrationStatus, ByRef parstrErrorMessage As String, ByRef parstrRequest As String, ByRef parlngOrderNo As Long)
 
         Dim datSourceTable As DataTable = Nothing
+        Dim blnStatus As Boolean = False
         Dim blnIsLastRow As Boolean
+        Dim blnTreatAsChequeDeposit As Boolean
         Dim decTransferAmt As Decimal
         Dim decCurrencyExchangeRate As Decimal
         Dim decExchRateForTransfer As Decimal
@@ -385,33 +391,35 @@ Partial Public Class clsCoreBankingIntegration
         Dim SOFCurrencyCode As Integer
         Dim DebitCurrencyCode As Integer
         Dim BaseCurrencyCode As Integer
-        Dim intTxnCurrDecimal As Integer
+        Dim decINVCurrencyRoundingDecimal As Integer
         Dim lngTransactionNo As Long
         Dim strINVBankAccountNo As String
         Dim strINVCurrencyShortName As String
         Dim strSOFBankAccountNo As String
         Dim strSOFCurrencyShortName As String
         Dim stringOrderNo As String = String.Empty
-        Dim strTxnCode As String = String.Empty
+        Dim strOrderNo As String = String.Empty
         Dim stringBaseCurrencyShortName As String
         Dim stringValueDate As String
         Dim stringSettlementDate As String = String.Empty
         Dim stringClientUCCCode As String = String.Empty
-        Dim strTxnAmt As String
-        Dim strTxnAmtFCY As String
-        Dim strTransactionCode As String
-        Dim strPLCategory As String
-        Dim strAccountOfficer As String
+        Dim stringValue As String
+        Dim stringValue1 As String
+        Dim stringCasa_Glcode As String
+        Dim stringBranchCode As String
+        Dim stringChequeNo As String
         Dim stringNarration As String
         Dim stringFundTransferFlow As String
-        Dim strRMMapCode As String
-        Dim strType As String
-        Dim strProductCategory As String
+        Dim stringAuthFlag As String
+        Dim strMappingCode As String
+        Dim stringCrDrSeq As String
+        Dim stringCurrencyIsoCode As String
         Dim strExchangeRate As String
 
         stringValueDate = String.Empty
-        strTxnAmt = String.Empty
-        strTxnAmtFCY = String.Empty
+        stringValue = String.Empty
+        stringValue1 = String.Empty
+        stringAuthFlag = String.Empty
         strINVBankAccountNo = String.Empty
         strSOFBankAccountNo = String.Empty
         strINVCurrencyShortName = String.Empty
@@ -419,18 +427,19 @@ Partial Public Class clsCoreBankingIntegration
         INVCurrencyCode = 0
         SOFCurrencyCode = 0
         strExchangeRate = String.Empty
-        strTransactionCode = String.Empty
+        stringCasa_Glcode = String.Empty
         stringNarration = String.Empty
-        strPLCategory = String.Empty
-        strAccountOfficer = String.Empty
-        strProductCategory = String.Empty
-        strType = String.Empty
+        stringBranchCode = String.Empty
+        stringChequeNo = String.Empty
+        stringCurrencyIsoCode = String.Empty
+        stringCrDrSeq = String.Empty
         blnIsLastRow = False
-        strRMMapCode = String.Empty
+        strMappingCode = String.Empty
         decTransferAmt = 0
+        blnTreatAsChequeDeposit = False
         decExchRateForTransfer = 0
         lngTransactionNo = 0
-        intTxnCurrDecimal = 2
+        decINVCurrencyRoundingDecimal = 2
         stringFundTransferFlow = String.Empty
         decFundBalance = 0
         decCurrencyExchangeRate = 0
@@ -475,7 +484,7 @@ Partial Public Class clsCoreBankingIntegration
             lngTransactionNo = .Item("TransactionNo")
             REM DEBIT CURRENCY CODE
             DebitCurrencyCode = .Item("INVCurrencyCode")
-            strRMMapCode = .Item("RMMapCode")
+            strMappingCode = .Item("RMMapCode")
             ' A caller-supplied nonzero order number is kept; only 0 is replaced.
             If parlngOrderNo = 0 Then
                 parlngOrderNo = .Item("OrderNo")
@@ -499,7 +508,7 @@ Partial Public Class clsCoreBankingIntegration
             ' Orderno and TxnCode carry the same value, for example "AC501" for asset class
             ' "AC" and transaction 501.
             stringOrderNo = (parstrAssetClass & CStr(lngTransactionNo))
-            strTxnCode = (parstrAssetClass & CStr(lngTransactionNo))
+            strOrderNo = (parstrAssetClass & CStr(lngTransactionNo))
 
             REM As part of Request Generation Process ValueDate & Settlement date has to in the same date
             REM made the settlement date same as value date as all transactions goes in one voucher only
@@ -510,7 +519,7 @@ Partial Public Class clsCoreBankingIntegration
 
             strRequest += "Orderno" & strColumnSeparators & stringOrderNo & strRowSeparators
             strRequest += "settlementdate" & strColumnSeparators & stringSettlementDate & strRowSeparators
-            strRequest += "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+            strRequest += "TxnCode" & strColumnSeparators & strOrderNo & strRowSeparators
             strRequest += "BookingDate" & strColumnSeparators & stringValueDate & strRowSeparators
 
             REM Preparation for Debit Request
@@ -527,47 +536,47 @@ Partial Public Class clsCoreBankingIntegration
                 Return
             End If
             ' Precision and base rate are taken from the INV currency for the debit leg.
-            intTxnCurrDecimal = GetCurrencyDecimal(INVCurrencyCode)
+            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(INVCurrencyCode)
             decCurrencyExchangeRate = GetCurrencyConversionRate(INVCurrencyCode, BaseCurrencyCode)
             ' On the debit leg every branch uses the standard base rate;
             ' decExchRateForTransfer is not used until the credit leg.
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                strTxnAmt = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
-                strTxnAmt = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                stringValue = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 ' For example, 1000 at a rate of 2.5 posts 1000.00 with a converted figure of
                 ' 400.00.
-                strTxnAmtFCY = Math.Round(decTransferAmt / decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decTransferAmt / decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' For example, 100 at 1.48 gives 148.00 in base currency.
-                strTxnAmt = Math.Round(decTransferAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decTransferAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                strTxnAmt = Math.Round(decTransferAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                stringValue = Math.Round(decTransferAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             End If
 
             ' The debit's base value is stored negated, so the credit value added later leaves
             ' the difference; 1000.00 is stored as -1000.00.
-            decFundBalance = Decimal.Parse(strTxnAmt) * -1
+            decFundBalance = Decimal.Parse(stringValue) * -1
 
-            strTransactionCode = "263"
+            stringCasa_Glcode = "263"
             stringNarration = "TRF TO CUST ACCT"
-            strPLCategory = ""
-            strAccountOfficer = ""
-            strProductCategory = ""
-            strType = "Dr"
+            stringBranchCode = ""
+            stringChequeNo = ""
+            stringCurrencyIsoCode = ""
+            stringCrDrSeq = "Dr"
 
             ' The debit leg is never the last entry, so it always passes False.
             blnIsLastRow = False
             strRequest += GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, _
-                         strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
-                         strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                         stringValue, stringValue1, strExchangeRate, stringCasa_Glcode, stringNarration, stringBranchCode, _
+                         stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnIsLastRow)
 
             REM Narration based on it what may be the FT flow (FCY->LCY etc.)
             stringFundTransferFlow = GetFundTransferFlow(SOFCurrencyCode, DebitCurrencyCode)
@@ -583,40 +592,40 @@ Partial Public Class clsCoreBankingIntegration
                 Return
             End If
             ' The credit leg switches to the SOF currency's precision and base rate.
-            intTxnCurrDecimal = GetCurrencyDecimal(SOFCurrencyCode)
+            decINVCurrencyRoundingDecimal = GetCurrencyDecimal(SOFCurrencyCode)
             decCurrencyExchangeRate = GetCurrencyConversionRate(SOFCurrencyCode, BaseCurrencyCode)
             If stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                strTxnAmt = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                 ' This uses the settlement's own transfer rate. With amount 1000, transfer
-                ' rate 2 and base rate 2.1, strTxnAmt is 1050.00 and strTxnAmtFCY is 500.00.
-                strTxnAmt = Math.Round(decTransferAmt / decExchRateForTransfer * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decTransferAmt / decExchRateForTransfer, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                ' rate 2 and base rate 2.1, stringValue is 1050.00 and stringValue1 is 500.00.
+                stringValue = Math.Round(decTransferAmt / decExchRateForTransfer * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decTransferAmt / decExchRateForTransfer, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                 ' The transfer rate, not the base rate, converts to base here; 100 at a
                 ' transfer rate of 1.5 gives 150.00.
-                strTxnAmt = Math.Round(decTransferAmt * decExchRateForTransfer, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                stringValue = Math.Round(decTransferAmt * decExchRateForTransfer, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
             ElseIf stringFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                strTxnAmt = Math.Round(decTransferAmt * decCurrencyExchangeRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = Math.Round(decTransferAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
+                stringValue = Math.Round(decTransferAmt * decCurrencyExchangeRate, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = Math.Round(decTransferAmt, decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
                 strExchangeRate = decCurrencyExchangeRate
             End If
             ' The net is credit minus debit in base terms. For example, a debit of 1000.00 and
             ' a credit of 1050.00 give +50.00.
-            decFundBalance = decFundBalance + Decimal.Parse(strTxnAmt)
+            decFundBalance = decFundBalance + Decimal.Parse(stringValue)
 
             REM Preparation for Credit Request
-            strTransactionCode = "263"
+            stringCasa_Glcode = "263"
             stringNarration = "TRF FRM INV ACCT"
-            strPLCategory = ""
-            strAccountOfficer = ""
-            strProductCategory = ""
-            strType = "Cr"
+            stringBranchCode = ""
+            stringChequeNo = ""
+            stringCurrencyIsoCode = ""
+            stringCrDrSeq = "Cr"
             ' With no difference, the credit leg is the last entry and takes the True flag;
             ' otherwise the P&L leg follows it.
             If Math.Abs(decFundBalance) = 0 Then
@@ -627,36 +636,36 @@ Partial Public Class clsCoreBankingIntegration
 
             ' The credit leg is posted to the SOF bank account in the SOF currency.
             strRequest += GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, _
-                             strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
-                             strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                             stringValue, stringValue1, strExchangeRate, stringCasa_Glcode, stringNarration, stringBranchCode, _
+                             stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnIsLastRow)
 
             REM Currency PL booking for credit side
             If Math.Abs(decFundBalance) > 0 Then
                 ' The difference is rounded to the base currency's decimals, and only its
                 ' magnitude is sent.
-                intTxnCurrDecimal = GetCurrencyDecimal(BaseCurrencyCode)
-                strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
+                decINVCurrencyRoundingDecimal = GetCurrencyDecimal(BaseCurrencyCode)
+                stringValue = Math.Round(Math.Abs(decFundBalance), decINVCurrencyRoundingDecimal, MidpointRounding.AwayFromZero)
+                stringValue1 = ""
                 strExchangeRate = ""
-                strTransactionCode = "263"
+                stringCasa_Glcode = "263"
                 stringNarration = stringClientUCCCode & "-CCY PL-" & (parstrAssetClass & CStr(lngTransactionNo))
-                strPLCategory = "53004"
-                strAccountOfficer = strRMMapCode
-                strProductCategory = ""
+                stringBranchCode = "53004"
+                stringChequeNo = strMappingCode
+                stringCurrencyIsoCode = ""
                 ' A negative net produces a credit P&L leg and a positive one a debit; for
                 ' example, +50.00 is posted as a debit of 50.00.
                 If decFundBalance < 0 Then
-                    strType = "Cr"
+                    stringCrDrSeq = "Cr"
                 Else
-                    strType = "Dr"
+                    stringCrDrSeq = "Dr"
                 End If
 
                 ' When present, the P&L leg is always the final entry of the request, so it
                 ' always passes True.
                 blnIsLastRow = True
                 strRequest += GetCrDrRequestStringForFundTransferAPI("", stringBaseCurrencyShortName, _
-                                 strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, stringNarration, strPLCategory, _
-                                 strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                                 stringValue, stringValue1, strExchangeRate, stringCasa_Glcode, stringNarration, stringBranchCode, _
+                                 stringChequeNo, stringCurrencyIsoCode, stringCrDrSeq, blnIsLastRow)
             End If
         End With
 
