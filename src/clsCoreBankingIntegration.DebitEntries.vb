@@ -41,46 +41,46 @@ Partial Public Class clsCoreBankingIntegration
         Dim intBaseCCYCode As Integer
         Dim intInvestmentCCYCode As Integer
         Dim strBaseCCY As String
-        Dim strFundTransferFlow As String
-        Dim intTxnCurrDecimal As Integer
-        Dim decConversionRate As Decimal
+        Dim lngCurrencyFundTransferFlow As String
+        Dim lngBaseCCYDecimals As Integer
+        Dim lngBaseCCYConversionRate As Decimal
         Dim lngTransactionLogId As Integer
-        Dim decFundBalance As Decimal
+        Dim dblPosAmount As Decimal
         Dim strRMMapCode As String
 
         Dim strTransactionType As String = String.Empty
-        Dim strClientUCCCode As String = String.Empty
+        Dim strCustomerIDRefNo As String = String.Empty
         Dim strOrderNo As String = String.Empty
-        Dim strSettlementDate As String = String.Empty
-        Dim strTxnCode As String = String.Empty
+        Dim strCreditDebitDate As String = String.Empty
+        Dim strTxnMnemonic As String = String.Empty
         Dim strBookingDate As String = String.Empty
-        Dim strTxnAmt As String = String.Empty
-        Dim strTxnAmtFCY As String = String.Empty
-        Dim strSOFBankAccountNo As String = String.Empty
-        Dim strINVBankAccountNo As String = String.Empty
+        Dim strCreditDebitAmount As String = String.Empty
+        Dim strCCYAmount As String = String.Empty
+        Dim strAcctID As String = String.Empty
+        Dim strCreditDebitAccountNo As String = String.Empty
         Dim strSOFCurrencyShortName As String = String.Empty
-        Dim strINVCurrencyShortName As String = String.Empty
+        Dim strCCYCode As String = String.Empty
         Dim intDebitCurrencyCode As Integer = 0
         Dim intCreditCurrencyCode As Integer = 0
-        Dim strExchangeRate As String = String.Empty
-        Dim strTransactionCode As String = String.Empty
-        Dim strNarration As String = String.Empty
-        Dim strPLCategory As String = String.Empty
-        Dim strAccountOfficer As String = String.Empty
+        Dim strConvRate As String = String.Empty
+        Dim strPAYCODE As String = String.Empty
+        Dim strNarrative1 As String = String.Empty
+        Dim strNarrative2 As String = String.Empty
+        Dim strNarrative3 As String = String.Empty
         Dim strProductCategory As String = String.Empty
-        Dim strType As String = String.Empty
+        Dim strDebit_Credit_Ind As String = String.Empty
         Dim blnIsLastRow As Boolean = False
-        Dim decTransactionAmt As Decimal = 0
-        Dim decExchRateForTrans As Decimal = 0
+        Dim datCreditDebitAmtInBaseCurrency As Decimal = 0
+        Dim datCreditDebitAmtInBaseConversionRate As Decimal = 0
 
         'Base Changes
-        intTxnCurrDecimal = 2
+        lngBaseCCYDecimals = 2
         ' The base currency code and short name are looked up once and reused for conversion
         ' rates and for the gain/loss leg.
         lngTransactionLogId = 0
-        strFundTransferFlow = String.Empty
-        decFundBalance = 0
-        decConversionRate = 0
+        lngCurrencyFundTransferFlow = String.Empty
+        dblPosAmount = 0
+        lngBaseCCYConversionRate = 0
         intBaseCCYCode = GetBaseCurrencyCode()
         strBaseCCY = GetBaseCurrencyShortName()
         strRMMapCode = String.Empty
@@ -96,7 +96,7 @@ Partial Public Class clsCoreBankingIntegration
             ' Order number and transaction code are both the asset class joined to the order
             ' number, for example MF and 1234 give MF1234.
             strOrderNo = parstrAssetClass & parlngOrderNo
-            strTxnCode = parstrAssetClass & parlngOrderNo
+            strTxnMnemonic = parstrAssetClass & parlngOrderNo
 
             strBookingDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
 
@@ -111,20 +111,20 @@ Partial Public Class clsCoreBankingIntegration
                     ' settle on the day after the last EOD; every other purchase and every
                     ' non-purchase uses the order's SettlementDate.
                     If (parstrAssetClass = "MF" And blIsExchangeBasedOrder = False) Or (parstrAssetClass = "MA") Then
-                        strSettlementDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
+                        strCreditDebitDate = datLastEODDatePlusOneDay.ToString("yyyyMMdd")
                     Else
-                        strSettlementDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
+                        strCreditDebitDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
                     End If
                 Else
-                    strSettlementDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
+                    strCreditDebitDate = CType(.Item("SettlementDate"), Date).ToString("yyyyMMdd")
                 End If
 
-                strClientUCCCode = .Item("ClientUCCCode")
-                strSOFBankAccountNo = .Item("SOFBankAccountNo")
-                strINVBankAccountNo = .Item("INVBankAccountNo")
+                strCustomerIDRefNo = .Item("ClientUCCCode")
+                strAcctID = .Item("SOFBankAccountNo")
+                strCreditDebitAccountNo = .Item("INVBankAccountNo")
                 ' The source-of-funds currency becomes the debit leg's currency.
                 strSOFCurrencyShortName = .Item("SOFCurrencyShortName")
-                strINVCurrencyShortName = .Item("INVCurrencyShortName")
+                strCCYCode = .Item("INVCurrencyShortName")
                 intDebitCurrencyCode = .Item("SOFCurrencyCode")
                 intCreditCurrencyCode = .Item("INVCurrencyCode")
 
@@ -132,9 +132,9 @@ Partial Public Class clsCoreBankingIntegration
                 ' All legs start from the transaction's equity portion at confirmation or the
                 ' order's at apply; any other stage fails before a request is built.
                 If parintOrderStage = enuOrderStage.OrderConfirmation Then
-                    decTransactionAmt = .Item("TransactionEquityPortionAmt")
+                    datCreditDebitAmtInBaseCurrency = .Item("TransactionEquityPortionAmt")
                 ElseIf parintOrderStage = enuOrderStage.OrderApply Then
-                    decTransactionAmt = .Item("OrderEquityPortionAmt")
+                    datCreditDebitAmtInBaseCurrency = .Item("OrderEquityPortionAmt")
                 Else
                     parintIntegrationStatus = enuIntegrationStatus.Failure
                     parstrErrorMessage = "Un-Authorized Debit Entry not required at mentioned order stage"
@@ -144,164 +144,164 @@ Partial Public Class clsCoreBankingIntegration
                 strRMMapCode = CType(.Item("RMMapCode"), String)
                 ' CCYExchRateforTrans is the order's own rate, used only by the debit leg's
                 ' LCY->FCY and FCY->LCY conversions.
-                decExchRateForTrans = .Item("CCYExchRateforTrans")
+                datCreditDebitAmtInBaseConversionRate = .Item("CCYExchRateforTrans")
             End With
 
             ' The header fields are written first, and the currency legs are appended to the
             ' same request string below.
             strRequestHeader = getHeaderString(parstrUserName, strMachineName, strMachineIP)
-            strRequest = "CustID" & strColumnSeparators & strClientUCCCode & strRowSeparators
+            strRequest = "CustID" & strColumnSeparators & strCustomerIDRefNo & strRowSeparators
             strRequest = strRequest & "Orderno" & strColumnSeparators & strOrderNo & strRowSeparators
-            strRequest = strRequest & "settlementdate" & strColumnSeparators & strSettlementDate & strRowSeparators
-            strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnCode & strRowSeparators
+            strRequest = strRequest & "settlementdate" & strColumnSeparators & strCreditDebitDate & strRowSeparators
+            strRequest = strRequest & "TxnCode" & strColumnSeparators & strTxnMnemonic & strRowSeparators
             strRequest = strRequest & "BookingDate" & strColumnSeparators & strBookingDate & strRowSeparators
 
             ' Finding the Entries of the Transactions 
-            strFundTransferFlow = GetFundTransferFlow(intDebitCurrencyCode, intInvestmentCCYCode)
+            lngCurrencyFundTransferFlow = GetFundTransferFlow(intDebitCurrencyCode, intInvestmentCCYCode)
 
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/SYRIRO doesn't support one foreign currency to another foreign currency transfer. Un-Authorized debit entry cannot proceed"
                 Exit Sub
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Un-Authorized debit entry cannot proceed"
                 Exit Sub
             Else
                 ' Rounding uses the debit currency's decimal places, and conversion uses that
                 ' currency's rate to the base currency.
-                intTxnCurrDecimal = GetCurrencyDecimal(intDebitCurrencyCode)
-                decConversionRate = GetCurrencyConversionRate(intDebitCurrencyCode, intBaseCCYCode)
+                lngBaseCCYDecimals = GetCurrencyDecimal(intDebitCurrencyCode)
+                lngBaseCCYConversionRate = GetCurrencyConversionRate(intDebitCurrencyCode, intBaseCCYCode)
 
-                If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                    strTxnAmt = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = ""
-                    strExchangeRate = ""
-                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+                If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = ""
+                    strConvRate = ""
+                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                     ' With amount 1000, order rate 4, debit-to-base rate 3.75 and 2 decimals,
                     ' the currency amount is 1000 / 4 = 250.00. The posted amount is 250 *
                     ' 3.75 = 937.50, sent with rate 3.75.
-                    strTxnAmt = Math.Round(decTransactionAmt / decExchRateForTrans * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = Math.Round((decTransactionAmt / decExchRateForTrans), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strExchangeRate = decConversionRate
-                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency / datCreditDebitAmtInBaseConversionRate * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = Math.Round((datCreditDebitAmtInBaseCurrency / datCreditDebitAmtInBaseConversionRate), lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strConvRate = lngBaseCCYConversionRate
+                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                     ' FCY->LCY multiplies by the order's rate and LCY->LCY posts the amount
                     ' unchanged; both send an empty currency amount and rate.
-                    strTxnAmt = Math.Round(decTransactionAmt * decExchRateForTrans, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = ""
-                    strExchangeRate = ""
-                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * datCreditDebitAmtInBaseConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = ""
+                    strConvRate = ""
+                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
                     ' FCY->FCY posts the amount times the debit-to-base rate and sends the
                     ' unconverted amount as the currency amount.
-                    strTxnAmt = Math.Round(decTransactionAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strExchangeRate = decConversionRate
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strConvRate = lngBaseCCYConversionRate
                 End If
                 ' The running balance starts as the negated debit. The rounded string is
                 ' parsed back, so the balance uses the posted figure; both the implicit
                 ' decimal-to-string conversion and Decimal.Parse follow the current culture.
-                decFundBalance = Decimal.Parse(strTxnAmt) * (-1)
+                dblPosAmount = Decimal.Parse(strCreditDebitAmount) * (-1)
 
-                strTransactionCode = "263"
-                strNarration = "PUR " & parstrAssetClass & parlngOrderNo
-                strPLCategory = ""
-                strAccountOfficer = ""
+                strPAYCODE = "263"
+                strNarrative1 = "PUR " & parstrAssetClass & parlngOrderNo
+                strNarrative2 = ""
+                strNarrative3 = ""
                 strProductCategory = ""
-                strType = "Dr"
+                strDebit_Credit_Ind = "Dr"
                 ' The debit leg is never the last row.
                 blnIsLastRow = False
-                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strSOFBankAccountNo, strSOFCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strAcctID, strSOFCurrencyShortName, strCreditDebitAmount, strCCYAmount, strConvRate, strPAYCODE, strNarrative1, strNarrative2, strNarrative3, strProductCategory, strDebit_Credit_Ind, blnIsLastRow)
             End If
 
             ' Credit leg: the flow is judged again for the investment account's currency. A
             ' failure here exits after the debit leg was appended, but nothing is sent.
-            strFundTransferFlow = GetFundTransferFlow(intCreditCurrencyCode, intInvestmentCCYCode)
-            If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
+            lngCurrencyFundTransferFlow = GetFundTransferFlow(intCreditCurrencyCode, intInvestmentCCYCode)
+            If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_OFCY_AFCY Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "MWI/SYRIRO doesn't support one foreign currency to another foreign currency transfer. Un-Authorized debit entry cannot proceed"
                 Exit Sub
-            ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
+            ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_UNMATCH Then
                 parintIntegrationStatus = enuIntegrationStatus.Failure
                 parstrErrorMessage = "Both Fund Available in Currency and Debit/Credit Bank Currency is not matching with the base currency. Un-Authorized debit entry cannot proceed"
                 Exit Sub
             Else
                 ' Credit leg decimals and rate come from the credit currency; unlike the debit
                 ' leg, the order's own rate is not used.
-                intTxnCurrDecimal = GetCurrencyDecimal(intCreditCurrencyCode)
-                decConversionRate = GetCurrencyConversionRate(intCreditCurrencyCode, intBaseCCYCode)
-                If strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
-                    strTxnAmt = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = ""
-                    strExchangeRate = ""
-                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
+                lngBaseCCYDecimals = GetCurrencyDecimal(intCreditCurrencyCode)
+                lngBaseCCYConversionRate = GetCurrencyConversionRate(intCreditCurrencyCode, intBaseCCYCode)
+                If lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_LCY Then
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = ""
+                    strConvRate = ""
+                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_LCY_FCY Then
                     ' With amount 1000, credit-to-base rate 3.75 and 2 decimals, the posted
                     ' amount stays 1000.00 and the currency amount is 1000 / 3.75 = 266.67.
-                    strTxnAmt = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = Math.Round((decTransactionAmt / decConversionRate), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strExchangeRate = decConversionRate
-                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = Math.Round((datCreditDebitAmtInBaseCurrency / lngBaseCCYConversionRate), lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strConvRate = lngBaseCCYConversionRate
+                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_LCY Then
                     ' FCY->LCY multiplies by the credit-to-base rate and sends no currency
                     ' amount or rate.
-                    strTxnAmt = Math.Round(decTransactionAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = ""
-                    strExchangeRate = ""
-                ElseIf strFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
-                    strTxnAmt = Math.Round(decTransactionAmt * decConversionRate, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strTxnAmtFCY = Math.Round(decTransactionAmt, intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                    strExchangeRate = decConversionRate
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = ""
+                    strConvRate = ""
+                ElseIf lngCurrencyFundTransferFlow = CONST_STR_FUND_TRF_FLOW_FCY_FCY Then
+                    strCreditDebitAmount = Math.Round(datCreditDebitAmtInBaseCurrency * lngBaseCCYConversionRate, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strCCYAmount = Math.Round(datCreditDebitAmtInBaseCurrency, lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                    strConvRate = lngBaseCCYConversionRate
                 End If
                 ' The balance becomes credit minus debit; with the figures 937.50 and 1000.00
                 ' above it is 62.50.
-                decFundBalance += Decimal.Parse(strTxnAmt)
+                dblPosAmount += Decimal.Parse(strCreditDebitAmount)
 
-                strTransactionCode = "263"
-                strNarration = "PUR " & parstrAssetClass & parlngOrderNo
-                strPLCategory = ""
-                strAccountOfficer = ""
+                strPAYCODE = "263"
+                strNarrative1 = "PUR " & parstrAssetClass & parlngOrderNo
+                strNarrative2 = ""
+                strNarrative3 = ""
                 strProductCategory = ""
-                strType = "Cr"
+                strDebit_Credit_Ind = "Cr"
                 ' The credit leg is the last row only when debit and credit are equal,
                 ' which is exactly when no gain/loss leg follows.
-                If Math.Abs(decFundBalance) = 0 Then
+                If Math.Abs(dblPosAmount) = 0 Then
                     blnIsLastRow = True
                 Else
                     blnIsLastRow = False
                 End If
-                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strINVBankAccountNo, strINVCurrencyShortName, strTxnAmt, strTxnAmtFCY, strExchangeRate, strTransactionCode, strNarration, strPLCategory, strAccountOfficer, strProductCategory, strType, blnIsLastRow)
+                strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI(strCreditDebitAccountNo, strCCYCode, strCreditDebitAmount, strCCYAmount, strConvRate, strPAYCODE, strNarrative1, strNarrative2, strNarrative3, strProductCategory, strDebit_Credit_Ind, blnIsLastRow)
             End If
 
             ' Any difference is posted as a third leg in base currency with no account number,
             ' rounded to the base currency's decimals. A balance of 62.50 gives a debit of
             ' 62.50 and a negative balance gives a credit, so the three legs net to zero.
-            If Math.Abs(decFundBalance) > 0 Then
-                intTxnCurrDecimal = GetCurrencyDecimal(intBaseCCYCode)
+            If Math.Abs(dblPosAmount) > 0 Then
+                lngBaseCCYDecimals = GetCurrencyDecimal(intBaseCCYCode)
 
-                strTxnAmt = Math.Round(Math.Abs(decFundBalance), intTxnCurrDecimal, MidpointRounding.AwayFromZero)
-                strTxnAmtFCY = ""
-                strExchangeRate = ""
-                strTransactionCode = "263"
-                ' The narration carries the customer reference with the order code; the PL
-                ' category is the fixed code 53004 and the account officer the RM map code.
-                strNarration = strClientUCCCode & "-CCY PL-" & parstrAssetClass & parlngOrderNo
-                strPLCategory = "53004"
+                strCreditDebitAmount = Math.Round(Math.Abs(dblPosAmount), lngBaseCCYDecimals, MidpointRounding.AwayFromZero)
+                strCCYAmount = ""
+                strConvRate = ""
+                strPAYCODE = "263"
+                ' The narratives carry the customer reference with the order code, the fixed
+                ' code 53004 and the RM map code.
+                strNarrative1 = strCustomerIDRefNo & "-CCY PL-" & parstrAssetClass & parlngOrderNo
+                strNarrative2 = "53004"
                 ' SKT_PRO_NOTIF_REFNO 
-                strAccountOfficer = strRMMapCode
+                strNarrative3 = strRMMapCode
                 strProductCategory = ""
 
-                If decFundBalance < 0 Then
-                    strType = "Cr"
+                If dblPosAmount < 0 Then
+                    strDebit_Credit_Ind = "Cr"
                 Else
-                    strType = "Dr"
+                    strDebit_Credit_Ind = "Dr"
                 End If
 
                 ' The gain/loss leg is always the last row.
                 blnIsLastRow = True
 
                 strRequest = strRequest & GetCrDrRequestStringForFundTransferAPI("", strBaseCCY, _
-                                                strTxnAmt, strTxnAmtFCY, strExchangeRate, _
-                                                strTransactionCode, _
-                                                strNarration, strPLCategory, strAccountOfficer, strProductCategory, _
-                                                strType, _
+                                                strCreditDebitAmount, strCCYAmount, strConvRate, _
+                                                strPAYCODE, _
+                                                strNarrative1, strNarrative2, strNarrative3, strProductCategory, _
+                                                strDebit_Credit_Ind, _
                                                 blnIsLastRow)
             End If
 
