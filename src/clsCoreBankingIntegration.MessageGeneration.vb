@@ -26,7 +26,7 @@ Partial Public Class clsCoreBankingIntegration
                                          ByRef parintIntegrationStatus As enuIntegrationStatus, _
                                          ByRef parstrErrorMessage As String)
 
-        Dim dtOrderDetails As New DataTable
+        Dim dataTable As New DataTable
         Dim intRequestID As Integer
         Dim xResponseNode As XmlNode = Nothing
 
@@ -117,12 +117,12 @@ Partial Public Class clsCoreBankingIntegration
 
             ' The batch ID must convert to Long; a non-numeric value throws InvalidCastException
             ' here, before anything is sent to the core system.
-            dtOrderDetails = GetOrderDetails("MSGGEN", CLng(parstrBatchID))
+            dataTable = GetOrderDetails("MSGGEN", CLng(parstrBatchID))
 
             ' A null table and an empty table both skip all remaining work, leaving the status
             ' parameters unassigned.
-            If Not dtOrderDetails Is Nothing Then
-                If dtOrderDetails.Rows.Count > 0 Then
+            If Not dataTable Is Nothing Then
+                If dataTable.Rows.Count > 0 Then
 
                     ' The header is built once per call from the user and the machine identity,
                     ' and is sent alongside the body.
@@ -131,66 +131,66 @@ Partial Public Class clsCoreBankingIntegration
                     ' Only the first row is read, and any further rows are ignored; DBNull columns
                     ' become empty strings through ToString, so missing values are sent as empty
                     ' fields rather than failing.
-                    outstrSenderReference = dtOrderDetails.Rows(0).Item("SenderReference").ToString
+                    outstrSenderReference = dataTable.Rows(0).Item("SenderReference").ToString
                     ' Branch is never taken from the order details and always goes out empty.
                     outstrBranch = ""
-                    outstrDebitAcNumber = dtOrderDetails.Rows(0).Item("DebitAcNumber").ToString
-                    outstrRmtType = dtOrderDetails.Rows(0).Item("RmtType").ToString
-                    outstrPayingCurrency = dtOrderDetails.Rows(0).Item("PayingCurrency").ToString
-                    outstrPayingAmount = dtOrderDetails.Rows(0).Item("PayingAmount").ToString
-                    outstrOurChargeCur = dtOrderDetails.Rows(0).Item("OurChargeCur").ToString
-                    outstrOurCharges = dtOrderDetails.Rows(0).Item("OurCharges").ToString
-                    outstrOtherBankChargeCur = dtOrderDetails.Rows(0).Item("OtherBankChargeCur").ToString
-                    outstrOtherBankCharges = dtOrderDetails.Rows(0).Item("OtherBankCharges").ToString
-                    outstrValueDate = dtOrderDetails.Rows(0).Item("ValueDate").ToString
-                    outstrPayBkSwiftCode = dtOrderDetails.Rows(0).Item("PayBkSwiftCode").ToString
-                    outstrCorrBkSwiftCode = dtOrderDetails.Rows(0).Item("CorrBkSwiftCode").ToString
-                    outstrBenName = dtOrderDetails.Rows(0).Item("BenName").ToString
-                    outstrBenAddr1 = dtOrderDetails.Rows(0).Item("BenAddr1").ToString
-                    outstrBenAddr2 = dtOrderDetails.Rows(0).Item("BenAddr2").ToString
-                    outstrBenAddr3 = dtOrderDetails.Rows(0).Item("BenAddr3").ToString
-                    outstrBenAcNum = dtOrderDetails.Rows(0).Item("BenAcNum").ToString
-                    outstrAcInstSwiftCode = dtOrderDetails.Rows(0).Item("AcInstSwiftCode").ToString
-                    outstrAcInstName = dtOrderDetails.Rows(0).Item("AcInstName").ToString
-                    outstrAcInstAddr1 = dtOrderDetails.Rows(0).Item("AcInstAddr1").ToString
-                    outstrAcInstAddr2 = dtOrderDetails.Rows(0).Item("AcInstAddr2").ToString
-                    outstrAcInstAddr3 = dtOrderDetails.Rows(0).Item("AcInstAddr3").ToString
-                    outstrAcInstClrgSys = dtOrderDetails.Rows(0).Item("AcInstClrgSys").ToString
-                    outstrAcInstClrgCode = dtOrderDetails.Rows(0).Item("AcInstClrgCode").ToString
-                    outstrThruThirdparty = dtOrderDetails.Rows(0).Item("ThruThirdparty").ToString
-                    outstrIntermediaryBkSwiftCode = dtOrderDetails.Rows(0).Item("IntermediaryBkSwiftCode").ToString
-                    outstrIntermediaryBkAcNum = dtOrderDetails.Rows(0).Item("IntermediaryBkAcNum").ToString
-                    outstrIntermediaryBkName = dtOrderDetails.Rows(0).Item("IntermediaryBkName").ToString
-                    outstrIntermediaryBkAddr1 = dtOrderDetails.Rows(0).Item("IntermediaryBkAddr1").ToString
-                    outstrIntermediaryBkAddr2 = dtOrderDetails.Rows(0).Item("IntermediaryBkAddr2").ToString
-                    outstrIntermediaryBkAddr3 = dtOrderDetails.Rows(0).Item("IntermediaryBkAddr3").ToString
-                    outstrIntermediaryBkClrgSystem = dtOrderDetails.Rows(0).Item("IntermediaryBkClrgSystem").ToString
-                    outstrIntermediaryBkClrgCode = dtOrderDetails.Rows(0).Item("IntermediaryBkClrgCode").ToString
-                    outstrCustName = dtOrderDetails.Rows(0).Item("CustName").ToString
-                    outstrCustNum = dtOrderDetails.Rows(0).Item("CustNum").ToString
-                    outstrCustAddress1 = dtOrderDetails.Rows(0).Item("CustAddress1").ToString
-                    outstrCustAddress2 = dtOrderDetails.Rows(0).Item("CustAddress2").ToString
-                    outstrCustAddress3 = dtOrderDetails.Rows(0).Item("CustAddress3").ToString
-                    outstrSdrToRcrInfo1 = dtOrderDetails.Rows(0).Item("SdrToRcrInfo1").ToString
-                    outstrSdrToRcrInfo2 = dtOrderDetails.Rows(0).Item("SdrToRcrInfo2").ToString
-                    outstrSdrToRcrInfo3 = dtOrderDetails.Rows(0).Item("SdrToRcrInfo3").ToString
-                    outstrSdrToRcrInfo4 = dtOrderDetails.Rows(0).Item("SdrToRcrInfo4").ToString
-                    outstrSdrToRcrInfo5 = dtOrderDetails.Rows(0).Item("SdrToRcrInfo5").ToString
-                    outstrSdrToRcrInfo6 = dtOrderDetails.Rows(0).Item("SdrToRcrInfo6").ToString
-                    outstrPaymentDetails1 = dtOrderDetails.Rows(0).Item("PaymentDetails1").ToString
-                    outstrPaymentDetails2 = dtOrderDetails.Rows(0).Item("PaymentDetails2").ToString
-                    outstrPaymentDetails3 = dtOrderDetails.Rows(0).Item("PaymentDetails3").ToString
-                    outstrPaymentDetails4 = dtOrderDetails.Rows(0).Item("PaymentDetails4").ToString
-                    outstrTxnTime = dtOrderDetails.Rows(0).Item("TxnTime").ToString
-                    outstrHostId = dtOrderDetails.Rows(0).Item("HostId").ToString
-                    outstrNonNostroFlag = dtOrderDetails.Rows(0).Item("NonNostroFlag").ToString
-                    outstrChrgBenOrOurs = dtOrderDetails.Rows(0).Item("ChrgBenOrOurs").ToString
-                    outstrNostroHostRef = dtOrderDetails.Rows(0).Item("NostroHostRef").ToString
-                    outstrAddInfo = dtOrderDetails.Rows(0).Item("AddInfo").ToString
-                    outstrPurposeCode = dtOrderDetails.Rows(0).Item("PurposeCode").ToString
-                    outstrModeOfInstruction = dtOrderDetails.Rows(0).Item("ModeOfInstruction").ToString
-                    outstrDebitCurrency = dtOrderDetails.Rows(0).Item("DebitCurrency").ToString
-                    outstrCreditCurrency = dtOrderDetails.Rows(0).Item("CreditCurrency").ToString
+                    outstrDebitAcNumber = dataTable.Rows(0).Item("DebitAcNumber").ToString
+                    outstrRmtType = dataTable.Rows(0).Item("RmtType").ToString
+                    outstrPayingCurrency = dataTable.Rows(0).Item("PayingCurrency").ToString
+                    outstrPayingAmount = dataTable.Rows(0).Item("PayingAmount").ToString
+                    outstrOurChargeCur = dataTable.Rows(0).Item("OurChargeCur").ToString
+                    outstrOurCharges = dataTable.Rows(0).Item("OurCharges").ToString
+                    outstrOtherBankChargeCur = dataTable.Rows(0).Item("OtherBankChargeCur").ToString
+                    outstrOtherBankCharges = dataTable.Rows(0).Item("OtherBankCharges").ToString
+                    outstrValueDate = dataTable.Rows(0).Item("ValueDate").ToString
+                    outstrPayBkSwiftCode = dataTable.Rows(0).Item("PayBkSwiftCode").ToString
+                    outstrCorrBkSwiftCode = dataTable.Rows(0).Item("CorrBkSwiftCode").ToString
+                    outstrBenName = dataTable.Rows(0).Item("BenName").ToString
+                    outstrBenAddr1 = dataTable.Rows(0).Item("BenAddr1").ToString
+                    outstrBenAddr2 = dataTable.Rows(0).Item("BenAddr2").ToString
+                    outstrBenAddr3 = dataTable.Rows(0).Item("BenAddr3").ToString
+                    outstrBenAcNum = dataTable.Rows(0).Item("BenAcNum").ToString
+                    outstrAcInstSwiftCode = dataTable.Rows(0).Item("AcInstSwiftCode").ToString
+                    outstrAcInstName = dataTable.Rows(0).Item("AcInstName").ToString
+                    outstrAcInstAddr1 = dataTable.Rows(0).Item("AcInstAddr1").ToString
+                    outstrAcInstAddr2 = dataTable.Rows(0).Item("AcInstAddr2").ToString
+                    outstrAcInstAddr3 = dataTable.Rows(0).Item("AcInstAddr3").ToString
+                    outstrAcInstClrgSys = dataTable.Rows(0).Item("AcInstClrgSys").ToString
+                    outstrAcInstClrgCode = dataTable.Rows(0).Item("AcInstClrgCode").ToString
+                    outstrThruThirdparty = dataTable.Rows(0).Item("ThruThirdparty").ToString
+                    outstrIntermediaryBkSwiftCode = dataTable.Rows(0).Item("IntermediaryBkSwiftCode").ToString
+                    outstrIntermediaryBkAcNum = dataTable.Rows(0).Item("IntermediaryBkAcNum").ToString
+                    outstrIntermediaryBkName = dataTable.Rows(0).Item("IntermediaryBkName").ToString
+                    outstrIntermediaryBkAddr1 = dataTable.Rows(0).Item("IntermediaryBkAddr1").ToString
+                    outstrIntermediaryBkAddr2 = dataTable.Rows(0).Item("IntermediaryBkAddr2").ToString
+                    outstrIntermediaryBkAddr3 = dataTable.Rows(0).Item("IntermediaryBkAddr3").ToString
+                    outstrIntermediaryBkClrgSystem = dataTable.Rows(0).Item("IntermediaryBkClrgSystem").ToString
+                    outstrIntermediaryBkClrgCode = dataTable.Rows(0).Item("IntermediaryBkClrgCode").ToString
+                    outstrCustName = dataTable.Rows(0).Item("CustName").ToString
+                    outstrCustNum = dataTable.Rows(0).Item("CustNum").ToString
+                    outstrCustAddress1 = dataTable.Rows(0).Item("CustAddress1").ToString
+                    outstrCustAddress2 = dataTable.Rows(0).Item("CustAddress2").ToString
+                    outstrCustAddress3 = dataTable.Rows(0).Item("CustAddress3").ToString
+                    outstrSdrToRcrInfo1 = dataTable.Rows(0).Item("SdrToRcrInfo1").ToString
+                    outstrSdrToRcrInfo2 = dataTable.Rows(0).Item("SdrToRcrInfo2").ToString
+                    outstrSdrToRcrInfo3 = dataTable.Rows(0).Item("SdrToRcrInfo3").ToString
+                    outstrSdrToRcrInfo4 = dataTable.Rows(0).Item("SdrToRcrInfo4").ToString
+                    outstrSdrToRcrInfo5 = dataTable.Rows(0).Item("SdrToRcrInfo5").ToString
+                    outstrSdrToRcrInfo6 = dataTable.Rows(0).Item("SdrToRcrInfo6").ToString
+                    outstrPaymentDetails1 = dataTable.Rows(0).Item("PaymentDetails1").ToString
+                    outstrPaymentDetails2 = dataTable.Rows(0).Item("PaymentDetails2").ToString
+                    outstrPaymentDetails3 = dataTable.Rows(0).Item("PaymentDetails3").ToString
+                    outstrPaymentDetails4 = dataTable.Rows(0).Item("PaymentDetails4").ToString
+                    outstrTxnTime = dataTable.Rows(0).Item("TxnTime").ToString
+                    outstrHostId = dataTable.Rows(0).Item("HostId").ToString
+                    outstrNonNostroFlag = dataTable.Rows(0).Item("NonNostroFlag").ToString
+                    outstrChrgBenOrOurs = dataTable.Rows(0).Item("ChrgBenOrOurs").ToString
+                    outstrNostroHostRef = dataTable.Rows(0).Item("NostroHostRef").ToString
+                    outstrAddInfo = dataTable.Rows(0).Item("AddInfo").ToString
+                    outstrPurposeCode = dataTable.Rows(0).Item("PurposeCode").ToString
+                    outstrModeOfInstruction = dataTable.Rows(0).Item("ModeOfInstruction").ToString
+                    outstrDebitCurrency = dataTable.Rows(0).Item("DebitCurrency").ToString
+                    outstrCreditCurrency = dataTable.Rows(0).Item("CreditCurrency").ToString
 
 
                     If outstrDebitCurrency <> outstrCreditCurrency Then
